@@ -1,0 +1,669 @@
+Imports Microsoft.Data.SqlClient
+Imports System.Text.Json
+
+Partial Public Class WorkshopERP
+
+    Partial Public Class Faults
+
+        ''' <summary>
+        ''' Web-service entry point. It checks the device/user permission for "frmMAErfassen" first,
+        ''' and the instance method then checks the user's right again. The connection opened here
+        ''' is disposed in Finally on every path.
+        ''' </summary>
+        Public Shared Function CreateFaultDocument(ConnectionString As String, MAID As Integer, Bezeichnung As String, Dateiname As String, PersonalID As Integer, Datum As DateTime, ByVal Base64Stream As String, User As String, Password As String, DeviceID As String) As General.Database.Insert_Response
+            Dim pdb As New General.Database(ConnectionString)
+            Dim preg As New General.Registration(pdb)
+            Dim presult1 As General.General_Response
+            Dim pfaults As New WorkshopERP.Faults(pdb)
+
+            Try
+                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+
+                If presult1.IsSuccessful = True Then
+                    ' The Return value is computed before Finally runs, so the instance call
+                    ' finishes before pdb is disposed.
+                    Return pfaults.CreateFaultDocument(MAID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User)
+                Else
+                    ' On refusal nothing is returned explicitly. The function-name variable
+                    ' carries the permission result out when the function ends.
+                    CreateFaultDocument.IsSuccessful = presult1.IsSuccessful
+                    CreateFaultDocument.Message = presult1.Message
+                    CreateFaultDocument.MessageID = presult1.MessageID
+                End If
+            Catch ex As Exception
+                CreateFaultDocument.IsSuccessful = False
+                CreateFaultDocument.Message = ex.Message
+                CreateFaultDocument.MessageID = -1
+            Finally
+                pdb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Rewrites the descriptive fields of one document row and stamps the last-access user and
+        ''' time. The row-count from ExecuteNonQuery is not checked, so an ID that matches no row
+        ''' still reports 601.
+        ''' </summary>
+        Public Function UpdateFaultDocument(ID As Integer, Bezeichnung As String, PersonalID As Integer, Datum As DateTime, User As String) As General.General_Response
+            Dim reg As New General.Registration(mydb)
+            Dim result, result1 As General.General_Response
+            Dim SQLString As String
+            Dim cmd As OleDb.OleDbCommand
+
+            Try
+                result1 = reg.ValidateRight(User, "frmMAErfassen")
+                If result1.IsSuccessful = True Then
+                    SQLString = "UPDATE MangelDokumente SET Bezeichnung=?, PersonalID=?, Datum=?, LetzterZugriff_Benutzer=?, LetzterZugriff_Datum=? WHERE ID=?"
+                    cmd = mydb.CreateCommand(SQLString)
+                    ' Parameters are positional. ID has to be added last because its ? is in the
+                    ' WHERE clause after the five SET placeholders.
+                    With cmd.Parameters
+                        ' A Nothing description is stored as an empty string, not as NULL. The
+                        ' same applies to the user below.
+                        .Add("@Bezeichnung", OleDb.OleDbType.VarChar).Value = If(Bezeichnung, "")
+                        .Add("@PersonalID", OleDb.OleDbType.Integer).Value = PersonalID
+                        .Add("@Datum", OleDb.OleDbType.Date).Value = Datum
+                        .Add("@LetzterZugriff_Benutzer", OleDb.OleDbType.VarChar).Value = If(User, "")
+                        ' The access time is taken from the clock of the machine running this
+                        ' code, not from the database server.
+                        .Add("@LetzterZugriff_Datum", OleDb.OleDbType.Date).Value = Now
+                        .Add("@ID", OleDb.OleDbType.Integer).Value = ID
+                    End With
+                    cmd.ExecuteNonQuery()
+                    result.IsSuccessful = True
+                    result.Message = "Fault successfully updated"
+                    result.MessageID = 601
+                Else
+                    result.IsSuccessful = result1.IsSuccessful
+                    result.Message = result1.Message
+                    result.MessageID = result1.MessageID
+                End If
+            Catch ex As SqlException
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -2
+            Catch ex As Exception
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -1
+            End Try
+
+            Return result
+        End Function
+
+        Public Shared Function UpdateFaultDocument(ConnectionString As String, ID As Integer, Bezeichnung As String, PersonalID As Integer, Datum As DateTime, User As String, Password As String, DeviceID As String) As General.General_Response
+            Dim pdb As New General.Database(ConnectionString)
+            Dim preg As New General.Registration(pdb)
+            Dim presult1 As General.General_Response
+            Dim pfaults As New WorkshopERP.Faults(pdb)
+
+            Try
+                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+
+                If presult1.IsSuccessful = True Then
+                    Return pfaults.UpdateFaultDocument(ID, Bezeichnung, PersonalID, Datum, User)
+                Else
+                    UpdateFaultDocument.IsSuccessful = presult1.IsSuccessful
+                    UpdateFaultDocument.Message = presult1.Message
+                    UpdateFaultDocument.MessageID = presult1.MessageID
+                End If
+            Catch ex As Exception
+                UpdateFaultDocument.IsSuccessful = False
+                UpdateFaultDocument.Message = ex.Message
+                UpdateFaultDocument.MessageID = -1
+            Finally
+                pdb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Deletes one document row by key. Failures reported by ExecuteSQL are passed through with
+        ''' their own message and MessageID.
+        ''' </summary>
+        Public Function DeleteFaultDocument(ID As Integer, User As String) As General.General_Response
+            Dim reg As New General.Registration(mydb)
+            Dim result, result1 As General.General_Response
+            Dim SQLString As String
+
+            Try
+                result1 = reg.ValidateRight(User, "frmMAErfassen")
+                If result1.IsSuccessful = True Then
+                    ' Str puts a leading space before non-negative numbers, e.g. Str(42) = " 42".
+                    ' The SQL becomes "WHERE ID= 42", which the parser accepts.
+                    SQLString = "DELETE FROM MangelDokumente WHERE ID=" & Str(ID)
+                    result1 = mydb.ExecuteSQL(SQLString)
+                    If result1.IsSuccessful = True Then
+                        result.IsSuccessful = True
+                        result.Message = "Fault successfully deleted"
+                        result.MessageID = 602
+                    Else
+                        result.IsSuccessful = result1.IsSuccessful
+                        result.Message = result1.Message
+                        result.MessageID = result1.MessageID
+                    End If
+                Else
+                    result.IsSuccessful = result1.IsSuccessful
+                    result.Message = result1.Message
+                    result.MessageID = result1.MessageID
+                End If
+            Catch ex As SqlException
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -2
+            Catch ex As Exception
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -1
+            End Try
+
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Web-service wrapper for DeleteFaultDocument. It uses the same "frmMAErfassen" permission
+        ''' as create and update.
+        ''' </summary>
+        Public Shared Function DeleteFaultDocument(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As General.General_Response
+            Dim pdb As New General.Database(ConnectionString)
+            Dim preg As New General.Registration(pdb)
+            Dim presult1 As General.General_Response
+            Dim pfaults As New WorkshopERP.Faults(pdb)
+
+            Try
+                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+
+                If presult1.IsSuccessful = True Then
+                    Return pfaults.DeleteFaultDocument(ID, User)
+                Else
+                    DeleteFaultDocument.IsSuccessful = presult1.IsSuccessful
+                    DeleteFaultDocument.Message = presult1.Message
+                    DeleteFaultDocument.MessageID = presult1.MessageID
+                End If
+            Catch ex As Exception
+                DeleteFaultDocument.IsSuccessful = False
+                DeleteFaultDocument.Message = ex.Message
+                DeleteFaultDocument.MessageID = -1
+            Finally
+                pdb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Returns the list header plus one entry per document. Every path, including refusal and
+        ''' exceptions, returns at least element 0, so callers can always read
+        ''' result(0).IsSuccessful.
+        ''' </summary>
+        Public Function GetFaultDocuments(ID As Integer, MAID As Integer, NoBase64Stream As Boolean, User As String) As General.Files.Base64File_Response()
+            Dim reg As New General.Registration(mydb)
+            Dim pF As New General.Files
+            Dim result1 As General.General_Response
+            Dim temp As DataTable
+            Dim SQLString As String
+            Dim result2() As General.Files.Base64File_Response
+
+            Try
+                ' MAID takes precedence. Any MAID > 0 lists every document of that fault and
+                ' ignores ID. Only MAID <= 0 looks up a single document by its ID.
+                If MAID > 0 Then
+                    SQLString = "SELECT MangelDokumente.*, Personal.FahrerName FROM MangelDokumente LEFT OUTER JOIN Personal ON MangelDokumente.PersonalID = Personal.ID WHERE MangelDokumente.MAID=" & Str(MAID)
+                Else
+                    SQLString = "SELECT MangelDokumente.*, Personal.FahrerName FROM MangelDokumente LEFT OUTER JOIN Personal ON MangelDokumente.PersonalID = Personal.ID WHERE MangelDokumente.ID=" & Str(ID)
+                End If
+
+                ' Listing checks the "frmMangel" right, while create, update and delete check
+                ' "frmMAErfassen". A user may therefore be able to list documents without being
+                ' able to change them.
+                result1 = reg.ValidateRight(User, "frmMangel")
+                If result1.IsSuccessful = True Then
+                    temp = mydb.FillDataTable(SQLString)
+                    If temp.Rows.Count > 0 Then
+                        ' ReDim takes the upper bound, so N rows make N+1 elements. Element 0 is a
+                        ' summary header and elements 1..N hold the rows. Example: 3 rows give
+                        ' indices 0..3, and result2(3) is taken from temp.Rows(2).
+                        ReDim result2(temp.Rows.Count)
+                        result2(0).IsSuccessful = True
+                        ' Example: 3 rows give "List successful - Rows: 3", with the space coming
+                        ' from Str.
+                        result2(0).Message = "List successful - Rows:" & Str(temp.Rows.Count)
+                        result2(0).MessageID = 603
+                        result2(0).Bezeichnung = ""
+                        result2(0).Pfad = ""
+                        result2(0).PersonalName = ""
+                        result2(0).Thumbnail = ""
+                        result2(0).Base64Stream = ""
+
+                        For i As Integer = 1 To temp.Rows.Count
+                            result2(i).IsSuccessful = True
+                            result2(i).Message = "List successful - Row:" & Str(i)
+                            result2(i).MessageID = 603
+                            result2(i).Index = i
+                            result2(i).Identity = temp.Rows(i - 1).Item("ID")
+                            result2(i).Bezeichnung = temp.Rows(i - 1).Item("Bezeichnung").ToString
+                            result2(i).Pfad = temp.Rows(i - 1).Item("Pfad").ToString
+                            result2(i).PersonalID = temp.Rows(i - 1).Item("PersonalID")
+                            ' Because of the LEFT OUTER JOIN, a document without a matching
+                            ' Personal row has a DBNull FahrerName, and ToString turns it into "".
+                            result2(i).PersonalName = temp.Rows(i - 1).Item("FahrerName").ToString
+                            ' If Datum is NULL, the field keeps the Date default of 1/1/0001.
+                            If IsDBNull(temp.Rows(i - 1).Item("Datum")) = False Then
+                                result2(i).Datum = temp.Rows(i - 1).Item("Datum")
+                            End If
+                            ' A thumbnail is always built, even when NoBase64Stream is True. The
+                            ' flag only skips the full file content.
+                            result2(i).Thumbnail = pF.ThumbnailFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
+                            If NoBase64Stream = False Then
+                                result2(i).Base64Stream = pF.ReadFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
+                            Else
+                                result2(i).Base64Stream = ""
+                            End If
+                        Next
+                    Else
+                        ' No rows still counts as success, with MessageID 604 instead of 603, and
+                        ' returns only the header element.
+                        ReDim result2(0)
+                        result2(0).IsSuccessful = True
+                        result2(0).Message = "List successful - No records"
+                        result2(0).MessageID = 604
+                        result2(0).Bezeichnung = ""
+                        result2(0).Pfad = ""
+                        result2(0).PersonalName = ""
+                        result2(0).Thumbnail = ""
+                        result2(0).Base64Stream = ""
+                    End If
+                Else
+                    ReDim result2(0)
+                    result2(0).IsSuccessful = result1.IsSuccessful
+                    result2(0).Message = result1.Message
+                    result2(0).MessageID = result1.MessageID
+                    result2(0).Bezeichnung = ""
+                    result2(0).Pfad = ""
+                    result2(0).PersonalName = ""
+                    result2(0).Thumbnail = ""
+                    result2(0).Base64Stream = ""
+                End If
+
+                Return result2
+
+            Catch ex As SqlException
+                ReDim result2(0)
+                result2(0).IsSuccessful = False
+                result2(0).Message = ex.Message
+                result2(0).MessageID = -2
+                result2(0).Bezeichnung = ""
+                result2(0).Pfad = ""
+                result2(0).PersonalName = ""
+                result2(0).Thumbnail = ""
+                result2(0).Base64Stream = ""
+
+                Return result2
+            Catch ex As Exception
+                ReDim result2(0)
+                result2(0).IsSuccessful = False
+                result2(0).Message = ex.Message
+                result2(0).MessageID = -1
+                result2(0).Bezeichnung = ""
+                result2(0).Pfad = ""
+                result2(0).PersonalName = ""
+                result2(0).Thumbnail = ""
+                result2(0).Base64Stream = ""
+
+                Return result2
+            Finally
+                mydb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Web-service wrapper for listing. It checks "frmMangel" permission before delegating, and
+        ''' refusal or errors come back as a one-element array.
+        ''' </summary>
+        Public Shared Function GetFaultDocuments(ConnectionString As String, ID As Integer, MAID As Integer, NoBase64Stream As Boolean, User As String, Password As String, DeviceID As String) As General.Files.Base64File_Response()
+            Dim pdb As New General.Database(ConnectionString)
+            Dim preg As New General.Registration(pdb)
+            Dim pfaults As New WorkshopERP.Faults(pdb)
+            Dim presult1 As General.General_Response
+            Dim presult2() As General.Files.Base64File_Response
+
+            Try
+                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
+
+                If presult1.IsSuccessful = True Then
+                    Return pfaults.GetFaultDocuments(ID, MAID, NoBase64Stream, User)
+                Else
+                    ReDim presult2(0)
+                    presult2(0).IsSuccessful = presult1.IsSuccessful
+                    presult2(0).Message = presult1.Message
+                    presult2(0).MessageID = presult1.MessageID
+                    presult2(0).Bezeichnung = ""
+                    presult2(0).Pfad = ""
+                    presult2(0).PersonalName = ""
+                    presult2(0).Thumbnail = ""
+                    presult2(0).Base64Stream = ""
+
+                    Return presult2
+                End If
+            Catch ex As Exception
+                ReDim presult2(0)
+                presult2(0).IsSuccessful = False
+                presult2(0).Message = ex.Message
+                presult2(0).MessageID = -1
+                presult2(0).Bezeichnung = ""
+                presult2(0).Pfad = ""
+                presult2(0).PersonalName = ""
+                presult2(0).Thumbnail = ""
+                presult2(0).Base64Stream = ""
+
+                Return presult2
+            Finally
+                pdb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Freifeld0–19 are text, 20–24 dates and 25–29 flags. Unset members keep their type
+        ''' defaults: Nothing, 0, False, or 1/1/0001.
+        ''' </summary>
+        Public Structure Fault_Response
+            Dim IsSuccessful As Boolean
+            Dim Message As String
+            Dim MessageID As Integer
+            Dim Index As Integer
+            Dim MangelID As Integer
+            Dim KFZNr As Integer
+            Dim Kennzeichen As String
+            Dim Hersteller As String
+            Dim Modell As String
+            Dim FahrgestellNr As String
+            Dim Zulassung As Date
+            Dim Fahrzeugart As String
+            Dim MNr As String
+            Dim MBez As String
+            Dim Kilometerstand As Integer
+            Dim LauflEinheit As Integer
+            Dim Fahrleistung As Integer
+            Dim LauflFormat As String
+            Dim Datum As Date
+            Dim Zeitvorgabe As Integer
+            Dim Erledigt As Boolean
+            Dim ErledigtDatum As Date
+            Dim PersonalID As Integer
+            Dim PersonalName As String
+            Dim FahrerID As Integer
+            Dim FahrerName As String
+            Dim Priorität As String
+            Dim Freifeld0 As String
+            Dim Freifeld1 As String
+            Dim Freifeld2 As String
+            Dim Freifeld3 As String
+            Dim Freifeld4 As String
+            Dim Freifeld5 As String
+            Dim Freifeld6 As String
+            Dim Freifeld7 As String
+            Dim Freifeld8 As String
+            Dim Freifeld9 As String
+            Dim Freifeld10 As String
+            Dim Freifeld11 As String
+            Dim Freifeld12 As String
+            Dim Freifeld13 As String
+            Dim Freifeld14 As String
+            Dim Freifeld15 As String
+            Dim Freifeld16 As String
+            Dim Freifeld17 As String
+            Dim Freifeld18 As String
+            Dim Freifeld19 As String
+            Dim Freifeld20 As Date
+            Dim Freifeld21 As Date
+            Dim Freifeld22 As Date
+            Dim Freifeld23 As Date
+            Dim Freifeld24 As Date
+            Dim Freifeld25 As Boolean
+            Dim Freifeld26 As Boolean
+            Dim Freifeld27 As Boolean
+            Dim Freifeld28 As Boolean
+            Dim Freifeld29 As Boolean
+        End Structure
+
+    End Class
+
+    Partial Public Class Orders
+
+        ''' <summary>
+        ''' Assigning the passed database makes it the shared connection for every later Orders call
+        ''' in this process.
+        ''' </summary>
+        Public Sub New(db As General.Database)
+            Try
+                mydb = db
+            Catch ex As Exception
+
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Maps a foreign-key number to a column value. Any value &lt;= 0 means "no reference" and
+        ''' becomes DB NULL, so 0 and negatives are never stored as keys. Example: 17 gives 17, 0
+        ''' gives NULL.
+        ''' </summary>
+        Private Function NullableReferenceValue(ByVal value As Integer) As Object
+            If value > 0 Then
+                Return value
+            Else
+                Return DBNull.Value
+            End If
+        End Function
+
+        ''' <summary>
+        ''' Inserts one workshop-order header and returns its new key in Identity with MessageID
+        ''' 610. KFZNr and KundenNr &lt;= 0 are stored as NULL, while PersonalID is stored as given,
+        ''' including 0.
+        ''' </summary>
+        Public Function CreateOrder(KFZNr As Integer, KundenNr As Integer, WANr As String, WABez As String, Kilometerstand As Integer, LauflEinheit As Integer, freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, Datum As Date, _
+                                          Zeitvorgabe As Integer, Erledigt As Boolean, Fremdauftrag As Boolean, PersonalID As Integer, TerminVon As Date, TerminBis As Date, Gebucht As Boolean, Standort As String, User As String) As General.Database.Insert_Response
+            Dim reg As New General.Registration(mydb)
+            Dim result As General.Database.Insert_Response
+            Dim result1 As General.General_Response
+            Dim SQLString As String
+            Dim cmd As OleDb.OleDbCommand
+            Dim reader As Data.OleDb.OleDbDataReader
+
+            Try
+                result1 = reg.ValidateRight(User, "frmWAErfassen")
+                If result1.IsSuccessful = True Then
+                    SQLString = "INSERT INTO WerkstattauftragKopf (KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum, Zeitvorgabe, Erledigt, " &
+                                                      "Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, LetzterZugriff_Benutzer, LetzterZugriff_Datum) " &
+                                                      "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)"
+                    cmd = mydb.CreateCommand(SQLString)
+                    ' OleDb binds parameters by position, not by name, so these Add calls must
+                    ' stay in the same order as the ? placeholders in the INSERT. The "@" names
+                    ' are only labels. Moving or inserting a parameter shifts every following
+                    ' value into the wrong column.
+                    With cmd.Parameters
+                        .Add("@KFZNr", OleDb.OleDbType.Integer).Value = NullableReferenceValue(KFZNr)
+                        .Add("@KundenNr", OleDb.OleDbType.Integer).Value = NullableReferenceValue(KundenNr)
+                        ' Nothing strings are stored as "" rather than NULL, for all text columns
+                        ' here.
+                        .Add("@WANr", OleDb.OleDbType.VarChar).Value = If(WANr, "")
+                        .Add("@WABez", OleDb.OleDbType.VarChar).Value = If(WABez, "")
+                        .Add("@Kilometerstand", OleDb.OleDbType.Integer).Value = Kilometerstand
+                        .Add("@LauflEinheit", OleDb.OleDbType.Integer).Value = LauflEinheit
+                        .Add("@freiesKennzeichen", OleDb.OleDbType.VarChar).Value = If(freiesKennzeichen, "")
+                        .Add("@freieZulassung", OleDb.OleDbType.VarChar).Value = If(freieZulassung, "")
+                        .Add("@freieFahrgestellNr", OleDb.OleDbType.VarChar).Value = If(freieFahrgestellNr, "")
+                        .Add("@Datum", OleDb.OleDbType.Date).Value = Datum
+                        .Add("@Zeitvorgabe", OleDb.OleDbType.Integer).Value = Zeitvorgabe
+                        .Add("@Erledigt", OleDb.OleDbType.Boolean).Value = Erledigt
+                        .Add("@Fremdauftrag", OleDb.OleDbType.Boolean).Value = Fremdauftrag
+                        .Add("@PersonalID", OleDb.OleDbType.Integer).Value = PersonalID
+                        .Add("@TerminVon", OleDb.OleDbType.Date).Value = TerminVon
+                        .Add("@TerminBis", OleDb.OleDbType.Date).Value = TerminBis
+                        .Add("@Gebucht", OleDb.OleDbType.Boolean).Value = Gebucht
+                        .Add("@Standort", OleDb.OleDbType.VarChar).Value = If(Standort, "")
+                        .Add("@LetzterZugriff_Benutzer", OleDb.OleDbType.VarChar).Value = If(User, "")
+                        ' Both the creation and the last-access stamp use this process's local
+                        ' time.
+                        .Add("@LetzterZugriff_Datum", OleDb.OleDbType.Date).Value = Now
+                    End With
+                    cmd.ExecuteNonQuery() ' Use ExecuteNonQuery for INSERT/UPDATE/DELETE
+                    ' Return the ID of the inserted row
+                    result1.IsSuccessful = True
+                    result1.MessageID = 0
+                    result1.Message = "Successfull"
+                    ' @@IDENTITY returns the last identity value produced on this connection. It
+                    ' has to be read right after the insert, before any other insert runs on mydb,
+                    ' or Identity will hold the other row's key.
+                    reader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
+                    reader.Read()
+                    result.Identity = reader.Item("ID")
+                    If result1.IsSuccessful = True Then
+                        result.IsSuccessful = True
+                        result.Message = "Order successfully created"
+                        result.MessageID = 610
+                    Else
+                        result.IsSuccessful = result1.IsSuccessful
+                        result.Message = result1.Message
+                        result.MessageID = result1.MessageID
+                    End If
+                Else
+                    result.IsSuccessful = result1.IsSuccessful
+                    result.Message = result1.Message
+                    result.MessageID = result1.MessageID
+                End If
+            Catch ex As SqlException
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -2
+            Catch ex As Exception
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -1
+            End Try
+
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Web-service entry point for order creation. It validates "frmWAErfassen" permission for
+        ''' the device, then delegates. pdb is disposed only after the delegated call has returned.
+        ''' </summary>
+        Public Shared Function CreateOrder(ConnectionString As String, KFZNr As Integer, KundenNr As Integer, WANr As String, WABez As String, Kilometerstand As Integer, LauflEinheit As Integer, freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, Datum As Date,
+                                    Zeitvorgabe As Integer, Erledigt As Boolean, Fremdauftrag As Boolean, PersonalID As Integer, TerminVon As Date, TerminBis As Date, Gebucht As Boolean, Standort As String, User As String, Password As String, DeviceID As String) As General.Database.Insert_Response
+            Dim pdb As New General.Database(ConnectionString)
+            Dim preg As New General.Registration(pdb)
+            Dim presult1 As General.General_Response
+            Dim porders As New WorkshopERP.Orders(pdb)
+
+            Try
+                presult1 = preg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
+
+                If presult1.IsSuccessful = True Then
+                    Return porders.CreateOrder(KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum,
+                                    Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User)
+                Else
+                    ' The permission refusal is returned through the function-name variable, so
+                    ' Identity stays at its default of 0.
+                    CreateOrder.IsSuccessful = presult1.IsSuccessful
+                    CreateOrder.Message = presult1.Message
+                    CreateOrder.MessageID = presult1.MessageID
+                End If
+            Catch ex As Exception
+                CreateOrder.IsSuccessful = False
+                CreateOrder.Message = ex.Message
+                CreateOrder.MessageID = -1
+            Finally
+                pdb.Dispose()
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Overwrites every column of the order header, including Erledigt and Gebucht, so callers
+        ''' must pass the full current state and not only the changed fields. Success is MessageID
+        ''' 611.
+        ''' </summary>
+        Public Function UpdateOrder(ID As Integer, KFZNr As Integer, KundenNr As Integer, WANr As String, WABez As String, Kilometerstand As Integer, LauflEinheit As Integer, freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, Datum As Date, _
+                                          Zeitvorgabe As Integer, Erledigt As Boolean, Fremdauftrag As Boolean, PersonalID As Integer, TerminVon As Date, TerminBis As Date, Gebucht As Boolean, Standort As String, User As String) As General.General_Response
+            Dim reg As New General.Registration(mydb)
+            Dim result, result1 As General.General_Response
+            Dim SQLString As String
+            Dim cmd As OleDb.OleDbCommand
+
+            Try
+                result1 = reg.ValidateRight(User, "frmWAErfassen")
+                If result1.IsSuccessful = True Then
+                    Dim kfzNrValue As Object = NullableReferenceValue(KFZNr) ' Use the helper function
+                    Dim kundenNrValue As Object = DBNull.Value ' Use a specific type instead of Nothing
+
+                    ' Set the actual value if KFZNr is less than or equal to 0
+                    If KFZNr <= 0 And KundenNr > 0 Then
+                        ' Only one of the two references is stored. If KFZNr > 0, KundenNr is
+                        ' always written as NULL, even when it was passed. Examples: KFZNr=12,
+                        ' KundenNr=5 gives 12/NULL; KFZNr=0, KundenNr=5 gives NULL/5; both 0 gives
+                        ' NULL/NULL. CreateOrder does not do this and stores both values.
+                        kfzNrValue = DBNull.Value
+                        kundenNrValue = KundenNr
+                    End If
+
+                    SQLString = "UPDATE WerkstattauftragKopf SET KFZNr=?, KundenNr=?, WANr=?, WABez=?, Kilometerstand=?, LauflEinheit=?, freiesKennzeichen=?, freieZulassung=?, freieFahrgestellNr=?, Datum=?, Zeitvorgabe=?, Erledigt=?, Fremdauftrag=?, PersonalID=?, TerminVon=?, TerminBis=?, Gebucht=?, Standort=?, LetzterZugriff_Benutzer=?, LetzterZugriff_Datum=? WHERE ID=?"
+                    cmd = mydb.CreateCommand(SQLString)
+                    ' These parameters are bound by position, like all OleDb parameters. The order
+                    ' must match the SET list, with ID last for the WHERE clause.
+                    With cmd.Parameters
+                        .Add("@KFZNr", OleDb.OleDbType.Integer).Value = kfzNrValue
+                        .Add("@KundenNr", OleDb.OleDbType.Integer).Value = kundenNrValue
+                        .Add("@WANr", OleDb.OleDbType.VarChar).Value = If(WANr, "")
+                        .Add("@WABez", OleDb.OleDbType.VarChar).Value = If(WABez, "")
+                        .Add("@Kilometerstand", OleDb.OleDbType.Integer).Value = Kilometerstand
+                        .Add("@LauflEinheit", OleDb.OleDbType.Integer).Value = LauflEinheit
+                        .Add("@freiesKennzeichen", OleDb.OleDbType.VarChar).Value = If(freiesKennzeichen, "")
+                        .Add("@freieZulassung", OleDb.OleDbType.VarChar).Value = If(freieZulassung, "")
+                        .Add("@freieFahrgestellNr", OleDb.OleDbType.VarChar).Value = If(freieFahrgestellNr, "")
+                        .Add("@Datum", OleDb.OleDbType.Date).Value = Datum
+                        .Add("@Zeitvorgabe", OleDb.OleDbType.Integer).Value = Zeitvorgabe
+                        .Add("@Erledigt", OleDb.OleDbType.Boolean).Value = Erledigt
+                        .Add("@Fremdauftrag", OleDb.OleDbType.Boolean).Value = Fremdauftrag
+                        ' Unlike KFZNr and KundenNr, PersonalID is written as passed, so 0 is
+                        ' stored as 0 and not as NULL.
+                        .Add("@PersonalID", OleDb.OleDbType.Integer).Value = PersonalID
+                        .Add("@TerminVon", OleDb.OleDbType.Date).Value = TerminVon
+                        .Add("@TerminBis", OleDb.OleDbType.Date).Value = TerminBis
+                        .Add("@Gebucht", OleDb.OleDbType.Boolean).Value = Gebucht
+                        .Add("@Standort", OleDb.OleDbType.VarChar).Value = If(Standort, "")
+                        .Add("@LetzterZugriff_Benutzer", OleDb.OleDbType.VarChar).Value = If(User, "")
+                        .Add("@LetzterZugriff_Datum", OleDb.OleDbType.Date).Value = Now
+                        ' If ID matches no row, no error is raised and 611 is still returned,
+                        ' because the affected-row count is not checked.
+                        .Add("@ID", OleDb.OleDbType.Integer).Value = ID
+                    End With
+                    cmd.ExecuteNonQuery() ' Use ExecuteNonQuery for INSERT/UPDATE/DELETE
+                    result1.IsSuccessful = True
+                    result1.MessageID = 0
+                    result1.Message = "Successfull"
+                    If result1.IsSuccessful = True Then
+                        result.IsSuccessful = True
+                        result.Message = "Order successfully updated"
+                        result.MessageID = 611
+                    Else
+                        result.IsSuccessful = result1.IsSuccessful
+                        result.Message = result1.Message
+                        result.MessageID = result1.MessageID
+                    End If
+                Else
+                    result.IsSuccessful = result1.IsSuccessful
+                    result.Message = result1.Message
+                    result.MessageID = result1.MessageID
+                End If
+            Catch ex As SqlException
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -2
+            Catch ex As Exception
+                result.IsSuccessful = False
+                result.Message = ex.Message
+                result.MessageID = -1
+            End Try
+
+            Return result
+        End Function
+
+    End Class
+
+End Class
