@@ -218,6 +218,7 @@ Partial Public Class FleetERP
 		End Function
 
 		Public Function GetList(SortByField As String, User As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Accidents.Accident_Response()
+			Dim response As Accidents.Accident_Response()
 			Dim access As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
@@ -255,96 +256,98 @@ Partial Public Class FleetERP
 				If (gResult.IsSuccessful) Then
 					Dim dt As Data.DataTable = mydb.FillDataTable(sql)
 					If (dt.Rows.Count > 0) Then
-						ReDim GetList(dt.Rows.Count)
-						GetList(0).IsSuccessful = True
-						GetList(0).Message = "List successful - Rows:" & Str(dt.Rows.Count)
-						GetList(0).MessageID = 703
-						GetList(0).Kennzeichen = ""
-						GetList(0).Unfallart = ""
-						GetList(0).Unfallartbez = ""
-						GetList(0).Bezeichnung = ""
-						GetList(0).FahrerNr = ""
-						GetList(0).FahrerName = ""
-						GetList(0).PersonalName = ""
+						ReDim response(dt.Rows.Count)
+						response(0).IsSuccessful = True
+						response(0).Message = "List successful - Rows:" & Str(dt.Rows.Count)
+						response(0).MessageID = 703
+						response(0).Kennzeichen = ""
+						response(0).Unfallart = ""
+						response(0).Unfallartbez = ""
+						response(0).Bezeichnung = ""
+						response(0).FahrerNr = ""
+						response(0).FahrerName = ""
+						response(0).PersonalName = ""
 						For i = 1 To dt.Rows.Count
-							GetList(i).IsSuccessful = True
-							GetList(i).Message = "List successful - Row:" & Str(i)
-							GetList(i).MessageID = 703
-							GetList(i).Index = i
-							GetList(i).UnfallID = dt.Rows(i - 1)("ID")
-							GetList(i).KFZNr = dt.Rows(i - 1)("KFZNr")
-							GetList(i).Kennzeichen = dt.Rows(i - 1)("Kennzeichen").ToString
-							GetList(i).Unfallart = dt.Rows(i - 1)("Unfallart").ToString
-							GetList(i).Unfallartbez = dt.Rows(i - 1)("Unfallartbez").ToString
-							GetList(i).Bezeichnung = dt.Rows(i - 1)("Bezeichnung").ToString
-							GetList(i).FahrerID = dt.Rows(i - 1)("FahrerID")
-							GetList(i).FahrerNr = dt.Rows(i - 1)("FahrerNr").ToString
-							GetList(i).FahrerName = dt.Rows(i - 1)("FahrerName").ToString
-							GetList(i).UnfallDatum = dt.Rows(i - 1)("Unfalldatum")
-							GetList(i).Erledigt = dt.Rows(i - 1)("Erledigt")
+							response(i).IsSuccessful = True
+							response(i).Message = "List successful - Row:" & Str(i)
+							response(i).MessageID = 703
+							response(i).Index = i
+							response(i).UnfallID = dt.Rows(i - 1)("ID")
+							response(i).KFZNr = dt.Rows(i - 1)("KFZNr")
+							response(i).Kennzeichen = dt.Rows(i - 1)("Kennzeichen").ToString
+							response(i).Unfallart = dt.Rows(i - 1)("Unfallart").ToString
+							response(i).Unfallartbez = dt.Rows(i - 1)("Unfallartbez").ToString
+							response(i).Bezeichnung = dt.Rows(i - 1)("Bezeichnung").ToString
+							response(i).FahrerID = dt.Rows(i - 1)("FahrerID")
+							response(i).FahrerNr = dt.Rows(i - 1)("FahrerNr").ToString
+							response(i).FahrerName = dt.Rows(i - 1)("FahrerName").ToString
+							response(i).UnfallDatum = dt.Rows(i - 1)("Unfalldatum")
+							response(i).Erledigt = dt.Rows(i - 1)("Erledigt")
 							If (Not IsDBNull(dt.Rows(i - 1)("Datum"))) Then
-								GetList(i).Datum = dt.Rows(i - 1)("Datum")
+								response(i).Datum = dt.Rows(i - 1)("Datum")
 							End If
-							GetList(i).PersonalID = dt.Rows(i - 1)("PersonalID")
-							GetList(i).PersonalName = dt.Rows(i - 1)("PersonalName").ToString
+							response(i).PersonalID = dt.Rows(i - 1)("PersonalID")
+							response(i).PersonalName = dt.Rows(i - 1)("PersonalName").ToString
 						Next
 					Else
-						ReDim GetList(0)
-						GetList(0).IsSuccessful = True
-						GetList(0).Message = "List successful - No records"
-						GetList(0).MessageID = 704
-						GetList(0).Kennzeichen = ""
-						GetList(0).Unfallart = ""
-						GetList(0).Unfallartbez = ""
-						GetList(0).Bezeichnung = ""
-						GetList(0).FahrerNr = ""
-						GetList(0).FahrerName = ""
-						GetList(0).PersonalName = ""
+						ReDim response(0)
+						response(0).IsSuccessful = True
+						response(0).Message = "List successful - No records"
+						response(0).MessageID = 704
+						response(0).Kennzeichen = ""
+						response(0).Unfallart = ""
+						response(0).Unfallartbez = ""
+						response(0).Bezeichnung = ""
+						response(0).FahrerNr = ""
+						response(0).FahrerName = ""
+						response(0).PersonalName = ""
 					End If
 				Else
-					ReDim GetList(0)
-					GetList(0).IsSuccessful = gResult.IsSuccessful
-					GetList(0).Message = gResult.Message
-					GetList(0).MessageID = gResult.MessageID
-					GetList(0).Kennzeichen = ""
-					GetList(0).Unfallart = ""
-					GetList(0).Unfallartbez = ""
-					GetList(0).Bezeichnung = ""
-					GetList(0).FahrerNr = ""
-					GetList(0).FahrerName = ""
-					GetList(0).PersonalName = ""
+					ReDim response(0)
+					response(0).IsSuccessful = gResult.IsSuccessful
+					response(0).Message = gResult.Message
+					response(0).MessageID = gResult.MessageID
+					response(0).Kennzeichen = ""
+					response(0).Unfallart = ""
+					response(0).Unfallartbez = ""
+					response(0).Bezeichnung = ""
+					response(0).FahrerNr = ""
+					response(0).FahrerName = ""
+					response(0).PersonalName = ""
 				End If
 			Catch ex As SqlException
-				ReDim GetList(0)
-				GetList(0).IsSuccessful = False
-				GetList(0).Message = ex.Message
-				GetList(0).MessageID = -2
-				GetList(0).Kennzeichen = ""
-				GetList(0).Unfallart = ""
-				GetList(0).Unfallartbez = ""
-				GetList(0).Bezeichnung = ""
-				GetList(0).FahrerNr = ""
-				GetList(0).FahrerName = ""
-				GetList(0).PersonalName = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -2
+				response(0).Kennzeichen = ""
+				response(0).Unfallart = ""
+				response(0).Unfallartbez = ""
+				response(0).Bezeichnung = ""
+				response(0).FahrerNr = ""
+				response(0).FahrerName = ""
+				response(0).PersonalName = ""
 			Catch ex As Exception
-				ReDim GetList(0)
-				GetList(0).IsSuccessful = False
-				GetList(0).Message = ex.Message
-				GetList(0).MessageID = -1
-				GetList(0).Kennzeichen = ""
-				GetList(0).Unfallart = ""
-				GetList(0).Unfallartbez = ""
-				GetList(0).Bezeichnung = ""
-				GetList(0).FahrerNr = ""
-				GetList(0).FahrerName = ""
-				GetList(0).PersonalName = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -1
+				response(0).Kennzeichen = ""
+				response(0).Unfallart = ""
+				response(0).Unfallartbez = ""
+				response(0).Bezeichnung = ""
+				response(0).FahrerNr = ""
+				response(0).FahrerName = ""
+				response(0).PersonalName = ""
 			Finally
 				mydb.Dispose()
 			End Try
 
+			Return response
 		End Function
 
 		Public Shared Function GetList(ConnectionString As String, SortByField As String, User As String, Password As String, DeviceID As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Accidents.Accident_Response()
+			Dim response As Accidents.Accident_Response()
 			Dim db As Database = New Database(ConnectionString)
 			Dim access As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
@@ -353,36 +356,37 @@ Partial Public Class FleetERP
 			Try
 				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					GetList = repo.GetList(SortByField, User, ListOpen, ListClosed, KFZNr)
+					response = repo.GetList(SortByField, User, ListOpen, ListClosed, KFZNr)
 				Else
-					ReDim GetList(0)
-					GetList(0).IsSuccessful = gResult.IsSuccessful
-					GetList(0).Message = gResult.Message
-					GetList(0).MessageID = gResult.MessageID
-					GetList(0).Kennzeichen = ""
-					GetList(0).Unfallart = ""
-					GetList(0).Unfallartbez = ""
-					GetList(0).Bezeichnung = ""
-					GetList(0).FahrerNr = ""
-					GetList(0).FahrerName = ""
-					GetList(0).PersonalName = ""
+					ReDim response(0)
+					response(0).IsSuccessful = gResult.IsSuccessful
+					response(0).Message = gResult.Message
+					response(0).MessageID = gResult.MessageID
+					response(0).Kennzeichen = ""
+					response(0).Unfallart = ""
+					response(0).Unfallartbez = ""
+					response(0).Bezeichnung = ""
+					response(0).FahrerNr = ""
+					response(0).FahrerName = ""
+					response(0).PersonalName = ""
 				End If
 			Catch ex As Exception
-				ReDim GetList(0)
-				GetList(0).IsSuccessful = False
-				GetList(0).Message = ex.Message
-				GetList(0).MessageID = -1
-				GetList(0).Kennzeichen = ""
-				GetList(0).Unfallart = ""
-				GetList(0).Unfallartbez = ""
-				GetList(0).Bezeichnung = ""
-				GetList(0).FahrerNr = ""
-				GetList(0).FahrerName = ""
-				GetList(0).PersonalName = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -1
+				response(0).Kennzeichen = ""
+				response(0).Unfallart = ""
+				response(0).Unfallartbez = ""
+				response(0).Bezeichnung = ""
+				response(0).FahrerNr = ""
+				response(0).FahrerName = ""
+				response(0).PersonalName = ""
 			Finally
 				db.Dispose()
 			End Try
 
+			Return response
 		End Function
 
 		Public Function GetDetails(ID As Integer, User As String) As AccidentDetail_Response

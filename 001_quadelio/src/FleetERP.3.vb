@@ -229,6 +229,7 @@ Partial Public Class FleetERP
 		End Function
 
 		Public Function GetAccidentDocuments(ID As Integer, UnfallID As Integer, NoBase64Stream As Boolean, User As String) As General.Files.Base64File_Response()
+			Dim response As General.Files.Base64File_Response()
 			Dim access As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 			Dim dateifunc As General.Files = New General.Files()
@@ -244,84 +245,86 @@ Partial Public Class FleetERP
 				If (gResult.IsSuccessful) Then
 					Dim dt As Data.DataTable = mydb.FillDataTable(sql)
 					If (dt.Rows.Count > 0) Then
-						ReDim GetAccidentDocuments(dt.Rows.Count)
-						GetAccidentDocuments(0).IsSuccessful = True
-						GetAccidentDocuments(0).Message = "List successful - Rows:" & Str(dt.Rows.Count)
-						GetAccidentDocuments(0).MessageID = 703
-						GetAccidentDocuments(0).Bezeichnung = ""
-						GetAccidentDocuments(0).Pfad = ""
-						GetAccidentDocuments(0).PersonalName = ""
-						GetAccidentDocuments(0).Thumbnail = ""
-						GetAccidentDocuments(0).Base64Stream = ""
+						ReDim response(dt.Rows.Count)
+						response(0).IsSuccessful = True
+						response(0).Message = "List successful - Rows:" & Str(dt.Rows.Count)
+						response(0).MessageID = 703
+						response(0).Bezeichnung = ""
+						response(0).Pfad = ""
+						response(0).PersonalName = ""
+						response(0).Thumbnail = ""
+						response(0).Base64Stream = ""
 						For i = 1 To dt.Rows.Count
-							GetAccidentDocuments(i).IsSuccessful = True
-							GetAccidentDocuments(i).Message = "List successful - Row:" & Str(i)
-							GetAccidentDocuments(i).MessageID = 703
-							GetAccidentDocuments(i).Index = i
-							GetAccidentDocuments(i).Identity = dt.Rows(i - 1)("ID")
-							GetAccidentDocuments(i).Bezeichnung = dt.Rows(i - 1)("Bezeichnung").ToString
-							GetAccidentDocuments(i).Pfad = dt.Rows(i - 1)("Pfad").ToString
-							GetAccidentDocuments(i).PersonalID = dt.Rows(i - 1)("PersonalID")
-							GetAccidentDocuments(i).PersonalName = dt.Rows(i - 1)("FahrerName").ToString
+							response(i).IsSuccessful = True
+							response(i).Message = "List successful - Row:" & Str(i)
+							response(i).MessageID = 703
+							response(i).Index = i
+							response(i).Identity = dt.Rows(i - 1)("ID")
+							response(i).Bezeichnung = dt.Rows(i - 1)("Bezeichnung").ToString
+							response(i).Pfad = dt.Rows(i - 1)("Pfad").ToString
+							response(i).PersonalID = dt.Rows(i - 1)("PersonalID")
+							response(i).PersonalName = dt.Rows(i - 1)("FahrerName").ToString
 							If (Not IsDBNull(dt.Rows(i - 1)("Datum"))) Then
-								GetAccidentDocuments(i).Datum = dt.Rows(i - 1)("Datum")
+								response(i).Datum = dt.Rows(i - 1)("Datum")
 							End If
-							GetAccidentDocuments(i).Thumbnail = dateifunc.ThumbnailFromFileToBase64Stream(dt.Rows(i - 1)("Pfad").ToString)
+							response(i).Thumbnail = dateifunc.ThumbnailFromFileToBase64Stream(dt.Rows(i - 1)("Pfad").ToString)
 							If (NoBase64Stream = False) Then
-								GetAccidentDocuments(i).Base64Stream = dateifunc.ReadFromFileToBase64Stream(dt.Rows(i - 1)("Pfad").ToString)
+								response(i).Base64Stream = dateifunc.ReadFromFileToBase64Stream(dt.Rows(i - 1)("Pfad").ToString)
 							Else
-								GetAccidentDocuments(i).Base64Stream = ""
+								response(i).Base64Stream = ""
 							End If
 						Next
 					Else
-						ReDim GetAccidentDocuments(0)
-						GetAccidentDocuments(0).IsSuccessful = True
-						GetAccidentDocuments(0).Message = "List successful - No records"
-						GetAccidentDocuments(0).MessageID = 704
-						GetAccidentDocuments(0).Bezeichnung = ""
-						GetAccidentDocuments(0).Pfad = ""
-						GetAccidentDocuments(0).PersonalName = ""
-						GetAccidentDocuments(0).Thumbnail = ""
-						GetAccidentDocuments(0).Base64Stream = ""
+						ReDim response(0)
+						response(0).IsSuccessful = True
+						response(0).Message = "List successful - No records"
+						response(0).MessageID = 704
+						response(0).Bezeichnung = ""
+						response(0).Pfad = ""
+						response(0).PersonalName = ""
+						response(0).Thumbnail = ""
+						response(0).Base64Stream = ""
 					End If
 				Else
-					ReDim GetAccidentDocuments(0)
-					GetAccidentDocuments(0).IsSuccessful = gResult.IsSuccessful
-					GetAccidentDocuments(0).Message = gResult.Message
-					GetAccidentDocuments(0).MessageID = gResult.MessageID
-					GetAccidentDocuments(0).Bezeichnung = ""
-					GetAccidentDocuments(0).Pfad = ""
-					GetAccidentDocuments(0).PersonalName = ""
-					GetAccidentDocuments(0).Thumbnail = ""
-					GetAccidentDocuments(0).Base64Stream = ""
+					ReDim response(0)
+					response(0).IsSuccessful = gResult.IsSuccessful
+					response(0).Message = gResult.Message
+					response(0).MessageID = gResult.MessageID
+					response(0).Bezeichnung = ""
+					response(0).Pfad = ""
+					response(0).PersonalName = ""
+					response(0).Thumbnail = ""
+					response(0).Base64Stream = ""
 				End If
 			Catch ex As SqlException
-				ReDim GetAccidentDocuments(0)
-				GetAccidentDocuments(0).IsSuccessful = False
-				GetAccidentDocuments(0).Message = ex.Message
-				GetAccidentDocuments(0).MessageID = -2
-				GetAccidentDocuments(0).Bezeichnung = ""
-				GetAccidentDocuments(0).Pfad = ""
-				GetAccidentDocuments(0).PersonalName = ""
-				GetAccidentDocuments(0).Thumbnail = ""
-				GetAccidentDocuments(0).Base64Stream = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -2
+				response(0).Bezeichnung = ""
+				response(0).Pfad = ""
+				response(0).PersonalName = ""
+				response(0).Thumbnail = ""
+				response(0).Base64Stream = ""
 			Catch ex As Exception
-				ReDim GetAccidentDocuments(0)
-				GetAccidentDocuments(0).IsSuccessful = False
-				GetAccidentDocuments(0).Message = ex.Message
-				GetAccidentDocuments(0).MessageID = -1
-				GetAccidentDocuments(0).Bezeichnung = ""
-				GetAccidentDocuments(0).Pfad = ""
-				GetAccidentDocuments(0).PersonalName = ""
-				GetAccidentDocuments(0).Thumbnail = ""
-				GetAccidentDocuments(0).Base64Stream = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -1
+				response(0).Bezeichnung = ""
+				response(0).Pfad = ""
+				response(0).PersonalName = ""
+				response(0).Thumbnail = ""
+				response(0).Base64Stream = ""
 			Finally
 				mydb.Dispose()
 			End Try
 
+			Return response
 		End Function
 
 		Public Shared Function GetAccidentDocuments(ConnectionString As String, ID As Integer, UnfallID As Integer, NoBase64Stream As Boolean, User As String, Password As String, DeviceID As String) As General.Files.Base64File_Response()
+			Dim response As General.Files.Base64File_Response()
 			Dim db As Database = New Database(ConnectionString)
 			Dim access As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
@@ -330,30 +333,31 @@ Partial Public Class FleetERP
 			Try
 				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					GetAccidentDocuments = repo.GetAccidentDocuments(ID, UnfallID, NoBase64Stream, User)
+					response = repo.GetAccidentDocuments(ID, UnfallID, NoBase64Stream, User)
 				Else
-					ReDim GetAccidentDocuments(0)
-					GetAccidentDocuments(0).IsSuccessful = gResult.IsSuccessful
-					GetAccidentDocuments(0).Message = gResult.Message
-					GetAccidentDocuments(0).MessageID = gResult.MessageID
-					GetAccidentDocuments(0).Bezeichnung = ""
-					GetAccidentDocuments(0).Pfad = ""
-					GetAccidentDocuments(0).PersonalName = ""
-					GetAccidentDocuments(0).Base64Stream = ""
+					ReDim response(0)
+					response(0).IsSuccessful = gResult.IsSuccessful
+					response(0).Message = gResult.Message
+					response(0).MessageID = gResult.MessageID
+					response(0).Bezeichnung = ""
+					response(0).Pfad = ""
+					response(0).PersonalName = ""
+					response(0).Base64Stream = ""
 				End If
 			Catch ex As Exception
-				ReDim GetAccidentDocuments(0)
-				GetAccidentDocuments(0).IsSuccessful = False
-				GetAccidentDocuments(0).Message = ex.Message
-				GetAccidentDocuments(0).MessageID = -1
-				GetAccidentDocuments(0).Bezeichnung = ""
-				GetAccidentDocuments(0).Pfad = ""
-				GetAccidentDocuments(0).PersonalName = ""
-				GetAccidentDocuments(0).Base64Stream = ""
+				ReDim response(0)
+				response(0).IsSuccessful = False
+				response(0).Message = ex.Message
+				response(0).MessageID = -1
+				response(0).Bezeichnung = ""
+				response(0).Pfad = ""
+				response(0).PersonalName = ""
+				response(0).Base64Stream = ""
 			Finally
 				db.Dispose()
 			End Try
 
+			Return response
 		End Function
 
 	End Class

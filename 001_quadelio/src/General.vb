@@ -1595,7 +1595,7 @@ Public Class General
                 For i = 1 To Len(Text)
                     temp = Asc(Mid$(Text, i, 1))
                     temp2 = Asc(Mid$(Schlüssel, i, 1))
-                    Mid$(Text, i, 1) = Chr$(temp Xor temp2)
+                    Mid$(Text, i, 1) = Chr(temp Xor temp2)
                 Next i
                 CodeDecode = Text
             End Function

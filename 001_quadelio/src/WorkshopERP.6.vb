@@ -61,7 +61,7 @@ Partial Public Class WorkshopERP
 
                 If myResponse.IsSuccessful Then
 
-                    Dim myCheckPositions As SqlDataReader
+                    Dim myCheckPositions As OleDb.OleDbDataReader
                     ' Any row in abfr_wadetunion for this order counts as a position and blocks
                     ' the whole delete.
                     myCheckPositions = mydb.FillSqlDataReader("SELECT * FROM abfr_wadetunion WHERE WAID=" & ID)

@@ -15,7 +15,7 @@ Public Class SupplierMasterData
 
     <WebMethod()> _
     Public Function GetSupplierMasterData(ByVal LieferantenNr As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As quadelio.Supplier.MasterData.MasterData_Response
-        GetSupplierMasterData = quadelio.Supplier.MasterData.GetMasterData(GetEHFleetConnectionString(), LieferantenNr, User, Password, DeviceID)
+        GetSupplierMasterData = quadelio.Supplier.MasterData.GetMasterData(WebserviceConfiguration.GetSellaDorConnectionString(), LieferantenNr, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -23,7 +23,7 @@ Public Class SupplierMasterData
     ''' </summary>
     <WebMethod()> _
     Public Function GetSupplierList(ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As Supplier.MasterData.MasterData_Response()
-        GetSupplierList = quadelio.Supplier.MasterData.GetList(GetEHFleetConnectionString(), User, Password, DeviceID)
+        GetSupplierList = quadelio.Supplier.MasterData.GetList(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID)
     End Function
 
 End Class

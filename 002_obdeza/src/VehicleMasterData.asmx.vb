@@ -15,7 +15,7 @@ Public Class VehicleMasterData
 
     <WebMethod()> _
     Public Function GetVehicleMasterData(ByVal KFZNr As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As quadelio.Vehicle.MasterData.MasterData_Response
-        GetVehicleMasterData = quadelio.Vehicle.MasterData.GetMasterData(GetEHFleetConnectionString(), KFZNr, User, Password, DeviceID)
+        GetVehicleMasterData = quadelio.Vehicle.MasterData.GetMasterData(WebserviceConfiguration.GetSellaDorConnectionString(), KFZNr, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -23,7 +23,7 @@ Public Class VehicleMasterData
     ''' </summary>
     <WebMethod()> _
     Public Function GetVehicleList(ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As Vehicle.MasterData.MasterData_Response()
-        GetVehicleList = quadelio.Vehicle.MasterData.GetList(GetEHFleetConnectionString(), User, Password, DeviceID)
+        GetVehicleList = quadelio.Vehicle.MasterData.GetList(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID)
     End Function
 
 End Class

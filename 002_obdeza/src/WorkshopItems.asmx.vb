@@ -38,7 +38,7 @@ Public Class WorkshopItems
 
     <WebMethod()> _
     Public Function GetItemMasterData(ByVal ArtikelID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Items.MasterData_Response
-        GetItemMasterData = quadelio.WorkshopERP.Items.GetMasterDataID(GetEHFleetConnectionString(), ArtikelID, User, Password, DeviceID)
+        GetItemMasterData = quadelio.WorkshopERP.Items.GetMasterDataID(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -47,29 +47,29 @@ Public Class WorkshopItems
     ''' </summary>
     <WebMethod()> _
     Public Function GetItemMasterDataID(ByVal ArtikelID As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Items.MasterData_Response
-        GetItemMasterDataID = quadelio.WorkshopERP.Items.GetMasterDataID(GetEHFleetConnectionString(), ArtikelID, User, Password, DeviceID)
+        GetItemMasterDataID = quadelio.WorkshopERP.Items.GetMasterDataID(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetItemMasterDataMatchcode(ByVal Matchcode As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Items.MasterData_Response()
-        GetItemMasterDataMatchcode = quadelio.WorkshopERP.Items.GetMasterDataMatchcode(GetEHFleetConnectionString(), Matchcode, User, Password, DeviceID)
+        GetItemMasterDataMatchcode = quadelio.WorkshopERP.Items.GetMasterDataMatchcode(WebserviceConfiguration.GetSellaDorConnectionString(), Matchcode, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetStockData(ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Items.StockData_Response()
-        GetStockData = quadelio.WorkshopERP.Items.GetStockData(GetEHFleetConnectionString(), User, Password, DeviceID)
+        GetStockData = quadelio.WorkshopERP.Items.GetStockData(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetItemStockPositions(ByVal ArtikelID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Warehouse.ItemPosition_Response()
-        GetItemStockPositions = quadelio.WorkshopERP.Warehouse.GetItemStockPositions(GetEHFleetConnectionString(), ArtikelID, User, Password, DeviceID)
+        GetItemStockPositions = quadelio.WorkshopERP.Warehouse.GetItemStockPositions(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetItemInventoryList(ByVal ArtikelID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Warehouse.ItemInventory_Response()
         ' The library takes ArtikelID after the credentials here, not before them as in
         ' GetItemStockPositions.
-        GetItemInventoryList = quadelio.WorkshopERP.Warehouse.GetItemInventoryList(GetEHFleetConnectionString(), User, Password, DeviceID, ArtikelID)
+        GetItemInventoryList = quadelio.WorkshopERP.Warehouse.GetItemInventoryList(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID, ArtikelID)
     End Function
 
     <WebMethod()> _
@@ -88,13 +88,13 @@ Public Class WorkshopItems
             response(0).MessageID = -1
             Return response
         Else
-            Return quadelio.WorkshopERP.Warehouse.GetStockInventoryList(GetEHFleetConnectionString(), User, Password, DeviceID, ParsedArtikelID, Lagerstelle)
+            Return quadelio.WorkshopERP.Warehouse.GetStockInventoryList(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID, ParsedArtikelID, Lagerstelle)
         End If
     End Function
 
     <WebMethod()> _
     Public Function CreateInventoryPosition(ByVal ArtikelID As Integer, ByVal Lagerstelle As String, ByVal IstBestand As Double, ByVal Datum As System.DateTime, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateInventoryPosition = quadelio.WorkshopERP.Warehouse.CreateInventoryPosition(GetEHFleetConnectionString(), ArtikelID, Lagerstelle, IstBestand, Datum, User, Password, DeviceID)
+        CreateInventoryPosition = quadelio.WorkshopERP.Warehouse.CreateInventoryPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, Lagerstelle, IstBestand, Datum, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -102,12 +102,12 @@ Public Class WorkshopItems
     ''' </summary>
     <WebMethod()> _
     Public Function UpdateInventoryPosition(ByVal ArtikelID As Integer, ByVal Lagerstelle As String, ByVal IstBestand As Double, ByVal Datum As System.DateTime, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        UpdateInventoryPosition = quadelio.WorkshopERP.Warehouse.UpdateInventoryPosition(GetEHFleetConnectionString(), ArtikelID, Lagerstelle, IstBestand, Datum, User, Password, DeviceID)
+        UpdateInventoryPosition = quadelio.WorkshopERP.Warehouse.UpdateInventoryPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, Lagerstelle, IstBestand, Datum, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteInventoryPosition(ByVal ArtikelID As Integer, ByVal Lagerstelle As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteInventoryPosition = quadelio.WorkshopERP.Warehouse.DeleteInventoryPosition(GetEHFleetConnectionString(), ArtikelID, Lagerstelle, User, Password, DeviceID)
+        DeleteInventoryPosition = quadelio.WorkshopERP.Warehouse.DeleteInventoryPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, Lagerstelle, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -115,22 +115,22 @@ Public Class WorkshopItems
     ''' </summary>
     <WebMethod()> _
     Public Function CreateReceiptPosition(ByVal ArtikelID As Integer, LieferantenNr As Integer, ByVal Menge As Double, ByVal EPreis As Double, ByVal Lagerstelle As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateReceiptPosition = quadelio.WorkshopERP.Warehouse.CreateReceiptPosition(GetEHFleetConnectionString(), ArtikelID, LieferantenNr, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
+        CreateReceiptPosition = quadelio.WorkshopERP.Warehouse.CreateReceiptPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ArtikelID, LieferantenNr, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteReceiptPosition(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteReceiptPosition = quadelio.WorkshopERP.Warehouse.DeleteReceiptPosition(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        DeleteReceiptPosition = quadelio.WorkshopERP.Warehouse.DeleteReceiptPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetLabelPrinters(ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Warehouse.LabelPrinter_Response()
-        GetLabelPrinters = quadelio.WorkshopERP.Warehouse.GetLabelPrinters(GetEHFleetConnectionString(), User, Password, DeviceID)
+        GetLabelPrinters = quadelio.WorkshopERP.Warehouse.GetLabelPrinters(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function PrintReceiptLabel(ByVal User As String, ByVal Password As String, ByVal DeviceID As String, ByVal ReceiptPositionID As Integer, ByVal PrinterID As Integer, ByVal Copies As Integer) As General.General_Response
-        PrintReceiptLabel = quadelio.WorkshopERP.Warehouse.PrintReceiptLabel(GetEHFleetConnectionString(), User, Password, DeviceID, ReceiptPositionID, PrinterID, Copies)
+        PrintReceiptLabel = quadelio.WorkshopERP.Warehouse.PrintReceiptLabel(WebserviceConfiguration.GetSellaDorConnectionString(), User, Password, DeviceID, ReceiptPositionID, PrinterID, Copies)
     End Function
 
 End Class

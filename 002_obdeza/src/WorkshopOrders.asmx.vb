@@ -22,7 +22,7 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function CreateOrder(ByVal KFZNr As Integer, ByVal KundenNr As Integer, ByVal WANr As String, ByVal WABez As String, ByVal Kilometerstand As Integer, ByVal LauflEinheit As Integer, ByVal freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, ByVal Datum As System.DateTime, ByVal Zeitvorgabe As Integer, ByVal Erledigt As Boolean, ByVal Fremdauftrag As Boolean, ByVal PersonalID As Integer, ByVal TerminVon As DateTime, ByVal TerminBis As DateTime, ByVal Gebucht As Boolean, ByVal Standort As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateOrder = quadelio.WorkshopERP.Orders.CreateOrder(GetEHFleetConnectionString(), KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum, Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User, Password, DeviceID)
+        CreateOrder = quadelio.WorkshopERP.Orders.CreateOrder(WebserviceConfiguration.GetSellaDorConnectionString(), KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum, Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -31,12 +31,12 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function UpdateOrder(ByVal ID As Integer, ByVal KFZNr As Integer, ByVal KundenNr As Integer, ByVal WANr As String, ByVal WABez As String, ByVal Kilometerstand As Integer, ByVal LauflEinheit As Integer, ByVal freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, ByVal Datum As System.DateTime, ByVal Zeitvorgabe As Integer, ByVal Erledigt As Boolean, ByVal Fremdauftrag As Boolean, ByVal PersonalID As Integer, ByVal TerminVon As DateTime, ByVal TerminBis As DateTime, ByVal Gebucht As Boolean, ByVal Standort As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        UpdateOrder = quadelio.WorkshopERP.Orders.UpdateOrder(GetEHFleetConnectionString(), ID, KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum, Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User, Password, DeviceID)
+        UpdateOrder = quadelio.WorkshopERP.Orders.UpdateOrder(WebserviceConfiguration.GetSellaDorConnectionString(), ID, KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum, Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteOrder(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteOrder = quadelio.WorkshopERP.Orders.DeleteOrder(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        DeleteOrder = quadelio.WorkshopERP.Orders.DeleteOrder(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -48,22 +48,22 @@ Public Class WorkshopOrders
         ' KFZNr and KundenNr arrive as text and are passed unparsed, unlike in
         ' GetStockInventoryList, which validates its text ID first. SortByField is also passed on
         ' as received.
-        GetOrdersList = quadelio.WorkshopERP.Orders.GetList(GetEHFleetConnectionString(), SortByField, User, Password, DeviceID, False, False, KFZNr, KundenNr)
+        GetOrdersList = quadelio.WorkshopERP.Orders.GetList(WebserviceConfiguration.GetSellaDorConnectionString(), SortByField, User, Password, DeviceID, False, False, KFZNr, KundenNr)
     End Function
 
     <WebMethod()> _
     Public Function GetOrdersListOpen(ByVal KFZNr As String, ByVal KundenNr As String, ByVal SortByField As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Orders.Order_Response()
-        GetOrdersListOpen = quadelio.WorkshopERP.Orders.GetList(GetEHFleetConnectionString(), SortByField, User, Password, DeviceID, True, False, KFZNr, KundenNr)
+        GetOrdersListOpen = quadelio.WorkshopERP.Orders.GetList(WebserviceConfiguration.GetSellaDorConnectionString(), SortByField, User, Password, DeviceID, True, False, KFZNr, KundenNr)
     End Function
 
     <WebMethod()> _
     Public Function GetOrdersListClosed(ByVal KFZNr As String, ByVal KundenNr As String, ByVal SortByField As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Orders.Order_Response()
-        GetOrdersListClosed = quadelio.WorkshopERP.Orders.GetList(GetEHFleetConnectionString(), SortByField, User, Password, DeviceID, False, True, KFZNr, KundenNr)
+        GetOrdersListClosed = quadelio.WorkshopERP.Orders.GetList(WebserviceConfiguration.GetSellaDorConnectionString(), SortByField, User, Password, DeviceID, False, True, KFZNr, KundenNr)
     End Function
 
     <WebMethod()> _
     Public Function GetOrderDetails(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Orders.Order_Response
-        GetOrderDetails = quadelio.WorkshopERP.Orders.GetDetails(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        GetOrderDetails = quadelio.WorkshopERP.Orders.GetDetails(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -71,7 +71,7 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function ListUserFields(ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Parameter.UserFields_Response()
-        ListUserFields = quadelio.General.Parameter.ListUserFields(GetEHFleetConnectionString(), "frmWAErfassen", 168, 169, 170, User, Password, DeviceID)
+        ListUserFields = quadelio.General.Parameter.ListUserFields(WebserviceConfiguration.GetSellaDorConnectionString(), "frmWAErfassen", 168, 169, 170, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -82,7 +82,7 @@ Public Class WorkshopOrders
     Public Function UpdateUserFields(ByVal WAID As Integer, ByVal Freifeld0 As String, ByVal Freifeld1 As String, ByVal Freifeld2 As String, ByVal Freifeld3 As String, ByVal Freifeld4 As String, ByVal Freifeld5 As String, ByVal Freifeld6 As String, ByVal Freifeld7 As String, ByVal Freifeld8 As String, ByVal Freifeld9 As String, ByVal Freifeld10 As String, ByVal Freifeld11 As String, ByVal Freifeld12 As String, ByVal Freifeld13 As String, ByVal Freifeld14 As String, ByVal Freifeld15 As String, ByVal Freifeld16 As String, ByVal Freifeld17 As String, ByVal Freifeld18 As String, ByVal Freifeld19 As String, ByVal Freifeld20 As Date, ByVal Freifeld21 As Date, ByVal Freifeld22 As Date, ByVal Freifeld23 As Date, ByVal Freifeld24 As Date, ByVal Freifeld25 As Boolean, ByVal Freifeld26 As Boolean, ByVal Freifeld27 As Boolean, ByVal Freifeld28 As Boolean, ByVal Freifeld29 As Boolean, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
         ' The three literals and WAID come before the thirty fields, in the library's parameter
         ' order.
-        UpdateUserFields = quadelio.General.Parameter.UpdateUserFields(GetEHFleetConnectionString(), "frmWAErfassen", "WerkstattauftragFreifelder", "WAID", WAID, Freifeld0, Freifeld1, Freifeld2, Freifeld3, Freifeld4, Freifeld5, Freifeld6, Freifeld7, Freifeld8, Freifeld9, Freifeld10, Freifeld11, Freifeld12, Freifeld13, Freifeld14, Freifeld15, Freifeld16, Freifeld17, Freifeld18, Freifeld19, Freifeld20, Freifeld21, Freifeld22, Freifeld23, Freifeld24, Freifeld25, Freifeld26, Freifeld27, Freifeld28, Freifeld29, User, Password, DeviceID)
+        UpdateUserFields = quadelio.General.Parameter.UpdateUserFields(WebserviceConfiguration.GetSellaDorConnectionString(), "frmWAErfassen", "WerkstattauftragFreifelder", "WAID", WAID, Freifeld0, Freifeld1, Freifeld2, Freifeld3, Freifeld4, Freifeld5, Freifeld6, Freifeld7, Freifeld8, Freifeld9, Freifeld10, Freifeld11, Freifeld12, Freifeld13, Freifeld14, Freifeld15, Freifeld16, Freifeld17, Freifeld18, Freifeld19, Freifeld20, Freifeld21, Freifeld22, Freifeld23, Freifeld24, Freifeld25, Freifeld26, Freifeld27, Freifeld28, Freifeld29, User, Password, DeviceID)
     End Function
 
 #End Region
@@ -95,7 +95,7 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function CreateOrderDocument(ByVal WAID As Integer, ByVal Bezeichnung As String, ByVal Dateiname As String, ByVal PersonalID As Integer, ByVal Datum As Date, ByVal Base64Stream As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateOrderDocument = quadelio.WorkshopERP.Orders.CreateOrderDocument(GetEHFleetConnectionString(), WAID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User, Password, DeviceID)
+        CreateOrderDocument = quadelio.WorkshopERP.Orders.CreateOrderDocument(WebserviceConfiguration.GetSellaDorConnectionString(), WAID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -104,17 +104,17 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function UpdateOrderDocument(ByVal ID As Integer, ByVal Bezeichnung As String, ByVal PersonalID As Integer, ByVal Datum As Date, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        UpdateOrderDocument = quadelio.WorkshopERP.Orders.UpdateOrderDocument(GetEHFleetConnectionString(), ID, Bezeichnung, PersonalID, Datum, User, Password, DeviceID)
+        UpdateOrderDocument = quadelio.WorkshopERP.Orders.UpdateOrderDocument(WebserviceConfiguration.GetSellaDorConnectionString(), ID, Bezeichnung, PersonalID, Datum, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteOrderDocument(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteOrderDocument = quadelio.WorkshopERP.Orders.DeleteOrderDocument(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        DeleteOrderDocument = quadelio.WorkshopERP.Orders.DeleteOrderDocument(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetOrderDocuments(ByVal ID As Integer, ByVal WAID As Integer, ByVal NoBase64Stream As Boolean, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Files.Base64File_Response()
-        GetOrderDocuments = quadelio.WorkshopERP.Orders.GetOrderDocuments(GetEHFleetConnectionString(), ID, WAID, NoBase64Stream, User, Password, DeviceID)
+        GetOrderDocuments = quadelio.WorkshopERP.Orders.GetOrderDocuments(WebserviceConfiguration.GetSellaDorConnectionString(), ID, WAID, NoBase64Stream, User, Password, DeviceID)
     End Function
 
 #End Region
@@ -126,7 +126,7 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function CreateOrderItemPosition(ByVal WAID As Integer, ByVal ArtikelID As Integer, ByVal Menge As Double, ByVal EPreis As Double, ByVal Lagerstelle As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateOrderItemPosition = quadelio.WorkshopERP.Orders.CreateOrderItemPosition(GetEHFleetConnectionString(), WAID, ArtikelID, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
+        CreateOrderItemPosition = quadelio.WorkshopERP.Orders.CreateOrderItemPosition(WebserviceConfiguration.GetSellaDorConnectionString(), WAID, ArtikelID, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -135,17 +135,17 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function UpdateOrderItemPosition(ByVal ID As Integer, ByVal ArtikelID As Integer, ByVal Menge As Double, ByVal EPreis As Double, ByVal Lagerstelle As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        UpdateOrderItemPosition = quadelio.WorkshopERP.Orders.UpdateOrderItemPosition(GetEHFleetConnectionString(), ID, ArtikelID, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
+        UpdateOrderItemPosition = quadelio.WorkshopERP.Orders.UpdateOrderItemPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ID, ArtikelID, Menge, EPreis, Lagerstelle, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteOrderItemPosition(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteOrderItemPosition = quadelio.WorkshopERP.Orders.DeleteOrderItemPosition(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        DeleteOrderItemPosition = quadelio.WorkshopERP.Orders.DeleteOrderItemPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetOrderItemPositions(ByVal ID As Integer, ByVal WAID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Orders.OrderItemPosition_Response()
-        GetOrderItemPositions = quadelio.WorkshopERP.Orders.GetOrderItemPositions(GetEHFleetConnectionString(), ID, WAID, User, Password, DeviceID)
+        GetOrderItemPositions = quadelio.WorkshopERP.Orders.GetOrderItemPositions(WebserviceConfiguration.GetSellaDorConnectionString(), ID, WAID, User, Password, DeviceID)
     End Function
 
 #End Region
@@ -154,7 +154,7 @@ Public Class WorkshopOrders
 
     <WebMethod()> _
     Public Function CreateOrderWorkPosition(ByVal WAID As Integer, ByVal PersonalID As Integer, ByVal Datum As Date, ByVal Menge As Double, ByVal EPreis As Double, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-        CreateOrderWorkPosition = quadelio.WorkshopERP.Orders.CreateOrderWorkPosition(GetEHFleetConnectionString(), WAID, PersonalID, Datum, Menge, EPreis, User, Password, DeviceID)
+        CreateOrderWorkPosition = quadelio.WorkshopERP.Orders.CreateOrderWorkPosition(WebserviceConfiguration.GetSellaDorConnectionString(), WAID, PersonalID, Datum, Menge, EPreis, User, Password, DeviceID)
     End Function
 
     ''' <summary>
@@ -163,17 +163,17 @@ Public Class WorkshopOrders
     ''' </summary>
     <WebMethod()> _
     Public Function UpdateOrderWorkPosition(ByVal ID As Integer, ByVal PersonalID As Integer, ByVal Datum As Date, ByVal Menge As Double, ByVal EPreis As Double, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        UpdateOrderWorkPosition = quadelio.WorkshopERP.Orders.UpdateOrderWorkPosition(GetEHFleetConnectionString(), ID, PersonalID, Datum, Menge, EPreis, User, Password, DeviceID)
+        UpdateOrderWorkPosition = quadelio.WorkshopERP.Orders.UpdateOrderWorkPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ID, PersonalID, Datum, Menge, EPreis, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function DeleteOrderWorkPosition(ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-        DeleteOrderWorkPosition = quadelio.WorkshopERP.Orders.DeleteOrderWorkPosition(GetEHFleetConnectionString(), ID, User, Password, DeviceID)
+        DeleteOrderWorkPosition = quadelio.WorkshopERP.Orders.DeleteOrderWorkPosition(WebserviceConfiguration.GetSellaDorConnectionString(), ID, User, Password, DeviceID)
     End Function
 
     <WebMethod()> _
     Public Function GetOrderWorkPositions(ByVal ID As Integer, ByVal WAID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As WorkshopERP.Orders.OrderWorkPosition_Response()
-        GetOrderWorkPositions = quadelio.WorkshopERP.Orders.GetOrderWorkPositions(GetEHFleetConnectionString(), ID, WAID, User, Password, DeviceID)
+        GetOrderWorkPositions = quadelio.WorkshopERP.Orders.GetOrderWorkPositions(WebserviceConfiguration.GetSellaDorConnectionString(), ID, WAID, User, Password, DeviceID)
     End Function
 
 #End Region

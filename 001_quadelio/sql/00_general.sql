@@ -1,0 +1,1 @@
+-- Schema of the SellaDor database (MariaDB in sql_mode MSSQL, see stubs/sqlserver).

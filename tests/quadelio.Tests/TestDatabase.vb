@@ -1,0 +1,31 @@
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The SQL Server stand-in (stubs/sqlserver) with the schema loaded; SELLADOR_CONNECTION_STRING
+''' points elsewhere where set. Tests open a General.Database on it, as the Shared entry points do.
+''' </summary>
+Public Module TestDatabase
+    Public ReadOnly Property ConnectionString As String
+        Get
+            Dim fromEnvironment As String = Environment.GetEnvironmentVariable("SELLADOR_CONNECTION_STRING")
+            If Not String.IsNullOrWhiteSpace(fromEnvironment) Then Return fromEnvironment
+            Return "Provider=SQLOLEDB.1;Data Source=127.0.0.1,1433;Initial Catalog=SellaDor;User ID=sellador;Password=DB_PASSWORD_PLACEHOLDER"
+        End Get
+    End Property
+
+    Public Function Open() As quadelio.General.Database
+        Return New quadelio.General.Database(ConnectionString)
+    End Function
+
+    ''' <summary>Runs setup SQL (several statements, each on its own) and fails the test on an error.</summary>
+    Public Sub Execute(ParamArray statements As String())
+        Using db As quadelio.General.Database = Open()
+            For Each sql As String In statements
+                Dim result As quadelio.General.General_Response = db.ExecuteSQL(sql)
+                Assert.True(result.IsSuccessful, sql & ": " & result.Message)
+            Next
+        End Using
+    End Sub
+End Module
