@@ -1,1 +1,91 @@
--- Schema of the SellaDor database (MariaDB in sql_mode MSSQL, see stubs/sqlserver).
+-- Schema of the SellaDor database, as the code of 001_quadelio reads and writes it.
+-- Loaded by the SQL Server stand-in (stubs/sqlserver) in file-name order; MariaDB in sql_mode MSSQL.
+-- bit columns are BIT (read as Boolean); money is DECIMAL; identities are AUTO_INCREMENT.
+
+CREATE TABLE Parameter (
+  ParameterNr int NOT NULL PRIMARY KEY,
+  Aktiviert bit NOT NULL DEFAULT 0,
+  Text varchar(500) NULL,
+  Modul1 varchar(255) NULL, Modul2 varchar(255) NULL, Modul3 varchar(255) NULL, Modul4 varchar(255) NULL, Modul5 varchar(255) NULL,
+  Modul6 varchar(255) NULL, Modul7 varchar(255) NULL, Modul8 varchar(255) NULL, Modul9 varchar(255) NULL, Modul10 varchar(255) NULL
+);
+
+CREATE TABLE Personal (
+  ID int NOT NULL PRIMARY KEY,
+  FahrerNr varchar(50) NULL,
+  FahrerName varchar(100) NULL,
+  Anmeldung bit NOT NULL DEFAULT 0,
+  Superuser int NOT NULL DEFAULT 0,
+  Passwort varchar(100) NOT NULL DEFAULT '',
+  WindowsAuthentifizierung bit NOT NULL DEFAULT 0,
+  Benutzer varchar(100) NULL,
+  Domäne varchar(100) NULL,
+  Fahrer bit NOT NULL DEFAULT 0,
+  Aktuell bit NOT NULL DEFAULT 0,
+  Bearbeiter bit NOT NULL DEFAULT 0,
+  Personalkarte varchar(50) NULL,
+  AWSatz decimal(19,4) NULL,
+  SollAW decimal(19,4) NULL,
+  Mengeneinheit varchar(20) NULL,
+  Sozialversicherungsnummer varchar(50) NULL,
+  Versicherungsnummer varchar(50) NULL,
+  Adresse varchar(100) NULL,
+  Postleitzahl varchar(20) NULL,
+  Ort varchar(100) NULL,
+  TelefonPrivat varchar(50) NULL,
+  TelefonBeruflich varchar(50) NULL,
+  TelefonMobil varchar(50) NULL,
+  EmailAdresse varchar(100) NULL,
+  Geburtsdatum datetime NULL
+);
+
+CREATE TABLE Kunden (
+  KundenNr int NOT NULL PRIMARY KEY,
+  DebitorNr varchar(50) NULL,
+  Firma varchar(100) NULL,
+  Rechnungsadresse varchar(255) NULL,
+  Ort varchar(100) NULL,
+  Postleitzahl varchar(20) NULL,
+  Telefonnummer varchar(50) NULL,
+  Faxnummer varchar(50) NULL,
+  UStIdNr varchar(50) NULL,
+  SWIFT varchar(50) NULL,
+  IBAN varchar(50) NULL,
+  Kontonummer varchar(50) NULL
+);
+
+CREATE TABLE Fahrzeuge (
+  KFZNr int NOT NULL PRIMARY KEY,
+  Kennzeichen varchar(50) NULL,
+  Hersteller varchar(100) NULL,
+  Typ varchar(100) NULL,
+  FahrgestellNr varchar(50) NULL,
+  Zulassung datetime NULL,
+  Kostenträger varchar(100) NULL,
+  Kostenstelle varchar(100) NULL,
+  Kilometerstand int NOT NULL DEFAULT 0,
+  LauflEinheit int NOT NULL DEFAULT 1,
+  StandardAnhängerID int NULL,
+  EquipmentId varchar(50) NULL,
+  VersicherungsGesellschaft varchar(100) NULL,
+  VersicherungsNr varchar(50) NULL,
+  KundenNr int NULL,
+  Aktuell bit NOT NULL DEFAULT 0,
+  Fremdfahrzeug bit NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Lieferanten (
+  LieferantenNr int NOT NULL PRIMARY KEY,
+  KreditorNr varchar(50) NULL,
+  Lieferantenname varchar(100) NULL,
+  Kontaktperson varchar(100) NULL,
+  Adresse varchar(255) NULL,
+  Postleitzahl varchar(20) NULL,
+  Ort varchar(100) NULL,
+  Land varchar(50) NULL,
+  Telefonnummer varchar(50) NULL,
+  Faxnummer varchar(50) NULL,
+  EmailAdresse varchar(100) NULL,
+  Zahlungsfristen varchar(100) NULL,
+  VSt varchar(20) NULL
+);
