@@ -89,3 +89,28 @@ CREATE TABLE Lieferanten (
   Zahlungsfristen varchar(100) NULL,
   VSt varchar(20) NULL
 );
+
+-- One row for a login and a form refuses that form (ValidateRight: 106).
+CREATE TABLE Berechtigungen (
+  Anmeldename varchar(150) NOT NULL,
+  Formular varchar(100) NOT NULL,
+  gesperrt bit NOT NULL DEFAULT 1
+);
+
+CREATE TABLE MobileGeräte (
+  ID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  GeräteID varchar(100) NOT NULL,
+  Aktivierungscode varchar(100) NULL,
+  Kurzbezeichnung varchar(100) NULL,
+  Webservice bit NOT NULL DEFAULT 0,
+  LetzterZugriff_Benutzer varchar(150) NULL,
+  LetzterZugriff_Datum datetime NULL
+);
+
+-- Stays empty: the licence check stays in force.
+CREATE TABLE Lizenzen (
+  Lizenznummer1 varchar(50) NULL, Lizenznummer2 varchar(50) NULL, Lizenznummer3 varchar(50) NULL, Lizenznummer4 varchar(50) NULL,
+  Lizenznummer5 varchar(50) NULL, Lizenznummer6 varchar(50) NULL, Lizenznummer7 varchar(50) NULL,
+  Anfragenummer varchar(100) NULL,
+  Aktivierungsnummer varchar(100) NULL
+);
