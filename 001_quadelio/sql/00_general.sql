@@ -114,3 +114,33 @@ CREATE TABLE Lizenzen (
   Anfragenummer varchar(100) NULL,
   Aktivierungsnummer varchar(100) NULL
 );
+
+-- Invoice headers: FormatInvoiceNumber reads Rechnungsdatum for [RechnungsdatumYY].
+CREATE TABLE RechnungKopf (
+  RechnungsNr int NOT NULL PRIMARY KEY,
+  Rechnungsdatum datetime NULL
+);
+CREATE TABLE TankabrechnungKopf LIKE RechnungKopf;
+CREATE TABLE ManuelleRechnungKopf LIKE RechnungKopf;
+
+-- User fields (Parameter.UpdateUserFields): Freifeld0-19 text, 20-24 dates, 25-29 yes/no.
+CREATE TABLE MangelFreifelder (
+  MAID int NOT NULL PRIMARY KEY,
+  Freifeld0 varchar(50) NULL, Freifeld1 varchar(50) NULL, Freifeld2 varchar(50) NULL, Freifeld3 varchar(50) NULL, Freifeld4 varchar(50) NULL,
+  Freifeld5 varchar(50) NULL, Freifeld6 varchar(50) NULL, Freifeld7 varchar(50) NULL, Freifeld8 varchar(50) NULL, Freifeld9 varchar(50) NULL,
+  Freifeld10 varchar(255) NULL, Freifeld11 varchar(255) NULL, Freifeld12 varchar(255) NULL, Freifeld13 varchar(255) NULL, Freifeld14 varchar(255) NULL,
+  Freifeld15 varchar(255) NULL, Freifeld16 varchar(255) NULL, Freifeld17 varchar(255) NULL, Freifeld18 varchar(255) NULL, Freifeld19 varchar(255) NULL,
+  Freifeld20 datetime NULL, Freifeld21 datetime NULL, Freifeld22 datetime NULL, Freifeld23 datetime NULL, Freifeld24 datetime NULL,
+  Freifeld25 bit NOT NULL DEFAULT 0, Freifeld26 bit NOT NULL DEFAULT 0, Freifeld27 bit NOT NULL DEFAULT 0,
+  Freifeld28 bit NOT NULL DEFAULT 0, Freifeld29 bit NOT NULL DEFAULT 0,
+  LetzterZugriff_Benutzer varchar(150) NULL,
+  LetzterZugriff_Datum datetime NULL
+);
+CREATE TABLE WerkstattauftragFreifelder LIKE MangelFreifelder;
+ALTER TABLE WerkstattauftragFreifelder CHANGE MAID WAID int NOT NULL;
+
+-- The vehicle list (Vehicle.MasterData): one row per vehicle with its odometer reading and unit.
+CREATE VIEW abfr_fahrzeugliste AS
+SELECT KFZNr, Kennzeichen, Hersteller, Typ, FahrgestellNr, Zulassung, Kostenträger, Kostenstelle, Kilometerstand, LauflEinheit,
+       StandardAnhängerID, EquipmentId, VersicherungsGesellschaft, VersicherungsNr, KundenNr, Aktuell, Fremdfahrzeug
+FROM Fahrzeuge;
