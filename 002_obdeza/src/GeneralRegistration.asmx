@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="GeneralRegistration.asmx.vb" Class="obdeza.GeneralRegistration" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="StaffMasterData.asmx.vb" Class="obdeza.StaffMasterData" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="SupplierMasterData.asmx.vb" Class="obdeza.SupplierMasterData" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="VehicleMasterData.asmx.vb" Class="obdeza.VehicleMasterData" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WorkshopFaults.asmx.vb" Class="obdeza.WorkshopFaults" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WorkshopItems.asmx.vb" Class="obdeza.WorkshopItems" %>

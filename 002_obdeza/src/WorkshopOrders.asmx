@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WorkshopOrders.asmx.vb" Class="obdeza.WorkshopOrders" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WorkshopTimeTracking.asmx.vb" Class="obdeza.WorkshopTimeTracking" %>
