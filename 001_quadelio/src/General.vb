@@ -214,7 +214,7 @@ Public Class General
         Public Function ThumbnailFromFileToBase64Stream(PathAndFileName As String) As String
             Try
                 Dim bmp As Bitmap
-                bmp = New Bitmap(PathAndFileName)
+                bmp = New Bitmap(New MemoryStream(File.ReadAllBytes(PathAndFileName)))
                 Dim ImgRatio As Single = bmp.Width / bmp.Height
                 Dim thumbImage As Image = bmp.GetThumbnailImage(120 * ImgRatio, 120, Nothing, IntPtr.Zero)
                 Dim mstream As New System.IO.MemoryStream()
