@@ -261,13 +261,13 @@ Partial Public Class WorkshopERP
                           "FROM Zeiterfassung LEFT OUTER JOIN " & _
                           "Personal ON Zeiterfassung.PersonalID = Personal.ID " & _
                           "WHERE Zeiterfassung.WAID=" & Str(WAID) & _
-                          "ORDER BY Zeiterfassung.Beginn"
+                          " ORDER BY Zeiterfassung.Beginn"
                 ElseIf ID > 0 Then
                     sql = "SELECT Zeiterfassung.*, Personal.FahrerNr, Personal.FahrerName " & _
                           "FROM Zeiterfassung LEFT OUTER JOIN " & _
                           "Personal ON Zeiterfassung.PersonalID = Personal.ID " & _
                           "WHERE Zeiterfassung.ID=" & Str(ID) & _
-                          "ORDER BY Zeiterfassung.Beginn"
+                          " ORDER BY Zeiterfassung.Beginn"
                 Else
                     sql = "SELECT Zeiterfassung.*, Personal.FahrerNr, Personal.FahrerName " & _
                           "FROM Zeiterfassung LEFT OUTER JOIN " & _

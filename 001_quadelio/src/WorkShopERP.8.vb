@@ -189,8 +189,8 @@ Partial Public Class WorkshopERP
                         If IsDBNull(RS("WAKundenNr")) = False Then myOrder.WAKundenNr = RS("WAKundenNr")
                         myOrder.DebitorNr = RS("DebitorNr").ToString
                         myOrder.Firma = RS("Firma").ToString
-                        If IsDBNull(RS("TerminVon")) = False Then myOrder.Zulassung = RS("TerminVon")
-                        If IsDBNull(RS("TerminBis")) = False Then myOrder.Zulassung = RS("TerminBis")
+                        If IsDBNull(RS("TerminVon")) = False Then myOrder.TerminVon = RS("TerminVon")
+                        If IsDBNull(RS("TerminBis")) = False Then myOrder.TerminBis = RS("TerminBis")
                         myOrder.Gebucht = RS("Gebucht")
                         myOrder.TerminGUID = RS("TerminGUID").ToString
                         myOrder.Standort = RS("Standort").ToString

@@ -203,10 +203,10 @@ Partial Public Class WorkshopERP
                             rv(j).DebitorNr = ds.Rows(j - 1).Item("DebitorNr").ToString
                             rv(j).Firma = ds.Rows(j - 1).Item("Firma").ToString
                             If Not IsDBNull(ds.Rows(j - 1).Item("TerminVon")) Then
-                                rv(j).Zulassung = ds.Rows(j - 1).Item("TerminVon")
+                                rv(j).TerminVon = ds.Rows(j - 1).Item("TerminVon")
                             End If
                             If Not IsDBNull(ds.Rows(j - 1).Item("TerminBis")) Then
-                                rv(j).Zulassung = ds.Rows(j - 1).Item("TerminBis")
+                                rv(j).TerminBis = ds.Rows(j - 1).Item("TerminBis")
                             End If
                             rv(j).Gebucht = ds.Rows(j - 1).Item("Gebucht")
                             rv(j).TerminGUID = ds.Rows(j - 1).Item("TerminGUID").ToString
