@@ -545,10 +545,10 @@ Partial Public Class WorkshopERP
                             Pfad &= "\"
                         End If
                         Dim BasisPfad As String = System.IO.Path.GetFullPath(Pfad)
-                        ' The trailing backslash makes the prefix test stop at a directory
-                        ' boundary. Without it, base "C:\Docs" would also accept "C:\Docs2\a.pdf".
-                        If Not BasisPfad.EndsWith("\") Then
-                            BasisPfad &= "\"
+                        ' The trailing separator (a backslash on Windows) makes the prefix test stop
+                        ' at a directory boundary. Without it, base "C:\Docs" would also accept "C:\Docs2\a.pdf".
+                        If Not BasisPfad.EndsWith(System.IO.Path.DirectorySeparatorChar) Then
+                            BasisPfad &= System.IO.Path.DirectorySeparatorChar
                         End If
                         ' GetFullPath resolves "." and ".." segments, so the containment test
                         ' compares real locations rather than the raw text. Invalid path
