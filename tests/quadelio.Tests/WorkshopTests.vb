@@ -18,6 +18,8 @@ Public Class WorkshopTests
         TestDatabase.Execute(
             "DELETE FROM MangelDokumente WHERE MAID IN " & MA, "DELETE FROM MangelFreifelder WHERE MAID IN " & MA,
             "DELETE FROM MangelKopf WHERE KFZNr BETWEEN 9500 AND 9599",
+            "DELETE FROM AbfahrtskontrollePositionen WHERE AbfahrtskontrolleID IN (SELECT ID FROM AbfahrtskontrolleKopf WHERE KFZNr BETWEEN 9500 AND 9599)",
+            "DELETE FROM AbfahrtskontrolleKopf WHERE KFZNr BETWEEN 9500 AND 9599",
             "DELETE FROM WerkstattauftragDokumente WHERE WAID IN " & WA, "DELETE FROM WerkstattauftragFreifelder WHERE WAID IN " & WA,
             "DELETE FROM WerkstattauftragPositionen WHERE WAID IN " & WA, "DELETE FROM WerkstattauftragLohn WHERE WAID IN " & WA,
             "DELETE FROM Zeiterfassung WHERE WAID IN " & WA, "DELETE FROM Lagerbewegungen WHERE ArtikelID BETWEEN 9500 AND 9599",
@@ -86,9 +88,17 @@ Public Class WorkshopTests
         Assert.Equal(603, open(0).MessageID)
         Assert.Equal({other, id}, Ids(open, Function(x) x.MangelID))
         Assert.Equal(604, F().GetList("", "ws", False, True, 9500)(0).MessageID)
+        ' A departure control on vehicle 9500 whose task 9500 found both faults: the lowest open one answers.
+        TestDatabase.Execute("INSERT INTO AbfahrtskontrolleKopf (PersonalNr, KFZNr, Kontrolldatum) VALUES (9500, 9500, '2024-03-01')",
+                             "INSERT INTO AbfahrtskontrollePositionen (AbfahrtskontrolleID, AbfahrtskontrolleAufgabeID, MangelID) SELECT ID, 9500, " & id &
+                             " FROM AbfahrtskontrolleKopf WHERE KFZNr=9500 UNION ALL SELECT ID, 9500, " & other & " FROM AbfahrtskontrolleKopf WHERE KFZNr=9500")
+        Assert.Equal(id, F().GetDetailsByDC(9500, 9500, "ws").MangelID)
 
         Assert.Equal(601, F().UpdateFault(id, 9500, "M2", "Bremse", 20100, 1, #3/1/2024#, 30, True, #3/5/2024#, 9500, 9501, "hoch", "ws").MessageID)
         Assert.Equal({other}, Ids(F().GetList("Datum", "ws", True, False, 9500), Function(x) x.MangelID))
+        Dim byDC = F().GetDetailsByDC(9500, 9500, "ws")
+        Assert.Equal({605, other}, {byDC.MessageID, byDC.MangelID})
+        Assert.Equal(606, F().GetDetailsByDC(9500, 9501, "ws").MessageID)
         Dim closed = F().GetList("Datum", "ws", False, True, 9500)
         Assert.Equal({id}, Ids(closed, Function(x) x.MangelID))
         Assert.Equal(#3/5/2024#, closed(1).ErledigtDatum)
