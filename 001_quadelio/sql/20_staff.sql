@@ -104,7 +104,7 @@ CREATE TABLE PersonalFührerscheinkontrollen (
 CREATE VIEW abfr_pabfahrtskontrollen AS
 SELECT k.ID, k.PersonalNr, p.FahrerNr, p.FahrerName, k.KFZNr, f.Kennzeichen, k.Kilometerstand,
   COALESCE(f.LauflEinheit, 1) AS LauflEinheit, COALESCE(f.Kilometerstand, 0) AS Fahrleistung,
-  CASE WHEN f.LauflEinheit = 2 THEN 'h' ELSE 'km' END AS LauflFormat,
+  CASE WHEN f.LauflEinheit = 2 THEN 'Bh' ELSE 'km' END AS LauflFormat,
   k.Kontrolldatum, k.Kontrollort, k.Longitude, k.Latitude, k.Kurzbezeichnung, k.Erledigt, k.ErledigtDatum
 FROM AbfahrtskontrolleKopf k
   LEFT JOIN Personal p ON p.ID = k.PersonalNr

@@ -36,12 +36,6 @@ Public Class FleetTests
         End Using
     End Function
 
-    Private Shared Function Rows(sql As String) As Data.DataRowCollection
-        Using db As General.Database = TestDatabase.Open()
-            Return db.FillDataTable(sql).Rows
-        End Using
-    End Function
-
     Private Shared Function NewAccident(kfzNr As Integer, art As String, erledigt As Integer, datum As String) As Integer
         TestDatabase.Execute("INSERT INTO UnfallKopf (KFZNr, Unfallart, Bezeichnung, FahrerID, Unfalldatum, PersonalID, Erledigt) VALUES (" &
                              kfzNr & ", '" & art & "', 'T6 accident', 9201, '" & datum & "', 9202, " & erledigt & ")")

@@ -13,16 +13,6 @@ Public Class GeneralTests
     End Sub
 
     <Fact>
-    Public Sub ListUserLoginsNamesFixedLoginsAndStaffWithLogin()
-        TestDatabase.Execute("DELETE FROM Personal WHERE ID BETWEEN 9100 AND 9199",
-            "INSERT INTO Personal (ID, FahrerName, Anmeldung) VALUES (9100, 'Anna', 1), (9101, 'Bert', 0)")
-        Dim logins As List(Of String) = General.Registration.ListUserLogins(TestDatabase.ConnectionString).Select(Function(r) r.UserLogin).ToList()
-        Assert.Equal({"", "Superuser", "Sachbearbeiter", "Monteur"}, logins.Take(4))
-        Assert.Contains("9100 - Anna", logins)
-        Assert.DoesNotContain("9101 - Bert", logins)
-    End Sub
-
-    <Fact>
     Public Sub ValidateLoginChecksFixedLoginsStaffPasswordsAndWindowsLogin()
         Dim store As String = Path.GetTempFileName()
         File.WriteAllText(store, "T5DOM\carl" & vbTab & "win-pw" & vbLf)

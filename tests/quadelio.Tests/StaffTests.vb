@@ -107,7 +107,7 @@ Public Class StaffTests
         Assert.Equal({closedID}, ids(False, False, 0, 0, closedID))
         Dim byKfz = Run(Function(db) New Staff.DepartureControl(db).GetList("KFZNr", User, PersonalID:=9300))
         Assert.Equal({9300, 9301}, byKfz.Skip(1).Select(Function(r) r.KFZNr).ToArray())
-        Assert.Equal("h", byKfz(2).LauflFormat)
+        Assert.Equal("Bh", byKfz(2).LauflFormat)
     End Sub
 
     <Fact>

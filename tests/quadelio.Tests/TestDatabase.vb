@@ -19,6 +19,17 @@ Public Module TestDatabase
         Return New quadelio.General.Database(ConnectionString)
     End Function
 
+    Public Function Rows(sql As String) As Data.DataRowCollection
+        Using db As quadelio.General.Database = Open()
+            Return db.FillDataTable(sql).Rows
+        End Using
+    End Function
+
+    ''' <summary>The first value of a query's first row.</summary>
+    Public Function Value(sql As String) As Object
+        Return Rows(sql)(0)(0)
+    End Function
+
     ''' <summary>Runs setup SQL (several statements, each on its own) and fails the test on an error.</summary>
     Public Sub Execute(ParamArray statements As String())
         Using db As quadelio.General.Database = Open()

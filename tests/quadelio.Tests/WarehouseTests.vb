@@ -64,10 +64,6 @@ Public Class WarehouseTests
         Return New WorkshopERP.Items(Db())
     End Function
 
-    Private Function Scalar(sql As String) As Object
-        Return Db().FillDataTable(sql).Rows(0)(0)
-    End Function
-
     ''' <summary>Movements (Bewegart, Menge, E-Preis, day) of item 9400 at T9L1.</summary>
     Private Shared Sub Movements(ParamArray rows As Double()())
         For Each r As Double() In rows
@@ -119,7 +115,7 @@ Public Class WarehouseTests
             Next
             Assert.Equal(2, files.Length)
             Assert.All(files, Sub(f) Assert.Equal(Label(id), File.ReadAllText(f)))
-            Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM MDELabelPrintLog WHERE PrinterID = 9400 AND IsSuccessful = 1 AND Copies = 2 AND DeviceID = 'T9-DEV1' AND ReceiptPositionID = " & id)))
+            Assert.Equal(1L, Convert.ToInt64(Value("SELECT COUNT(*) FROM MDELabelPrintLog WHERE PrinterID = 9400 AND IsSuccessful = 1 AND Copies = 2 AND DeviceID = 'T9-DEV1' AND ReceiptPositionID = " & id)))
         Finally
             printer.Kill()
         End Try
@@ -147,7 +143,7 @@ Public Class WarehouseTests
         Assert.Equal(-1, r.MessageID)
         Assert.Equal("Label template contains unsupported placeholders", r.Message)
         Assert.False(File.Exists(Path.Combine(Folder, "printer.prn")))
-        Assert.Equal(7L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM MDELabelPrintLog WHERE PrinterID BETWEEN 9400 AND 9499 AND IsSuccessful = 0")))
+        Assert.Equal(7L, Convert.ToInt64(Value("SELECT COUNT(*) FROM MDELabelPrintLog WHERE PrinterID BETWEEN 9400 AND 9499 AND IsSuccessful = 0")))
     End Sub
 
     <Fact>
@@ -156,18 +152,18 @@ Public Class WarehouseTests
         Dim row As DataRow = Db().FillDataTable("SELECT * FROM Lagerbewegungen WHERE ID = " & id).Rows(0)
         Assert.Equal({1, 9400, 9400}, {CInt(row("Bewegart")), CInt(row("ArtikelID")), CInt(row("LieferantenID"))})
         Assert.Equal({12.5D, 4.2D}, {CDec(row("Menge")), CDec(row("E-Preis"))})
-        Assert.Equal(4.2D, CDec(Scalar("SELECT LEK FROM Artikelpreisliste WHERE ArtikelID = 9400 AND LieferantenID = 9400")))
+        Assert.Equal(4.2D, CDec(Value("SELECT LEK FROM Artikelpreisliste WHERE ArtikelID = 9400 AND LieferantenID = 9400")))
         ' A no-stock item books nothing.
         Dim refused = Wh().CreateReceiptPosition(9401, 9400, 1, 1, "T9L1", U)
         Assert.False(refused.IsSuccessful)
-        Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM Lagerbewegungen WHERE ArtikelID = 9401")))
+        Assert.Equal(0L, Convert.ToInt64(Value("SELECT COUNT(*) FROM Lagerbewegungen WHERE ArtikelID = 9401")))
     End Sub
 
     <Fact>
     Public Sub DeleteReceiptPositionDeletesOnlyAReceipt()
         Dim id As Long = Receipt()
         Movements({3, 1, 0, 2})
-        Dim issue As Integer = CInt(Scalar("SELECT ID FROM Lagerbewegungen WHERE ArtikelID = 9400 AND Bewegart = 3"))
+        Dim issue As Integer = CInt(Value("SELECT ID FROM Lagerbewegungen WHERE ArtikelID = 9400 AND Bewegart = 3"))
         Assert.Equal(662, Wh().DeleteReceiptPosition(CInt(id), U).MessageID)
         Wh().DeleteReceiptPosition(issue, U)
         Assert.Equal({CLng(issue)}, Db().FillDataTable("SELECT ID FROM Lagerbewegungen WHERE ArtikelID = 9400").Rows.Cast(Of DataRow).Select(Function(r) Convert.ToInt64(r(0))))
@@ -203,13 +199,13 @@ Public Class WarehouseTests
     Public Sub InventoryPositionIsCreatedUpdatedAndDeleted()
         Movements({1, 10, 5, 1})
         Assert.Equal(660, Wh().CreateInventoryPosition(9400, "T9L1", 9.5, #2024-02-01#, U).MessageID)
-        Assert.Equal(9.5D, CDec(Scalar("SELECT IstBestand FROM Inventurliste WHERE ArtikelID = 9400 AND Lagerstelle = 'T9L1'")))
+        Assert.Equal(9.5D, CDec(Value("SELECT IstBestand FROM Inventurliste WHERE ArtikelID = 9400 AND Lagerstelle = 'T9L1'")))
         Assert.Equal(661, Wh().UpdateInventoryPosition(9400, "T9L1", 11.25, #2024-02-03#, U).MessageID)
         Dim row As DataRow = Db().FillDataTable("SELECT IstBestand, Datum FROM Inventurliste WHERE ArtikelID = 9400").Rows(0)
         Assert.Equal(11.25D, CDec(row(0)))
         Assert.Equal(#2024-02-03#, CDate(row(1)))
         Assert.Equal(662, Wh().DeleteInventoryPosition(9400, "T9L1", U).MessageID)
-        Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM Inventurliste WHERE ArtikelID = 9400")))
+        Assert.Equal(0L, Convert.ToInt64(Value("SELECT COUNT(*) FROM Inventurliste WHERE ArtikelID = 9400")))
     End Sub
 
     <Fact>
@@ -281,6 +277,6 @@ Public Class WarehouseTests
     Public Sub UpdateSupplierPricelistInsertsThenUpdates()
         Assert.Equal(654, Items().UpdateSupplierPricelist(9400, 9400, 3.1, U).MessageID)
         Assert.Equal(655, Items().UpdateSupplierPricelist(9400, 9400, 3.4, U).MessageID)
-        Assert.Equal(3.4D, CDec(Scalar("SELECT LEK FROM Artikelpreisliste WHERE ArtikelID = 9400 AND LieferantenID = 9400")))
+        Assert.Equal(3.4D, CDec(Value("SELECT LEK FROM Artikelpreisliste WHERE ArtikelID = 9400 AND LieferantenID = 9400")))
     End Sub
 End Class

@@ -54,12 +54,6 @@ Public Class WorkshopTests
         Return New WorkshopERP.TimeTracking(Open())
     End Function
 
-    Private Shared Function Value(sql As String) As Object
-        Using db As General.Database = TestDatabase.Open()
-            Return db.FillDataTable(sql).Rows(0)(0)
-        End Using
-    End Function
-
     Private Function NewOrder(Optional kfzNr As Integer = 9500, Optional kundenNr As Integer = 0) As Integer
         Dim r = O().CreateOrder(kfzNr, kundenNr, "WA1", "Inspektion", 20100, 1, "", "", "", #3/1/2024#, 60, False, False, 9500,
                                 #3/4/2024 8:00:00 AM#, #3/4/2024 4:00:00 PM#, False, "Halle", "ws")
