@@ -40,3 +40,22 @@ Public Module TestDatabase
         End Using
     End Sub
 End Module
+
+''' <summary>
+''' Base of test classes whose jobs each get their own Database, as the Shared entry points open
+''' one (some instance methods dispose it); the rest are disposed after the test.
+''' </summary>
+Public MustInherit Class OneDatabasePerCall
+    Implements IDisposable
+
+    Private ReadOnly opened As New List(Of quadelio.General.Database)
+
+    Protected Function Db() As quadelio.General.Database
+        opened.Add(TestDatabase.Open())
+        Return opened.Last()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        opened.ForEach(Sub(db) db.Dispose())
+    End Sub
+End Class

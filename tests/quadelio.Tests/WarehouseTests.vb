@@ -6,11 +6,10 @@ Imports quadelio
 
 ''' <summary>Warehouse, items and receipt labels. Keys: Artikel, Lieferanten, Kategorie, printers, templates 9400-9499; Lager "T9…"; devices "T9-…".</summary>
 Public Class WarehouseTests
-    Implements IDisposable
+    Inherits OneDatabasePerCall
 
     Private Const U As String = "T9-User"
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "T9-labels")
-    Private ReadOnly Opened As New List(Of General.Database)
 
     Public Sub New()
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
@@ -45,16 +44,6 @@ Public Class WarehouseTests
                 "(9401, 'Lagerzugang', 'T9ZPL', 1, 1, '{""raw"": ""old {{ArtikelNr}}""}'), " &
                 "(9402, 'Lagerzugang', 'T9BAD', 1, 1, '{""raw"": ""^XA{{ArtikelNr}} {{Gewicht}}^XZ""}')")
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Opened.ForEach(Sub(db) db.Dispose())
-    End Sub
-
-    ''' <summary>A new Database per call, as the Shared entry points open one (some instance methods dispose it).</summary>
-    Private Function Db() As General.Database
-        Opened.Add(Open())
-        Return Opened.Last()
-    End Function
 
     Private Function Wh() As WorkshopERP.Warehouse
         Return New WorkshopERP.Warehouse(Db())

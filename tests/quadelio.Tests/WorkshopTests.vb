@@ -4,13 +4,12 @@ Imports quadelio
 
 ''' <summary>Faults, workshop orders with documents and positions, time tracking (keys 9500-9599).</summary>
 Public Class WorkshopTests
-    Implements IDisposable
+    Inherits OneDatabasePerCall
 
     Private Const WA As String = "(SELECT ID FROM WerkstattauftragKopf WHERE KFZNr BETWEEN 9500 AND 9599 OR KundenNr BETWEEN 9500 AND 9599)"
     Private Const MA As String = "(SELECT ID FROM MangelKopf WHERE KFZNr BETWEEN 9500 AND 9599)"
     Private Shared ReadOnly FaultFolder As String = Path.Combine(Path.GetTempPath(), "ws_faultdocs")
     Private Shared ReadOnly OrderFolder As String = Path.Combine(Path.GetTempPath(), "ws_orderdocs")
-    Private ReadOnly opened As New List(Of General.Database)
 
     Public Sub New()
         Directory.CreateDirectory(FaultFolder)
@@ -35,23 +34,14 @@ Public Class WorkshopTests
             "INSERT INTO Lagerbewegungen (Bewegart, ArtikelID, Menge, [E-Preis], Lagerstelle, Datum) VALUES (1, 9500, 10, 2, 'WS', '2024-01-01')")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        opened.ForEach(Sub(db) db.Dispose())
-    End Sub
-
-    ' Each call gets its own Database, as the Shared entry points build it; list/detail calls dispose it.
-    Private Function Open() As General.Database
-        opened.Add(TestDatabase.Open())
-        Return opened(opened.Count - 1)
-    End Function
     Private Function F() As WorkshopERP.Faults
-        Return New WorkshopERP.Faults(Open())
+        Return New WorkshopERP.Faults(Db())
     End Function
     Private Function O() As WorkshopERP.Orders
-        Return New WorkshopERP.Orders(Open())
+        Return New WorkshopERP.Orders(Db())
     End Function
     Private Function T() As WorkshopERP.TimeTracking
-        Return New WorkshopERP.TimeTracking(Open())
+        Return New WorkshopERP.TimeTracking(Db())
     End Function
 
     Private Function NewOrder(Optional kfzNr As Integer = 9500, Optional kundenNr As Integer = 0) As Integer
