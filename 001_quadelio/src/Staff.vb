@@ -2287,8 +2287,8 @@ ExitSub:
                 Dim mySQL As String = ""
 
                 mySQL = "SELECT * FROM Personal"
-                ' With neither ListDrivers nor ListUsers set, no WHERE is added and ListActive has
-                ' no effect, so all staff are listed. Drivers only filter on Fahrer, users only on
+                ' With neither ListDrivers nor ListUsers set, ListActive alone lists the active staff
+                ' (NOT Aktuell='True'), else all staff are listed. Drivers only filter on Fahrer, users only on
                 ' Bearbeiter, and both together require both flags on the same row.
                 If ListDrivers OrElse ListUsers Then
                     If ListDrivers AndAlso Not ListUsers Then
@@ -2318,6 +2318,8 @@ ExitSub:
                             mySQL = mySQL & " WHERE Fahrer='" & ListDrivers & "' AND Bearbeiter='" & ListUsers & "'"
                         End If
                     End If
+                ElseIf ListActive Then
+                    mySQL = mySQL & " WHERE NOT Aktuell='True'"
                 End If
 
                 ' ORDER BY is appended after the optional WHERE; the space keeps it apart from the

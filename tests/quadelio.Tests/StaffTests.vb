@@ -219,6 +219,7 @@ Public Class StaffTests
         Assert.Equal({9300, 9302}, ids(True, False, False))
         Assert.Equal({9300}, ids(True, False, True))
         Assert.Equal({9301}, ids(False, True, True))
+        Assert.Equal({9300, 9301}, ids(False, False, True))
     End Sub
 
     <Fact>
