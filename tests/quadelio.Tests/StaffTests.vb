@@ -4,6 +4,8 @@ Imports quadelio
 
 ''' <summary>Staff.vb: departure controls, driving-licence checks, staff master data. Keys 9300-9399, RFID "T7…".</summary>
 Public Class StaffTests
+    Inherits OneDatabasePerCall
+
     Private Const User As String = "9300 - Staff Test"
     Private ReadOnly docFolder As String = Path.Combine(Path.GetTempPath(), "staff8003")
     Private ReadOnly csvFolder As String = Path.Combine(Path.GetTempPath(), "staff8007")
@@ -41,33 +43,26 @@ Public Class StaffTests
             "INSERT INTO PersonalRFIDFührerschein (PersonalNr, RFIDFührerschein, Intervall) VALUES (9300, 'T7001', 90), (9302, 'T7002', 90), (9301, 'T7003', 30)")
     End Sub
 
-    ''' <summary>Each call on its own Database, as the Shared entry points do (the instance methods may dispose it).</summary>
-    Private Shared Function Run(Of T)(job As Func(Of General.Database, T)) As T
-        Using db As General.Database = TestDatabase.Open()
-            Return job(db)
-        End Using
-    End Function
-
-    Private Shared Function NewControl(erledigt As Boolean, Optional kfzNr As Integer = 9300) As Integer
-        Dim created = Run(Function(db) New Staff.DepartureControl(db).CreateDepartureControl(9300, kfzNr, #5/1/2024 7:30:00 AM#, "Hof", 8.6821, 50.1109, "Abfahrt", 12345.6, erledigt, Nothing, 9300, Nothing, User, "DEV9300"))
+    Private Function NewControl(erledigt As Boolean, Optional kfzNr As Integer = 9300) As Integer
+        Dim created = New Staff.DepartureControl(Db()).CreateDepartureControl(9300, kfzNr, #5/1/2024 7:30:00 AM#, "Hof", 8.6821, 50.1109, "Abfahrt", 12345.6, erledigt, Nothing, 9300, Nothing, User, "DEV9300")
         Assert.Equal(300, created.MessageID)
         Return CInt(created.Identity)
     End Function
 
     <Fact>
     Public Sub PatternListGivesTheTasksOfTheVehiclesTemplateInOrder()
-        Dim list = Run(Function(db) New Staff.DepartureControl(db).GetPatternList(9300, User))
+        Dim list = New Staff.DepartureControl(Db()).GetPatternList(9300, User)
         Assert.Equal(3, list.Length)
         Assert.Equal({303, 9301, 9300}, {list(0).MessageID, list(1).AufgabeID, list(2).AufgabeID})
         Assert.Equal("LKW", list(1).VorlageKurzbezeichnung)
         Assert.True(list(1).AufgabeIstMangel And Not list(1).AufgabePflicht And list(2).AufgabePflicht)
-        Assert.Equal(304, Run(Function(db) New Staff.DepartureControl(db).GetPatternList(9301, User))(0).MessageID)
+        Assert.Equal(304, New Staff.DepartureControl(Db()).GetPatternList(9301, User)(0).MessageID)
     End Sub
 
     <Fact>
     Public Sub CreatedDepartureControlIsFoundWithDriverAndVehicle()
         Dim id As Integer = NewControl(False)
-        Dim details = Run(Function(db) New Staff.DepartureControl(db).GetDetails(id, User))
+        Dim details = New Staff.DepartureControl(Db()).GetDetails(id, User)
         Assert.Equal(307, details.MessageID)
         Assert.Equal({"F9300", "Fahrer Aktiv", "T-ST 9300", "km", "Hof"}, {details.FahrerNr, details.FahrerName, details.Kennzeichen, details.LauflFormat, details.Kontrollort})
         Assert.Equal({9300, 12346, 1, 12400}, {details.KFZNr, details.Kilometerstand, details.LauflEinheit, details.Fahrleistung})
@@ -75,7 +70,7 @@ Public Class StaffTests
         Assert.Equal(8.6821, details.Longitude)
         Assert.False(details.Erledigt)
         Assert.Equal(Date.MinValue, details.ErledigtDatum)
-        Dim missing = Run(Function(db) New Staff.DepartureControl(db).GetDetails(id + 1000, User))
+        Dim missing = New Staff.DepartureControl(Db()).GetDetails(id + 1000, User)
         Assert.Equal(308, missing.MessageID)
         Assert.False(missing.IsSuccessful)
     End Sub
@@ -83,9 +78,9 @@ Public Class StaffTests
     <Fact>
     Public Sub UpdateDepartureControlClosesIt()
         Dim id As Integer = NewControl(False)
-        Dim updated = Run(Function(db) New Staff.DepartureControl(db).UpdateDepartureControl(id, 9300, 9300, #5/1/2024 7:30:00 AM#, "Depot", 8.5, 50.25, "Abfahrt", 12350, True, #5/1/2024 8:00:00 AM#, 9300, Nothing, User))
+        Dim updated = New Staff.DepartureControl(Db()).UpdateDepartureControl(id, 9300, 9300, #5/1/2024 7:30:00 AM#, "Depot", 8.5, 50.25, "Abfahrt", 12350, True, #5/1/2024 8:00:00 AM#, 9300, Nothing, User)
         Assert.Equal(301, updated.MessageID)
-        Dim details = Run(Function(db) New Staff.DepartureControl(db).GetDetails(id, User))
+        Dim details = New Staff.DepartureControl(Db()).GetDetails(id, User)
         Assert.True(details.Erledigt)
         Assert.Equal(#5/1/2024 8:00:00 AM#, details.ErledigtDatum)
         Assert.Equal({"Depot", "12350", "50.25"}, {details.Kontrollort, CStr(details.Kilometerstand), CStr(details.Latitude)})
@@ -96,7 +91,7 @@ Public Class StaffTests
         Dim openID As Integer = NewControl(False)
         Dim closedID As Integer = NewControl(True, 9301)
         Dim ids = Function(listOpen As Boolean, listClosed As Boolean, kfzNr As Integer, personalID As Integer, fromID As Integer)
-                      Dim list = Run(Function(db) New Staff.DepartureControl(db).GetList("AbfahrtskontrolleID", User, listOpen, listClosed, kfzNr, personalID, fromID))
+                      Dim list = New Staff.DepartureControl(Db()).GetList("AbfahrtskontrolleID", User, listOpen, listClosed, kfzNr, personalID, fromID)
                       Assert.Equal(303, list(0).MessageID)
                       Return list.Skip(1).Select(Function(r) r.AbfahrtskontrolleID).Where(Function(i) i = openID OrElse i = closedID).ToArray()
                   End Function
@@ -105,7 +100,7 @@ Public Class StaffTests
         Assert.Equal({closedID}, ids(False, False, 9301, 0, 0))
         Assert.Equal({openID, closedID}, ids(False, False, 0, 9300, 0))
         Assert.Equal({closedID}, ids(False, False, 0, 0, closedID))
-        Dim byKfz = Run(Function(db) New Staff.DepartureControl(db).GetList("KFZNr", User, PersonalID:=9300))
+        Dim byKfz = New Staff.DepartureControl(Db()).GetList("KFZNr", User, PersonalID:=9300)
         Assert.Equal({9300, 9301}, byKfz.Skip(1).Select(Function(r) r.KFZNr).ToArray())
         Assert.Equal("Bh", byKfz(2).LauflFormat)
     End Sub
@@ -113,12 +108,12 @@ Public Class StaffTests
     <Fact>
     Public Sub PositionsAreCreatedUpdatedAndListedWithTheirTask()
         Dim id As Integer = NewControl(False)
-        Assert.Equal(304, Run(Function(db) New Staff.DepartureControl(db).GetPositions(id, User))(0).MessageID)
-        Dim created = Run(Function(db) New Staff.DepartureControl(db).CreatePosition(id, 9301, False, Nothing, False, "", 0, "", User))
+        Assert.Equal(304, New Staff.DepartureControl(Db()).GetPositions(id, User)(0).MessageID)
+        Dim created = New Staff.DepartureControl(Db()).CreatePosition(id, 9301, False, Nothing, False, "", 0, "", User)
         Assert.Equal(305, created.MessageID)
-        Dim updated = Run(Function(db) New Staff.DepartureControl(db).UpdatePosition(CInt(created.Identity), True, #5/1/2024 7:45:00 AM#, True, "2,1 bar", 7, "links vorne", User))
+        Dim updated = New Staff.DepartureControl(Db()).UpdatePosition(CInt(created.Identity), True, #5/1/2024 7:45:00 AM#, True, "2,1 bar", 7, "links vorne", User)
         Assert.Equal(306, updated.MessageID)
-        Dim list = Run(Function(db) New Staff.DepartureControl(db).GetPositions(id, User))
+        Dim list = New Staff.DepartureControl(Db()).GetPositions(id, User)
         Assert.Equal(2, list.Length)
         Assert.Equal({CInt(created.Identity), id, 9301, 7}, {list(1).PositionID, list(1).AbfahrtskontrolleID, list(1).AufgabeID, list(1).MangelID})
         Assert.Equal({"Reifen", "2,1 bar", "links vorne"}, {list(1).AufgabeKurzbezeichnung, list(1).Zusatzangabe, list(1).Bemerkung})
@@ -130,26 +125,26 @@ Public Class StaffTests
     Public Sub DocumentsAreStoredInTheParameterFolderUpdatedListedAndDeleted()
         Dim id As Integer = NewControl(False)
         Dim content As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Abfahrt ok"))
-        Dim created = Run(Function(db) New Staff.DepartureControl(db).CreateDepartureControlDocument(id, "Foto", "dc9300.txt", 9300, #5/1/2024#, content, User))
+        Dim created = New Staff.DepartureControl(Db()).CreateDepartureControlDocument(id, "Foto", "dc9300.txt", 9300, #5/1/2024#, content, User)
         Assert.Equal(600, created.MessageID)
         Assert.Equal("Abfahrt ok", File.ReadAllText(Path.Combine(docFolder, "dc9300.txt")))
         Dim docID As Integer = CInt(created.Identity)
-        Assert.Equal(-1, Run(Function(db) New Staff.DepartureControl(db).CreateDepartureControlDocument(id, "Foto", "..\dc9300.txt", 9300, #5/1/2024#, content, User)).MessageID)
+        Assert.Equal(-1, New Staff.DepartureControl(Db()).CreateDepartureControlDocument(id, "Foto", "..\dc9300.txt", 9300, #5/1/2024#, content, User).MessageID)
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "dc9300.txt")))
-        Assert.Equal(601, Run(Function(db) New Staff.DepartureControl(db).UpdateDepartureControlDocument(docID, "Foto neu", 9301, #5/2/2024#, User)).MessageID)
-        Dim list = Run(Function(db) New Staff.DepartureControl(db).GetDepartureControlDocuments(0, id, False, User))
+        Assert.Equal(601, New Staff.DepartureControl(Db()).UpdateDepartureControlDocument(docID, "Foto neu", 9301, #5/2/2024#, User).MessageID)
+        Dim list = New Staff.DepartureControl(Db()).GetDepartureControlDocuments(0, id, False, User)
         Assert.Equal(2, list.Length)
         Assert.Equal({"Foto neu", "Bearbeiter", content}, {list(1).Bezeichnung, list(1).PersonalName, list(1).Base64Stream})
         Assert.Equal({docID, 9301}, {list(1).Identity, list(1).PersonalID})
         Assert.Equal(#5/2/2024#, list(1).Datum)
-        Assert.Equal(602, Run(Function(db) New Staff.DepartureControl(db).DeleteDepartureControlDocument(docID, User)).MessageID)
-        Assert.Equal(604, Run(Function(db) New Staff.DepartureControl(db).GetDepartureControlDocuments(docID, 0, True, User))(0).MessageID)
+        Assert.Equal(602, New Staff.DepartureControl(Db()).DeleteDepartureControlDocument(docID, User).MessageID)
+        Assert.Equal(604, New Staff.DepartureControl(Db()).GetDepartureControlDocuments(docID, 0, True, User)(0).MessageID)
     End Sub
 
     <Fact>
     Public Sub DriverLicenseCheckIsRecordedForTheTagsDriverWithItsDueDates()
         Dim checkedAt As Date = Today.AddDays(-10).AddHours(8)
-        Dim result = Run(Function(db) New Staff.DriverLicenseControl(db).SendDriverLicenseCheck("T7001;" & Format(checkedAt, "yyyy-MM-dd") & ";08:00:00;DEV9300"))
+        Dim result = New Staff.DriverLicenseControl(Db()).SendDriverLicenseCheck("T7001;" & Format(checkedAt, "yyyy-MM-dd") & ";08:00:00;DEV9300")
         Assert.Equal(200, result.MessageID)
         Assert.Equal({9300, 90, 80}, {result.PersonalID, result.Intervall, result.FälligIn})
         Assert.Equal({"F9300", "Fahrer Aktiv"}, {result.FahrerNr, result.FahrerName})
@@ -163,12 +158,12 @@ Public Class StaffTests
 
     <Fact>
     Public Sub DriverLicenseCheckRefusesUnknownOrFormerTagsAndCsvWithoutFourFields()
-        Dim send = Function(csv As String) Run(Function(db) New Staff.DriverLicenseControl(db).SendDriverLicenseCheck(csv))
+        Dim send = Function(csv As String) New Staff.DriverLicenseControl(Db()).SendDriverLicenseCheck(csv)
         Assert.Equal(201, send("T7999;2024-05-01;08:00:00;DEV9300").MessageID)
         Assert.Equal(201, send("T7002;2024-05-01;08:00:00;DEV9300").MessageID)
         Assert.Equal(202, send("T7001;2024-05-01;08:00:00").MessageID)
         Assert.Equal(202, send("T7001;2024-05-01;08:00:00;DEV9300;").MessageID)
-        Assert.Equal(202, Run(Function(db) New Staff.DriverLicenseControl(db).WriteFileDriverLicenseCheck("")).MessageID)
+        Assert.Equal(202, New Staff.DriverLicenseControl(Db()).WriteFileDriverLicenseCheck("").MessageID)
         Assert.Empty(Directory.GetFiles(csvFolder))
         Using db As General.Database = TestDatabase.Open()
             Assert.Equal(0, db.FillDataTable("SELECT * FROM PersonalFührerscheinkontrollen WHERE PersonalNr BETWEEN 9300 AND 9399").Rows.Count)
@@ -177,7 +172,7 @@ Public Class StaffTests
 
     <Fact>
     Public Sub DriverLicenseCsvIsWrittenIntoTheParameterFolder()
-        Dim result = Run(Function(db) New Staff.DriverLicenseControl(db).WriteFileDriverLicenseCheck("T7001;2024-05-01;08:00:00;DEV9300"))
+        Dim result = New Staff.DriverLicenseControl(Db()).WriteFileDriverLicenseCheck("T7001;2024-05-01;08:00:00;DEV9300")
         Assert.Equal(200, result.MessageID)
         Dim written As String = Assert.Single(Directory.GetFiles(csvFolder, "RFID_*.CSV"))
         Assert.Equal("T7001;2024-05-01;08:00:00;DEV9300", File.ReadAllText(written).TrimEnd())
@@ -185,8 +180,8 @@ Public Class StaffTests
 
     <Fact>
     Public Sub DriverLicenseAnalysisFiltersByDeviceAndDriver()
-        Assert.Equal(200, Run(Function(db) New Staff.DriverLicenseControl(db).SendDriverLicenseCheck("T7001;" & Format(Today, "yyyy-MM-dd") & ";07:00:00;DEV9300")).MessageID)
-        Dim analysis = Function(device As String, driver As Integer) Run(Function(db) New Staff.DriverLicenseControl(db).GetDriverLicenseAnalysis(device, driver, "", User))
+        Assert.Equal(200, New Staff.DriverLicenseControl(Db()).SendDriverLicenseCheck("T7001;" & Format(Today, "yyyy-MM-dd") & ";07:00:00;DEV9300").MessageID)
+        Dim analysis = Function(device As String, driver As Integer) New Staff.DriverLicenseControl(Db()).GetDriverLicenseAnalysis(device, driver, "", User)
         Dim byDevice = analysis("DEV9300", 0)
         Assert.Equal(203, byDevice(0).MessageID)
         Assert.Equal({9300, 90, 90}, {byDevice(1).PersonalID, byDevice(1).Intervall, byDevice(1).FälligIn})
@@ -200,18 +195,18 @@ Public Class StaffTests
 
     <Fact>
     Public Sub MasterDataOfOneStaffMemberOrNotFound()
-        Dim found = Run(Function(db) New Staff.MasterData(db).GetMasterData(9300, User))
+        Dim found = New Staff.MasterData(Db()).GetMasterData(9300, User)
         Assert.Equal(500, found.MessageID)
         Assert.Equal({"F9300", "Fahrer Aktiv", "Fahrer", "A-9300"}, {found.PersonalNr, found.PersonalName, found.Position, found.Personalausweisnummer})
         Assert.Equal(45.5, found.Abrechnungssatz)
         Assert.True(found.Fahrer And Not found.Bearbeiter)
-        Assert.Equal(501, Run(Function(db) New Staff.MasterData(db).GetMasterData(9399, User)).MessageID)
+        Assert.Equal(501, New Staff.MasterData(Db()).GetMasterData(9399, User).MessageID)
     End Sub
 
     <Fact>
     Public Sub StaffListFiltersDriversUsersAndActiveOnes()
         Dim ids = Function(drivers As Boolean, users As Boolean, active As Boolean)
-                      Dim list = Run(Function(db) New Staff.MasterData(db).GetList(User, drivers, users, active))
+                      Dim list = New Staff.MasterData(Db()).GetList(User, drivers, users, active)
                       Assert.Equal(502, list(0).MessageID)
                       Return list.Skip(1).Select(Function(r) r.PersonalID).Where(Function(i) i >= 9300 And i <= 9399).ToArray()
                   End Function
@@ -226,10 +221,10 @@ Public Class StaffTests
     Public Sub CurrentAssignedVehiclesAreThoseAssignedNow()
         TestDatabase.Execute("INSERT INTO PersonalFahrzeugZuordnung (PersonalNr, KFZNr, ZeitraumVon, ZeitraumBis) VALUES " &
             "(9300, 9300, NOW() - INTERVAL 1 DAY, NOW() + INTERVAL 1 DAY), (9300, 9301, NOW() - INTERVAL 9 DAY, NOW() - INTERVAL 2 DAY)")
-        Dim list = Run(Function(db) New Staff.MasterData(db).CurrentAssignedVehicles(9300, User))
+        Dim list = New Staff.MasterData(Db()).CurrentAssignedVehicles(9300, User)
         Assert.Equal(2, list.Length)
         Assert.Equal({502, 9300}, {list(0).MessageID, list(1).KFZNr})
         Assert.Equal({"T-ST 9300", "Fahrer Aktiv"}, {list(1).Kennzeichen, list(1).PersonalName})
-        Assert.Equal(503, Run(Function(db) New Staff.MasterData(db).CurrentAssignedVehicles(9301, User))(0).MessageID)
+        Assert.Equal(503, New Staff.MasterData(Db()).CurrentAssignedVehicles(9301, User)(0).MessageID)
     End Sub
 End Class
