@@ -339,8 +339,6 @@ Partial Public Class FleetERP
 				response(0).FahrerNr = ""
 				response(0).FahrerName = ""
 				response(0).PersonalName = ""
-			Finally
-				mydb.Dispose()
 			End Try
 
 			Return response
@@ -844,8 +842,6 @@ Partial Public Class FleetERP
 				GetDetails.Freifeld17 = ""
 				GetDetails.Freifeld18 = ""
 				GetDetails.Freifeld19 = ""
-			Finally
-				mydb.Dispose()
 			End Try
 
 		End Function

@@ -316,8 +316,6 @@ Partial Public Class FleetERP
 				response(0).PersonalName = ""
 				response(0).Thumbnail = ""
 				response(0).Base64Stream = ""
-			Finally
-				mydb.Dispose()
 			End Try
 
 			Return response

@@ -4,7 +4,7 @@ Partial Public Class FleetERP
 
 	Partial Public Class Accidents
 
-		Dim Shared mydb As Database
+		Dim mydb As Database
 
 		Public Sub New(db As Database)
 			Try

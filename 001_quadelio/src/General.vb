@@ -242,7 +242,7 @@ Public Class General
 
 #Region "Parameter"
     Public Class Parameter
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
         Public Sub New(db As General.Database)
             Try
                 mydb = db
@@ -848,7 +848,7 @@ Public Class General
 #Region "Registrierung"
     Public Class Registration
 
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
         Private Const LIZPOLYNOM As Integer = -269544955
         Private Const LIZKEY As String = "polstbcvfwerskjhzvyq"
         Public Sub New(db As General.Database)

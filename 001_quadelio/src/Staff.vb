@@ -13,10 +13,9 @@ Public Class Staff
     Public Class DepartureControl
 
         ''' <summary>
-        ''' The field is Shared, so each new instance replaces the Database used by all
-        ''' DepartureControl instances in the process.
+        ''' Each instance keeps the Database it was given.
         ''' </summary>
-        Private Shared mydb As Database
+        Private mydb As Database
 
         Public Sub New(ByVal db As Database)
             Try
@@ -160,10 +159,6 @@ Public Class Staff
                 myReturn(0).AufgabePriorität = ""
 
                 GetPatternList = myReturn
-            Finally
-                ' mydb is disposed on every path, including a failed rights check and caught
-                ' exceptions. The create, update and delete methods do not dispose it.
-                mydb.Dispose()
             End Try
         End Function
 
@@ -761,8 +756,6 @@ Public Class Staff
                 myReturn(0).Kurzbezeichnung = ""
 
                 GetList = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -909,8 +902,6 @@ Public Class Staff
                 myReturn.Kurzbezeichnung = ""
 
                 GetDetails = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -1094,8 +1085,6 @@ Public Class Staff
                 myReturn(0).Bemerkung = ""
 
                 GetPositions = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -1513,8 +1502,6 @@ Public Class Staff
                 myReturn(0).Base64Stream = ""
 
                 GetDepartureControlDocuments = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -1563,12 +1550,11 @@ Public Class Staff
 
     ''' <summary>
     ''' RFID driver's licence checks: recording a scanned check, storing the raw scan as a file, and
-    ''' listing due dates per driver. The Shared mydb field is replaced by every new instance, as in
-    ''' DepartureControl.
+    ''' listing due dates per driver.
     ''' </summary>
     Public Class DriverLicenseControl
 
-        Private Shared mydb As Database
+        Private mydb As Database
 
         Public Sub New(ByVal db As Database)
             Try
@@ -2005,8 +1991,6 @@ ExitSub:
                 myReturn(0).LetzterZugriff_Benutzer = ""
 
                 GetDriverLicenseAnalysis = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -2049,12 +2033,11 @@ ExitSub:
     End Class
 
     ''' <summary>
-    ''' Staff master data and drivers' current vehicle assignments. The Shared mydb field is
-    ''' replaced by every new instance, as in the other classes.
+    ''' Staff master data and drivers' current vehicle assignments.
     ''' </summary>
     Public Class MasterData
 
-        Private Shared mydb As Database
+        Private mydb As Database
 
         Public Sub New(ByVal db As Database)
             Try
@@ -2214,8 +2197,6 @@ ExitSub:
                 myReturn.TelefonMobil = ""
                 myReturn.EmailAdresse = ""
                 GetMasterData = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -2474,8 +2455,6 @@ ExitSub:
                 myReturn(0).EmailAdresse = ""
 
                 GetList = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -2651,8 +2630,6 @@ ExitSub:
                 myReturn(0).Kennzeichen = ""
 
                 CurrentAssignedVehicles = myReturn
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 

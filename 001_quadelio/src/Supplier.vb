@@ -13,10 +13,9 @@ Public Class Supplier
     ''' </summary>
     Public Class MasterData
         ''' <summary>
-        ''' Shared, so there is one field for all instances. Each constructor call replaces the
-        ''' database that every MasterData instance uses, including instances created earlier.
+        ''' Each instance keeps the database it was given.
         ''' </summary>
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
 
         ''' <summary>
         ''' One structure carries both the outcome (IsSuccessful, Message, MessageID) and the
@@ -49,8 +48,7 @@ Public Class Supplier
         End Structure
 
         ''' <summary>
-        ''' Stores db in the shared field, so all methods use the database passed by the most recent
-        ''' constructor call.
+        ''' Stores db, so all methods of this instance use it.
         ''' </summary>
         Public Sub New(ByVal db As General.Database)
             Try
@@ -178,10 +176,6 @@ Public Class Supplier
                 MasterData.VSt = ""
 
                 Return MasterData
-            Finally
-                ' Runs on every path, including refusal and exceptions, so Dispose has been called
-                ' on the constructor's database after one call of this method.
-                mydb.Dispose()
             End Try
 
         End Function
@@ -203,8 +197,7 @@ Public Class Supplier
             ' time.
             Dim mydb As New General.Database(ConnectionString)
             Dim myComputer As New General.Registration(mydb)
-            ' Constructing this instance sets the shared database field to mydb, so the instance
-            ' call below uses this connection.
+            ' The instance call below uses this connection.
             Dim myMasterData As New Supplier.MasterData(mydb)
 
             Dim Response As General.General_Response
@@ -213,8 +206,6 @@ Public Class Supplier
             Try
                 Response = myComputer.ValidateWebservicePermission(User, Password, "frmLieferanten", DeviceID)
                 If Response.IsSuccessful Then
-                    ' The instance method calls Dispose on mydb in its own Finally, and the
-                    ' Finally below calls it again on the same object.
                     MasterData = myMasterData.GetMasterData(LieferantenNr, User)
                 Else
                     ' Refused device or credentials: the permission check's MessageID is passed
@@ -433,9 +424,6 @@ Public Class Supplier
                 List(0).VSt = ""
 
                 Return List
-            Finally
-                ' Dispose is called on every path, as in GetMasterData.
-                mydb.Dispose()
             End Try
         End Function
 

@@ -350,8 +350,6 @@ Partial Public Class WorkshopERP
                 ret(0).PersonalNr = ""
                 ret(0).PersonalName = ""
                 ret(0).GeräteID = ""
-            Finally
-                mydb.Dispose()
             End Try
             Return ret
         End Function

@@ -1,6 +1,6 @@
 Partial Public Class WorkshopERP
     Partial Public Class TimeTracking
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
         Public Sub New(ByVal db As General.Database)
             Try
                 mydb = db

@@ -13,10 +13,9 @@ Public Class Vehicle
     ''' </summary>
     Public Class MasterData
         ''' <summary>
-        ''' Shared, so each constructor call replaces the database for all instances, including
-        ''' earlier ones.
+        ''' Each instance keeps the database it was given.
         ''' </summary>
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
 
         ''' <summary>
         ''' Failure paths set only the string fields to "". Numeric fields stay 0 and Zulassung
@@ -46,7 +45,7 @@ Public Class Vehicle
         End Structure
 
         ''' <summary>
-        ''' Stores db in the shared field used by every instance.
+        ''' Stores db for the methods of this instance.
         ''' </summary>
         Public Sub New(ByVal db As General.Database)
             Try
@@ -191,10 +190,6 @@ Public Class Vehicle
                 MasterData.EquipmentId = ""
 
                 Return MasterData
-            Finally
-                ' Runs on every path, so Dispose has been called on the constructor's database
-                ' after one call.
-                mydb.Dispose()
             End Try
 
         End Function
@@ -222,8 +217,6 @@ Public Class Vehicle
             Try
                 Response = myComputer.ValidateWebservicePermission(User, Password, "frmFahrzeuge", DeviceID)
                 If Response.IsSuccessful Then
-                    ' The instance method calls Dispose on mydb in its Finally, and the Finally
-                    ' below calls it again.
                     MasterData = myMasterData.GetMasterData(KFZNr, User)
                 Else
                     ' Refused device or credentials: the permission check's MessageID is passed
@@ -271,8 +264,8 @@ Public Class Vehicle
         ''' <remarks>Additionally the rights of the user are validated</remarks>
         Public Function GetList(ByVal User As String) As MasterData_Response()
             ' Array layout matches the supplier list: status entry at 0 and rows in 1 to N. An
-            ' empty table gives a single success element with 403. This method has no Finally, so
-            ' mydb is disposed only where a caller does it, as the shared GetList does.
+            ' empty table gives a single success element with 403. mydb is disposed only where a
+            ' caller does it, as the shared GetList does.
             Dim myUser As New General.Registration(mydb)
 
             Try
@@ -473,8 +466,6 @@ Public Class Vehicle
 
                 Return List
             Finally
-                ' On this path this is the only Dispose call, since the instance GetList has no
-                ' Finally.
                 mydb.Dispose()
             End Try
         End Function

@@ -7,10 +7,10 @@ Partial Public Class WorkshopERP
 
     Partial Public Class Orders
         ''' <summary>
-        ''' Shared, so there is one value for all instances and calls. The instance methods below
-        ''' query and dispose this field, not a local database.
+        ''' Each instance keeps the database it was given; the instance methods below query it,
+        ''' and whoever opened it disposes it.
         ''' </summary>
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
 
         ''' <summary>
         ''' Checks user, password and device for "frmWerkstattauftrag" before listing. The filters
@@ -397,9 +397,6 @@ Partial Public Class WorkshopERP
                 myOrder.Freifeld18 = ""
                 myOrder.Freifeld19 = ""
                 Return myOrder
-            Finally
-                ' The shared database field is disposed on every path, including success.
-                mydb.Dispose()
             End Try
 
         End Function

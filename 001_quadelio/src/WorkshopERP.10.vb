@@ -137,10 +137,6 @@ Partial Public Class WorkshopERP
                 resp(0).freieArtikeleinheit = ""
                 resp(0).Bemerkung = ""
                 Return resp
-            Finally
-                ' Runs on every exit, success or error, so mydb is disposed once the list has been
-                ' built or the error recorded.
-                mydb.Dispose()
             End Try
         End Function
 
@@ -354,8 +350,8 @@ Partial Public Class WorkshopERP
         End Function
 
         ''' <summary>
-        ''' Deletes labour line ID. Unlike the list methods, the write methods never dispose mydb,
-        ''' so the caller keeps ownership of it.
+        ''' Deletes labour line ID. The instance methods never dispose mydb, so the caller keeps
+        ''' ownership of it.
         ''' </summary>
         Public Function DeleteOrderWorkPosition(ID As Integer, User As String) As General.General_Response
             Dim resp As General.General_Response
@@ -509,9 +505,6 @@ Partial Public Class WorkshopERP
                 resp(0).Mengeneinheit = ""
                 resp(0).Bemerkung = ""
                 Return resp
-            Finally
-                ' As in the part list, mydb is disposed on every exit from this method.
-                mydb.Dispose()
             End Try
         End Function
 
@@ -683,14 +676,10 @@ Partial Public Class WorkshopERP
     Partial Public Class Items
 
         ''' <summary>
-        ''' Shared, so one database serves every Items instance.
+        ''' Each Items instance keeps the database it was given.
         ''' </summary>
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
 
-        ''' <summary>
-        ''' Assigning the shared field means constructing any Items replaces the database for all
-        ''' existing Items instances too.
-        ''' </summary>
         Public Sub New(db As General.Database)
             Try
                 mydb = db

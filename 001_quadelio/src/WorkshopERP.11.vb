@@ -108,8 +108,6 @@ Partial Public Class WorkshopERP
                 mdata_response.Mengeneinheit = ""
                 mdata_response.LetzterLieferant = ""
                 Return mdata_response
-            Finally
-                mydb.Dispose()
             End Try
         End Function
         Public Shared Function GetMasterDataID(ByVal ConnectionString As String, ByVal ArtikelID As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As MasterData_Response
@@ -254,8 +252,6 @@ Partial Public Class WorkshopERP
                 mdata_responses(0).Mengeneinheit = ""
                 mdata_responses(0).LetzterLieferant = ""
                 Return mdata_responses
-            Finally
-                mydb.Dispose()
             End Try
         End Function
         Public Shared Function GetMasterDataMatchcode(ByVal ConnectionString As String, ByVal Matchcode As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As MasterData_Response()
@@ -365,8 +361,6 @@ Partial Public Class WorkshopERP
                 stock_data(0).LagerNr = ""
                 stock_data(0).Kurzbezeichnung = ""
                 Return stock_data
-            Finally
-                mydb.Dispose()
             End Try
         End Function
         Public Shared Function GetStockData(ByVal ConnectionString As String, ByVal User As String, ByVal Password As String, _
@@ -469,7 +463,6 @@ Partial Public Class WorkshopERP
                 response.IsSuccessful = False
                 response.Message = ex.Message
                 response.MessageID = -1
-                mydb.Dispose()
             End Try
             Return response
         End Function

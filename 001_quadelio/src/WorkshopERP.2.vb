@@ -491,7 +491,7 @@ Partial Public Class WorkshopERP
 
     Partial Public Class Faults
 
-        Private Shared mydb As General.Database
+        Private mydb As General.Database
 
         Public Sub New(ByVal db As General.Database)
             Try

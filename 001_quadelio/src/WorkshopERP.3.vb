@@ -16,8 +16,7 @@ Partial Public Class WorkshopERP
         ''' </summary>
         Public Shared Function DeleteFault(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As General_Response
 
-            ' This local connection hides the shared mydb field for the rest of this method, so
-            ' the Finally below disposes only this one.
+            ' This method's own connection, which the Finally below disposes.
             Dim mydb As New Database(ConnectionString)
             Dim mReg As New Registration(mydb)
             Dim mValidate As General_Response
@@ -62,7 +61,7 @@ Partial Public Class WorkshopERP
         ''' <summary>
         ''' Builds the fault query, checks the user's list right and returns an array whose element
         ''' 0 is always a status row. On success, data rows follow from index 1. It reads through
-        ''' the shared mydb field, not a local connection.
+        ''' this instance's mydb field, not a local connection.
         ''' </summary>
         Public Function GetList(SortByField As String, User As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Fault_Response()
             Dim myReg As New Registration(mydb)
@@ -453,10 +452,6 @@ Partial Public Class WorkshopERP
                 myList(0).Freifeld18 = ""
                 myList(0).Freifeld19 = ""
                 GetList = myList
-            Finally
-                ' Runs on every exit path, including after either handler has built its error
-                ' response.
-                mydb.Dispose()
             End Try
 
         End Function
@@ -467,7 +462,7 @@ Partial Public Class WorkshopERP
         ''' a list needs both permissions.
         ''' </summary>
         Public Shared Function GetList(ConnectionString As String, SortByField As String, User As String, Password As String, DeviceID As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Fault_Response()
-            ' This local connection hides the shared mydb field within this method.
+            ' This method's own connection.
             Dim mydb As New Database(ConnectionString)
             Dim mReg As New Registration(mydb)
             Dim mValidate As General_Response

@@ -19,7 +19,7 @@ Partial Public Class WorkshopERP
         Public Function GetDetails(ID As Integer, User As String) As WorkshopERP.Faults.Fault_Response
 
             Dim myreturn As Fault_Response
-            ' Registration works on the shared mydb, which the Finally below disposes.
+            ' Registration works on this instance's mydb, which the caller disposes.
             Dim myreg As General.Registration = New General.Registration(mydb)
             Dim myr As General.General_Response
             Dim myreader As OleDbDataReader
@@ -184,8 +184,6 @@ Partial Public Class WorkshopERP
                     myreturn.Freifeld18 = ""
                     myreturn.Freifeld19 = ""
                 End If
-                ' The Finally below still runs after this Return, so mydb is already disposed when
-                ' the caller receives the result.
                 Return myreturn
 
             Catch ex As SqlException
@@ -260,8 +258,6 @@ Partial Public Class WorkshopERP
                 myreturn.Freifeld18 = ""
                 myreturn.Freifeld19 = ""
                 Return myreturn
-            Finally
-                mydb.Dispose()
             End Try
 
         End Function
@@ -414,9 +410,7 @@ Partial Public Class WorkshopERP
 
                     If myreader.HasRows Then
                         myreader.Read()
-                        ' GetDetails checks "frmMangel" a second time and disposes mydb in its
-                        ' Finally before control returns here. Nothing after this call may use
-                        ' mydb.
+                        ' GetDetails checks "frmMangel" a second time.
                         myreturn = GetDetails(CType(myreader("MangelID"), Integer), User)
                     Else
                         myreturn.IsSuccessful = False
@@ -564,8 +558,6 @@ Partial Public Class WorkshopERP
                 myreturn.Freifeld18 = ""
                 myreturn.Freifeld19 = ""
                 Return myreturn
-            Finally
-                mydb.Dispose()
             End Try
 
         End Function
@@ -787,8 +779,6 @@ Partial Public Class WorkshopERP
                 myreturn.MessageID = -1
             End Try
 
-            ' This method has no Finally and leaves mydb undisposed, unlike GetDetails and
-            ' GetDetailsByDC.
             Return myreturn
 
         End Function

@@ -308,8 +308,6 @@ Partial Public Class WorkshopERP
                 result2(0).Base64Stream = ""
 
                 Return result2
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 

@@ -448,11 +448,6 @@ Partial Public Class WorkshopERP
                 rv(0).Freifeld19 = ""
                 Return rv
 
-            Finally
-                ' Finally runs on every path, after any of the Return statements and after either
-                ' catch. It disposes the shared mydb instance that both the right check and the
-                ' query used in this call.
-                mydb.Dispose()
             End Try
         End Function
 

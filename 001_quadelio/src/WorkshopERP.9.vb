@@ -336,9 +336,6 @@ Partial Public Class WorkshopERP
                 myList(0).Thumbnail = ""
                 myList(0).Base64Stream = ""
                 GetOrderDocuments = myList
-            Finally
-                ' The shared Database is disposed on every path here, including success.
-                mydb.Dispose()
             End Try
 
 

@@ -118,8 +118,6 @@ Partial Public Class WorkshopERP
             Dim MyResponse As General.General_Response
             Dim MyRegistration = New General.Registration(mydb)
 
-            Try
-
                 ' The query text is built before the permission check but runs only after it
                 ' succeeds.
                 SqlSelect = "SELECT * FROM abfr_artikellagerstellen WHERE ArtikelID=" & Str(ArtikelID)
@@ -214,12 +212,6 @@ Partial Public Class WorkshopERP
 
                     GetItemStockPositions = MyReturn
                 End Try
-
-            Finally
-                ' Runs on every path, including the early error returns, so mydb is disposed after
-                ' each call.
-                mydb.Dispose()
-            End Try
         End Function
 
         ''' <summary>
@@ -289,7 +281,6 @@ Partial Public Class WorkshopERP
             Dim MyResponse As General.General_Response
             Dim MyRegistration = New General.Registration(mydb)
 
-            Try
                 If ArtikelID > 0 Then
                     SqlSelect = "SELECT * FROM abfr_inventur WHERE ArtikelID=" & Str(ArtikelID) & " ORDER BY ArtikelID"
                 Else
@@ -397,10 +388,6 @@ Partial Public Class WorkshopERP
 
                     GetItemInventoryList = MyReturn
                 End Try
-
-            Finally
-                mydb.Dispose()
-            End Try
         End Function
 
         Public Shared Function GetItemInventoryList(ConnectionString As String,
@@ -580,8 +567,6 @@ Partial Public Class WorkshopERP
 
                 GetStockInventoryList = MyReturn
 
-            Finally
-                mydb.Dispose()
             End Try
         End Function
 
@@ -642,8 +627,7 @@ Partial Public Class WorkshopERP
 
         ''' <summary>
         ''' Records one counted quantity for an item at a location. It only inserts; no check for an
-        ''' existing count for the same item, location or date is made here. Unlike the listing
-        ''' methods, mydb is not disposed at the end.
+        ''' existing count for the same item, location or date is made here.
         ''' </summary>
         Public Function CreateInventoryPosition(ArtikelID As Integer,
                                                 Lagerstelle As String,

@@ -14,10 +14,9 @@ Partial Public Class WorkshopERP
 #Region "Declarations"
 
         ''' <summary>
-        ''' Shared field: every Warehouse constructed replaces the database used by all instances,
-        ''' including those created by the Shared entry points.
+        ''' Each Warehouse instance keeps the database it was given.
         ''' </summary>
-        Private Shared mydb As Database
+        Private mydb As Database
 
 #End Region
 
