@@ -43,9 +43,9 @@ Partial Public Class FleetERP
 							If (Datum = Nothing) Then
 								sqlDatum = "NULL, '"
 							Else
-								sqlDatum = "'" & Datum & "', '"
+								sqlDatum = "'" & Datum.ToString("s") & "', '"
 							End If
-							sql = "INSERT INTO UnfallDokumente (UnfallID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & UnfallID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(dPath & Dateiname, "'", "''") & "', '" & PersonalID.ToString & "', " & sqlDatum & Replace(User, "'", "''") & "', '" & Now() & "')"
+							sql = "INSERT INTO UnfallDokumente (UnfallID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & UnfallID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(dPath & Dateiname, "'", "''") & "', '" & PersonalID.ToString & "', " & sqlDatum & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 							gResult = mydb.ExecuteSQL(sql)
 							Dim dr As Data.OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
 							dr.Read()
@@ -115,7 +115,7 @@ Partial Public Class FleetERP
 			Try
 				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
-					Dim sql As String = "UPDATE UnfallDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID.ToString & " ', Datum='" & Datum & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' WHERE ID=" & ID
+					Dim sql As String = "UPDATE UnfallDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID.ToString & " ', Datum='" & Datum.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 					gResult = mydb.ExecuteSQL(sql)
 					If (gResult.IsSuccessful) Then
 						UpdateAccidentDocument.IsSuccessful = True

@@ -620,27 +620,27 @@ Public Class General
                     If Freifeld20 = Nothing Then
                         SQLFreifeld20 = "NULL"
                     Else
-                        SQLFreifeld20 = "'" & Freifeld20 & "'"
+                        SQLFreifeld20 = "'" & Freifeld20.ToString("s") & "'"
                     End If
                     If Freifeld21 = Nothing Then
                         SQLFreifeld21 = "NULL"
                     Else
-                        SQLFreifeld21 = "'" & Freifeld21 & "'"
+                        SQLFreifeld21 = "'" & Freifeld21.ToString("s") & "'"
                     End If
                     If Freifeld22 = Nothing Then
                         SQLFreifeld22 = "NULL"
                     Else
-                        SQLFreifeld22 = "'" & Freifeld22 & "'"
+                        SQLFreifeld22 = "'" & Freifeld22.ToString("s") & "'"
                     End If
                     If Freifeld23 = Nothing Then
                         SQLFreifeld23 = "NULL"
                     Else
-                        SQLFreifeld23 = "'" & Freifeld23 & "'"
+                        SQLFreifeld23 = "'" & Freifeld23.ToString("s") & "'"
                     End If
                     If Freifeld24 = Nothing Then
                         SQLFreifeld24 = "NULL"
                     Else
-                        SQLFreifeld24 = "'" & Freifeld24 & "'"
+                        SQLFreifeld24 = "'" & Freifeld24.ToString("s") & "'"
                     End If
                     Datatable = QuoteIdentifier(Datatable)
                     IDColumn = QuoteIdentifier(IDColumn)
@@ -677,7 +677,7 @@ Public Class General
                                     "Freifeld28='" & Freifeld28 & "', " & _
                                     "Freifeld29='" & Freifeld29 & "', " & _
                                     "LetzterZugriff_Benutzer=?, " & _
-                                    "LetzterZugriff_Datum='" & Now() & "' " & _
+                                    "LetzterZugriff_Datum='" & Now().ToString("s") & "' " & _
                                     "WHERE " & IDColumn & "=" & ID
                     Else
                         SQLString = "INSERT INTO " & Datatable & " (" & _
@@ -748,7 +748,7 @@ Public Class General
                                     "'" & Freifeld28 & "', " & _
                                     "'" & Freifeld29 & "', " & _
                                     "?, " & _
-                                    "'" & Now() & "'" & _
+                                    "'" & Now().ToString("s") & "'" & _
                                     ")"
                     End If
                     myResponse = mydb.ExecuteSQL(SQLString, _
@@ -1395,7 +1395,7 @@ Public Class General
                                      "Webservice=1, " & _
                                      "Aktivierungscode=NULL, " & _
                                      "LetzterZugriff_Benutzer=?, " & _
-                                     "LetzterZugriff_Datum='" & Now() & "' " & _
+                                     "LetzterZugriff_Datum='" & Now().ToString("s") & "' " & _
                                      "WHERE GeräteID=? AND Aktivierungscode=?"
                             myResponse = myDB.ExecuteSQL(sSQL, GeräteID, Kurzbezeichnung, User, Aktivierungscode, Aktivierungscode)
                             If myResponse.IsSuccessful Then

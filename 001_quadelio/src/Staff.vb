@@ -233,7 +233,7 @@ Public Class Staff
                         ' branch must be matched in the concatenation below.
                         myErledigtDatum = "NULL, '"
                     Else
-                        myErledigtDatum = "'" & ErledigtDatum & "', '"
+                        myErledigtDatum = "'" & ErledigtDatum.ToString("s") & "', '"
                     End If
                     Dim myDatum As String
                     If Datum = CDate("00:00:00") Then
@@ -242,7 +242,7 @@ Public Class Staff
                         ' quote.
                         myDatum = "NULL, '"
                     Else
-                        myDatum = "'" & Datum & "', '"
+                        myDatum = "'" & Datum.ToString("s") & "', '"
                     End If
 
                     ' Values are matched to columns by position, so the column list and the value
@@ -250,9 +250,9 @@ Public Class Staff
                     ' LetzterZugriff_Benutzer receives DeviceID, while CreatePosition writes User
                     ' into the same column. A Double concatenated into a string takes the current
                     ' culture's decimal separator; the Replace turns a comma into a dot, e.g.
-                    ' 8,6821 becomes 8.6821. Dates and Now() are written in the current culture's
-                    ' default format, so the database must accept that text.
-                    mySQL = "INSERT INTO AbfahrtskontrolleKopf (PersonalNr, KFZNr, Kontrolldatum, Kontrollort, Longitude, Latitude, Kurzbezeichnung, Kilometerstand, Erledigt, ErledigtDatum, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & PersonalNr & "', '" & KFZNr & "', '" & Kontrolldatum & "', '" & Replace(Kontrollort, "'", "''") & "', '" & Replace(Longitude, ",", ".") & "', '" & Replace(Latitude, ",", ".") & "', '" & Replace(Kurzbezeichnung, "'", "''") & "', '" & Kilometerstand & "', '" & Erledigt & "', " & myErledigtDatum & PersonalID & "', " & myDatum & Replace(DeviceID, "'", "''") & "', '" & Now() & "')"
+                    ' 8,6821 becomes 8.6821. Dates and Now() are written in the ISO 8601 form
+                    ' ("s"), which the database reads the same under every language.
+                    mySQL = "INSERT INTO AbfahrtskontrolleKopf (PersonalNr, KFZNr, Kontrolldatum, Kontrollort, Longitude, Latitude, Kurzbezeichnung, Kilometerstand, Erledigt, ErledigtDatum, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & PersonalNr & "', '" & KFZNr & "', '" & Kontrolldatum.ToString("s") & "', '" & Replace(Kontrollort, "'", "''") & "', '" & Replace(Longitude, ",", ".") & "', '" & Replace(Latitude, ",", ".") & "', '" & Replace(Kurzbezeichnung, "'", "''") & "', '" & Kilometerstand & "', '" & Erledigt & "', " & myErledigtDatum & PersonalID & "', " & myDatum & Replace(DeviceID, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -330,13 +330,13 @@ Public Class Staff
                         ' Ergebnis True gives "..., NULL, 'True', ...".
                         myErledigtDatum = "NULL, '"
                     Else
-                        myErledigtDatum = "'" & ErledigtDatum & "', '"
+                        myErledigtDatum = "'" & ErledigtDatum.ToString("s") & "', '"
                     End If
 
                     ' A Boolean concatenated into SQL becomes the text True or False. The list
                     ' filters in GetList compare Erledigt with the same text, so both sides must
                     ' keep this form.
-                    mySQL = "INSERT INTO AbfahrtskontrollePositionen (AbfahrtskontrolleID, AbfahrtskontrolleAufgabeID, Erledigt, ErledigtDatum, Ergebnis, Zusatzangabe, MangelID, Bemerkung, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & AbfahrtskontrolleID & "', '" & AbfahrtskontrolleAufgabeID & "', '" & Erledigt & "', " & myErledigtDatum & Ergebnis & "', '" & Replace(Zusatzangabe, "'", "''") & "', '" & MangelID & "', '" & Replace(Bemerkung, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now() & "')"
+                    mySQL = "INSERT INTO AbfahrtskontrollePositionen (AbfahrtskontrolleID, AbfahrtskontrolleAufgabeID, Erledigt, ErledigtDatum, Ergebnis, Zusatzangabe, MangelID, Bemerkung, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & AbfahrtskontrolleID & "', '" & AbfahrtskontrolleAufgabeID & "', '" & Erledigt & "', " & myErledigtDatum & Ergebnis & "', '" & Replace(Zusatzangabe, "'", "''") & "', '" & MangelID & "', '" & Replace(Bemerkung, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -408,20 +408,20 @@ Public Class Staff
                     If ErledigtDatum = CDate("00:00:00") Then
                         myErledigtDatum = "NULL"
                     Else
-                        myErledigtDatum = "'" & ErledigtDatum & "'"
+                        myErledigtDatum = "'" & ErledigtDatum.ToString("s") & "'"
                     End If
                     Dim myDatum As String
                     If Datum = CDate("00:00:00") Then
                         myDatum = "NULL"
                     Else
-                        myDatum = "'" & Datum & "'"
+                        myDatum = "'" & Datum.ToString("s") & "'"
                     End If
 
                     ' Every column is overwritten on each call, so callers must pass the current
                     ' values of the fields they do not mean to change. In this form the date
                     ' fragments need no trailing comma or quote, since the following text begins
                     ' with ", PersonalID='".
-                    mySQL = "UPDATE AbfahrtskontrolleKopf SET PersonalNr='" & PersonalNr & "', KFZNr='" & KFZNr & "', Kontrolldatum='" & Kontrolldatum & "', Kontrollort='" & Replace(Kontrollort, "'", "''") & "', Longitude='" & Longitude & "', Latitude='" & Latitude & "', Kurzbezeichnung='" & Replace(Kurzbezeichnung, "'", "''") & "', Kilometerstand='" & Kilometerstand & "', Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", PersonalID='" & PersonalID & "', Datum=" & myDatum & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' WHERE ID=" & ID
+                    mySQL = "UPDATE AbfahrtskontrolleKopf SET PersonalNr='" & PersonalNr & "', KFZNr='" & KFZNr & "', Kontrolldatum='" & Kontrolldatum.ToString("s") & "', Kontrollort='" & Replace(Kontrollort, "'", "''") & "', Longitude='" & Longitude & "', Latitude='" & Latitude & "', Kurzbezeichnung='" & Replace(Kurzbezeichnung, "'", "''") & "', Kilometerstand='" & Kilometerstand & "', Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", PersonalID='" & PersonalID & "', Datum=" & myDatum & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -489,13 +489,13 @@ Public Class Staff
                     If ErledigtDatum = CDate("00:00:00") Then
                         myErledigtDatum = "NULL"
                     Else
-                        myErledigtDatum = "'" & ErledigtDatum & "'"
+                        myErledigtDatum = "'" & ErledigtDatum.ToString("s") & "'"
                     End If
 
                     ' All editable columns of the position are overwritten; the check header and
                     ' task link are not changed. An unset ErledigtDatum becomes NULL through the
                     ' sentinel above.
-                    mySQL = "UPDATE AbfahrtskontrollePositionen SET Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", Ergebnis='" & Ergebnis & "', Zusatzangabe='" & Replace(Zusatzangabe, "'", "''") & "', MangelID='" & MangelID & "', Bemerkung='" & Replace(Bemerkung, "'", "''") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' WHERE ID=" & ID
+                    mySQL = "UPDATE AbfahrtskontrollePositionen SET Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", Ergebnis='" & Ergebnis & "', Zusatzangabe='" & Replace(Zusatzangabe, "'", "''") & "', MangelID='" & MangelID & "', Bemerkung='" & Replace(Bemerkung, "'", "''") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -1181,13 +1181,13 @@ Public Class Staff
                             If Datum = CDate("00:00:00") Then
                                 myDatum = "NULL, '"
                             Else
-                                myDatum = "'" & Datum & "', '"
+                                myDatum = "'" & Datum.ToString("s") & "', '"
                             End If
 
                             ' Pfad stores the full path as it was at creation. Reads use the
                             ' stored path as is, so a later change to parameter 8003 does not move
                             ' or hide existing documents.
-                            mySQL = "INSERT INTO AbfahrtskontrolleDokumente (AbfahrtskontrolleID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & AbfahrtskontrolleID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(myFilePath & Dateiname, "'", "''") & "', '" & PersonalID & "', " & myDatum & Replace(User, "'", "''") & "', '" & Now() & "')"
+                            mySQL = "INSERT INTO AbfahrtskontrolleDokumente (AbfahrtskontrolleID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & AbfahrtskontrolleID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(myFilePath & Dateiname, "'", "''") & "', '" & PersonalID & "', " & myDatum & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                             myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -1261,7 +1261,7 @@ Public Class Staff
                 myResponse = Registration.ValidateRight(User, "frmPersonalAbfahrtskontrollen")
                 If myResponse.IsSuccessful Then
 
-                    Dim mySQL As String = "UPDATE AbfahrtskontrolleDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID & " ', Datum='" & Datum & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' WHERE ID=" & ID
+                    Dim mySQL As String = "UPDATE AbfahrtskontrolleDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID & " ', Datum='" & Datum.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -1622,7 +1622,7 @@ Public Class Staff
                     ' does not parse throws and the general Catch returns -1. Field 3 becomes
                     ' LetzterZugriff_Benutzer, which GetDriverLicenseAnalysis filters by
                     ' ForDeviceID.
-                    mySQL = "INSERT INTO PersonalFührerscheinkontrollen (PersonalNr, Kontrollzeitpunkt, Bemerkung, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & myResults("PersonalNr") & "', '" & CDate(myCSV(1) & " " & myCSV(2)) & "', 'FS-KONTROLLE ERFOLGREICH', '" & Replace(myCSV(3), "'", "''") & "', '" & Now() & "')"
+                    mySQL = "INSERT INTO PersonalFührerscheinkontrollen (PersonalNr, Kontrollzeitpunkt, Bemerkung, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & myResults("PersonalNr") & "', '" & CDate(myCSV(1) & " " & myCSV(2)).ToString("s") & "', 'FS-KONTROLLE ERFOLGREICH', '" & Replace(myCSV(3), "'", "''") & "', '" & Now().ToString("s") & "')"
 
                     '-------------------- Aktion -------------------------------------------------------------------------
                     Dim myResponse As General_Response = mydb.ExecuteSQL(mySQL)

@@ -16,7 +16,7 @@ Partial Public Class WorkshopERP
                 '---- End: Is the User permitted to do this?
                 If [return].IsSuccessful = True Then
                     Dim sql As String = "INSERT INTO Zeiterfassung (WAID, PersonalID, Beginn, Ende, GeräteID, LetzterZugriff_Benutzer, LetzterZugriff_Datum) " & _
-                                        "VALUES ('" & WAID & "', '" & PersonalID & "', '" & Beginn & "', '" & Ende & "', '" & Replace(GeräteID, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now() & "')"
+                                        "VALUES ('" & WAID & "', '" & PersonalID & "', '" & Beginn.ToString("s") & "', '" & Ende.ToString("s") & "', '" & Replace(GeräteID, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
                     [return] = mydb.ExecuteSQL(sql)
                     ' @@IDENTITY is scoped to the session, so it must be read on the same mydb
                     ' straight after the insert, with nothing run in between.
@@ -91,7 +91,7 @@ Partial Public Class WorkshopERP
                 '---- End: Is the User permitted to do this?
                 If [return].IsSuccessful = True Then
                     ' WAID is not in the SET list, so a booking always stays on its order.
-                    Dim sql As String = "UPDATE Zeiterfassung SET PersonalID='" & PersonalID & "', Beginn='" & Beginn & "', Ende='" & Ende & "', GeräteID='" & Replace(GeräteID, "'", "''") & " ', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' " & _
+                    Dim sql As String = "UPDATE Zeiterfassung SET PersonalID='" & PersonalID & "', Beginn='" & Beginn.ToString("s") & "', Ende='" & Ende.ToString("s") & "', GeräteID='" & Replace(GeräteID, "'", "''") & " ', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' " & _
                                         "WHERE ID=" & ID
                     [return] = mydb.ExecuteSQL(sql)
                     '<---- 20131212
@@ -114,7 +114,7 @@ Partial Public Class WorkshopERP
                             ' Hours becomes text in the current culture. Under a comma decimal
                             ' culture 2.75 turns into "2,75", so the comma is swapped for a point
                             ' before it goes into the SQL.
-                            sql = "UPDATE Zeiterfassung SET IndustrieStd='" & Replace(Hours, ",", ".") & " ', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' " & _
+                            sql = "UPDATE Zeiterfassung SET IndustrieStd='" & Replace(Hours, ",", ".") & " ', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' " & _
                                         "WHERE ID=" & ID
                             ' This overwrites [return], so the outcome reported below is the hours
                             ' update whenever it runs.

@@ -570,16 +570,15 @@ Partial Public Class WorkshopERP
                                 ' for "no date" and is stored as NULL.
                                 DatumSQL = "NULL, '"
                             Else
-                                ' Converting a DateTime to String follows the current culture, so
-                                ' the literal's format depends on the culture the process runs
-                                ' under.
-                                DatumSQL = "'" & Datum & "', '"
+                                ' The ISO 8601 form ("s") does not depend on the culture the
+                                ' process runs under.
+                                DatumSQL = "'" & Datum.ToString("s") & "', '"
                             End If
                             ' Single quotes in the description, the path and the user name are
                             ' doubled so each stays inside its string literal. WAID and PersonalID
                             ' are Integers and need no escaping. The stored path is the same
                             ' string the file was written to.
-                            SQL = "INSERT INTO WerkstattauftragDokumente (WAID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & WAID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(Pfad & Dateiname, "'", "''") & "', '" & PersonalID & "', " & DatumSQL & Replace(User, "'", "''") & "', '" & Now & "')"
+                            SQL = "INSERT INTO WerkstattauftragDokumente (WAID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & WAID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(Pfad & Dateiname, "'", "''") & "', '" & PersonalID & "', " & DatumSQL & Replace(User, "'", "''") & "', '" & Now.ToString("s") & "')"
                             Response = mydb.ExecuteSQL(SQL)
                             ' @@IDENTITY is the last identity value generated on this connection,
                             ' so this query must run directly after the INSERT on the same

@@ -205,10 +205,10 @@ Partial Public Class WorkshopERP
                     ' CStr of a Double follows the current culture, so under a decimal-comma
                     ' culture 12.5 becomes "12,5". The comma is replaced to give "12.5". CStr of a
                     ' Double adds no group separators, so the comma can only be the decimal mark.
-                    ' Quotes in User are doubled ("O'Neil" becomes "O''Neil"). CStr of Datum and
-                    ' Now is culture-formatted too. Every value, numbers included, is sent as a
-                    ' quoted literal.
-                    Dim sql As String = "INSERT INTO WerkstattauftragLohn (WAID, PersonalID, Datum, Menge, [E-Preis], Gesamtpreis, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & CStr(WAID) & "', '" & CStr(PersonalID) & "', '" & CStr(Datum) & "', '" & Replace(CStr(Menge), ",", ".") & "', '" & Replace(CStr(EPreis), ",", ".") & "', '" & Replace(CStr(Menge * EPreis), ",", ".") & "', '" & Replace(User, "'", "''") & "', '" & CStr(Now) & "')"
+                    ' Quotes in User are doubled ("O'Neil" becomes "O''Neil"). Datum and Now are
+                    ' written in the ISO 8601 form ("s"), whatever the culture. Every value,
+                    ' numbers included, is sent as a quoted literal.
+                    Dim sql As String = "INSERT INTO WerkstattauftragLohn (WAID, PersonalID, Datum, Menge, [E-Preis], Gesamtpreis, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & CStr(WAID) & "', '" & CStr(PersonalID) & "', '" & Datum.ToString("s") & "', '" & Replace(CStr(Menge), ",", ".") & "', '" & Replace(CStr(EPreis), ",", ".") & "', '" & Replace(CStr(Menge * EPreis), ",", ".") & "', '" & Replace(User, "'", "''") & "', '" & Now.ToString("s") & "')"
                     res = mydb.ExecuteSQL(sql)
                     ' @@IDENTITY gives the last identity made on this connection, including
                     ' identities made by triggers. It must run right after the insert, with no
@@ -289,7 +289,7 @@ Partial Public Class WorkshopERP
                 If res.IsSuccessful Then
                     ' The same decimal-comma and quote handling as the insert applies. ID goes in
                     ' unquoted through CStr, which adds no leading space.
-                    Dim sql As String = "UPDATE WerkstattauftragLohn SET PersonalID='" & CStr(PersonalID) & "', Datum='" & CStr(Datum) & "', Menge='" & Replace(CStr(Menge), ",", ".") & " ', [E-Preis]='" & Replace(CStr(EPreis), ",", ".") & "', Gesamtpreis='" & Replace(CStr(Menge * EPreis), ",", ".") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & CStr(Now) & "' WHERE ID=" & CStr(ID)
+                    Dim sql As String = "UPDATE WerkstattauftragLohn SET PersonalID='" & CStr(PersonalID) & "', Datum='" & Datum.ToString("s") & "', Menge='" & Replace(CStr(Menge), ",", ".") & " ', [E-Preis]='" & Replace(CStr(EPreis), ",", ".") & "', Gesamtpreis='" & Replace(CStr(Menge * EPreis), ",", ".") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now.ToString("s") & "' WHERE ID=" & CStr(ID)
                     res = mydb.ExecuteSQL(sql)
                     If res.IsSuccessful Then
                         resp.IsSuccessful = True

@@ -422,7 +422,7 @@ Partial Public Class WorkshopERP
                 If DataReader.HasRows Then
                     ' Update Pricelist position for this supplier
                     DataReader.Read()
-                    SQL = "UPDATE Artikelpreisliste SET LEK='" & Replace(EPreis, ",", ".") & "', Datum='" & Now & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now & "' " &
+                    SQL = "UPDATE Artikelpreisliste SET LEK='" & Replace(EPreis, ",", ".") & "', Datum='" & Now.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now.ToString("s") & "' " &
                         "WHERE ArtikelID=" & Str(ArtikelID) & " AND LieferantenID=" & Str(LieferantenNr)
                     db_response = mydb.ExecuteSQL(SQL)
                     If db_response.IsSuccessful Then
@@ -440,9 +440,9 @@ Partial Public Class WorkshopERP
                         "'" & ArtikelID & "', " &
                         "'" & LieferantenNr & "', " &
                         "'" & Replace(EPreis, ",", ".") & "', " &
-                        "'" & Now & "', " &
+                        "'" & Now.ToString("s") & "', " &
                         "'" & Replace(User, "'", "''") & "', " &
-                        "'" & Now & "')"
+                        "'" & Now.ToString("s") & "')"
                     db_response = mydb.ExecuteSQL(SQL)
                     If db_response.IsSuccessful Then
                         response.IsSuccessful = True

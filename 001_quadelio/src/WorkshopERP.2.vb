@@ -111,7 +111,7 @@ Partial Public Class WorkshopERP
                 myGeneralResponse = myReg.ValidateRight(User, "frmArtikel")
                 If (myGeneralResponse.IsSuccessful) Then
 
-                    SQL = "UPDATE Inventurliste SET IstBestand='" & Replace(IstBestand, ",", ".") & " ', Datum='" & Datum & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() & "' WHERE ArtikelID=" & ArtikelID & " AND Lagerstelle='" & Replace(Lagerstelle, "'", "''") & "'"
+                    SQL = "UPDATE Inventurliste SET IstBestand='" & Replace(IstBestand, ",", ".") & " ', Datum='" & Datum.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ArtikelID=" & ArtikelID & " AND Lagerstelle='" & Replace(Lagerstelle, "'", "''") & "'"
 
                     'and update Position:
                     myGeneralResponse = mydb.ExecuteSQL(SQL)
@@ -320,7 +320,7 @@ Partial Public Class WorkshopERP
 
                         SQL = "INSERT INTO Lagerbewegungen (Bewegart, ArtikelID, LieferantenID, Menge, [E-Preis], Lagerstelle, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES " &
                             "('" & 1 & "', '" & ArtikelID & "', '" & LieferantenNr & "', '" & Replace(Menge, ",", ".") & "', " &
-                            "'" & Replace(EPreis, ",", ".") & "', '" & Replace(Lagerstelle, "'", "''") & "', '" & Now() & "', '" & Replace(User, "'", "''") & "', '" & Now() & "')"
+                            "'" & Replace(EPreis, ",", ".") & "', '" & Replace(Lagerstelle, "'", "''") & "', '" & Now().ToString("s") & "', '" & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                         'and create Receiptposition:
                         myGeneralResponse = mydb.ExecuteSQL(SQL)
@@ -516,14 +516,14 @@ Partial Public Class WorkshopERP
                     If (ErledigtDatum = #12:00:00 AM#) Then
                         erledigtdatumSQL = "NULL, '"
                     Else
-                        erledigtdatumSQL = "'" & ErledigtDatum & "', '"
+                        erledigtdatumSQL = "'" & ErledigtDatum.ToString("s") & "', '"
                     End If
 
                     Dim SQL As String = "INSERT INTO MangelKopf (KFZNr, MNr, MBez, Kilometerstand, LauflEinheit, Datum, Zeitvorgabe, Erledigt, ErledigtDatum, " &
                         "PersonalID, FahrerID, Priorität, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES " &
-                        "('" & KFZNr & "', '" & Replace(MNr, "'", "''") & "', '" & Replace(MBez, "'", "''") & "', '" & Kilometerstand & "', '" & LauflEinheit & "', '" & Datum & "', " &
+                        "('" & KFZNr & "', '" & Replace(MNr, "'", "''") & "', '" & Replace(MBez, "'", "''") & "', '" & Kilometerstand & "', '" & LauflEinheit & "', '" & Datum.ToString("s") & "', " &
                         "'" & Zeitvorgabe & "', '" & Erledigt & "', " &
-                        erledigtdatumSQL & PersonalID & "', '" & FahrerID & "', '" & Replace(Priorität, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now() & "')"
+                        erledigtdatumSQL & PersonalID & "', '" & FahrerID & "', '" & Replace(Priorität, "'", "''") & "', '" & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                     'and create Fault:
                     myGeneralResponse = mydb.ExecuteSQL(SQL)
@@ -612,13 +612,13 @@ Partial Public Class WorkshopERP
                     If (ErledigtDatum = #12:00:00 AM#) Then
                         erledigtdatumSQL = "NULL"
                     Else
-                        erledigtdatumSQL = "'" & ErledigtDatum & "'"
+                        erledigtdatumSQL = "'" & ErledigtDatum.ToString("s") & "'"
                     End If
 
                     Dim SQL As String = "UPDATE MangelKopf SET KFZNr='" & KFZNr & "', MNr='" & Replace(MNr, "'", "''") & "', MBez='" & Replace(MBez, "'", "''") & "', Kilometerstand='" & Kilometerstand & "', " &
-                        "LauflEinheit='" & LauflEinheit & "', Datum='" & Datum & "', Zeitvorgabe='" & Zeitvorgabe & "', Erledigt='" & Erledigt & "', " &
+                        "LauflEinheit='" & LauflEinheit & "', Datum='" & Datum.ToString("s") & "', Zeitvorgabe='" & Zeitvorgabe & "', Erledigt='" & Erledigt & "', " &
                         "ErledigtDatum=" & erledigtdatumSQL & ", PersonalID='" & PersonalID & " ', FahrerID='" & FahrerID & "', " &
-                        "Priorität='" & Replace(Priorität, "'", "''") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now() &
+                        "Priorität='" & Replace(Priorität, "'", "''") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") &
                         "' WHERE ID=" & ID
 
                     'and update fault:

@@ -729,14 +729,13 @@ Partial Public Class WorkshopERP
                             If Datum = Nothing Then
                                 datenfeld = "NULL, '"
                             Else
-                                ' The Date is turned into text in the current culture's format,
-                                ' and Now below is converted the same way. The database must
-                                ' accept that format.
-                                datenfeld = "'" & Datum & "', '"
+                                ' The Date is written in the ISO 8601 form ("s"), as is Now
+                                ' below, whatever the culture.
+                                datenfeld = "'" & Datum.ToString("s") & "', '"
                             End If
                             ' Neuen MangelDokumente Eintrag erstellen
                             mySQL = "INSERT INTO MangelDokumente (MAID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) " _
-                            & "VALUES ('" & MAID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(pfad & Dateiname, "'", "''") & "', '" & PersonalID & "', " & datenfeld & Replace(User, "'", "''") & "', '" & Now & "')"
+                            & "VALUES ('" & MAID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(pfad & Dateiname, "'", "''") & "', '" & PersonalID & "', " & datenfeld & Replace(User, "'", "''") & "', '" & Now.ToString("s") & "')"
                             myr = mydb.ExecuteSQL(mySQL)
                             ' Letzte ID holen
                             Dim myreader As OleDbDataReader

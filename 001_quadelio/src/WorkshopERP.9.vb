@@ -32,15 +32,15 @@ Partial Public Class WorkshopERP
                 myResponse = myReg.ValidateRight(User, "frmWAErfassen")
                 If myResponse.IsSuccessful Then
 
-                    ' Datum and Now() are turned into text in the current culture's date format,
-                    ' so the database has to accept that format. Replace doubles single quotes, so
-                    ' a value such as Rad's is stored as written instead of ending the literal.
+                    ' Datum and Now() are written in the ISO 8601 form ("s"), whatever the culture.
+                    ' Replace doubles single quotes, so a value such as Rad's is stored as written
+                    ' instead of ending the literal.
                     sSql = "UPDATE WerkstattauftragDokumente" &
                         " SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "'" &
                         ", PersonalID='" & PersonalID & " '" &
-                        ", Datum='" & Datum & "'" &
+                        ", Datum='" & Datum.ToString("s") & "'" &
                         ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" &
-                        ", LetzterZugriff_Datum='" & Now() & "'" &
+                        ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" &
                         " WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(sSql)
@@ -447,7 +447,7 @@ Partial Public Class WorkshopERP
                             "', '" & Replace(EPreis, ",", ".") &
                             "', '" & Replace(Menge * EPreis, ",", ".") &
                             "', '" & Replace(User, "'", "''") &
-                            "', '" & Now() &
+                            "', '" & Now().ToString("s") &
                             "')"
 
                         ' For items that keep stock, myResponse is replaced by the movement
@@ -479,9 +479,9 @@ Partial Public Class WorkshopERP
                                 "', '" & Replace(Menge, ",", ".") &
                                 "', '" & Replace(EPreis, ",", ".") &
                                 "', '" & Replace(Lagerstelle, "'", "''") &
-                                "', '" & Now() &
+                                "', '" & Now().ToString("s") &
                                 "', '" & Replace(User, "'", "''") &
-                                "', '" & Now() &
+                                "', '" & Now().ToString("s") &
                                 "')"
 
                             myResponse = mydb.ExecuteSQL(sSql)
@@ -623,7 +623,7 @@ Partial Public Class WorkshopERP
                         & ", [E-Preis]='" & Replace(EPreis, ",", ".") & "'" _
                         & ", Gesamtpreis='" & Replace(Menge * EPreis, ",", ".") & "'" _
                         & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" _
-                        & ", LetzterZugriff_Datum='" & Now() & "'" _
+                        & ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" _
                         & " WHERE ID=" & ID
 
                         myResponse = mydb.ExecuteSQL(sSql)
@@ -640,7 +640,7 @@ Partial Public Class WorkshopERP
                                 & ", [E-Preis]='" & Replace(EPreis, ",", ".") & "'" _
                                 & ", Lagerstelle='" & Replace(Lagerstelle, "'", "''") & "'" _
                                 & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" _
-                                & ", LetzterZugriff_Datum='" & Now() & "'" _
+                                & ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" _
                                 & " WHERE MR=0 AND BW=0 AND WAPosID=" & ID
 
                             myResponse = mydb.ExecuteSQL(sSql)

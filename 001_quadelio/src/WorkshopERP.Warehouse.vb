@@ -651,9 +651,9 @@ Partial Public Class WorkshopERP
                                    "'" & ArtikelID & "', " &
                                    "'" & EscapeSqlText(Lagerstelle) & "', " &
                                    "'" & Replace(IstBestand, ",", ".") & "', " &
-                                   "'" & Datum & "', " &
+                                   "'" & Datum.ToString("s") & "', " &
                                    "'" & EscapeSqlText(User) & "', " &
-                                   "'" & Now() & "')"
+                                   "'" & Now().ToString("s") & "')"
 
                     ' A failed insert returns the database layer's message and ID unchanged.
                     ' Success returns MessageID 660.

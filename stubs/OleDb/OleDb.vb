@@ -180,19 +180,25 @@ Namespace Global.System.Data.OleDb
             Return Regex.Replace(sql, "'(?:[^']|'')*'", AddressOf TranslateLiteral)
         End Function
 
-        ''' <summary>'True'/'False' as SQL Server converts them to bit; a Date written as text in the current culture.</summary>
+        ''' <summary>
+        ''' 'True'/'False' as SQL Server converts them to bit; a Date written as text in month/day/year
+        ''' order (as the invariant and the en-US culture write it), which is how SQL Server with its
+        ''' default language us_english reads date text, whatever the client's culture.
+        ''' </summary>
         Private Shared Function TranslateLiteral(literal As Match) As String
             Dim text As String = literal.Value.Substring(1, literal.Value.Length - 2)
             If String.Equals(text, "True", StringComparison.OrdinalIgnoreCase) Then Return "1"
             If String.Equals(text, "False", StringComparison.OrdinalIgnoreCase) Then Return "0"
-            Dim f As DateTimeFormatInfo = CultureInfo.CurrentCulture.DateTimeFormat
-            Dim value As Date
-            If Date.TryParseExact(text, {f.ShortDatePattern & " " & f.LongTimePattern, f.ShortDatePattern}, CultureInfo.CurrentCulture, DateTimeStyles.None, value) Then
-                Return "'" & value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
-            End If
-            If Date.TryParseExact(text, f.LongTimePattern, CultureInfo.CurrentCulture, DateTimeStyles.None, value) Then
-                Return "'" & value.ToString("HH:mm:ss", CultureInfo.InvariantCulture) & "'"
-            End If
+            For Each language As CultureInfo In {CultureInfo.InvariantCulture, CultureInfo.GetCultureInfo("en-US")}
+                Dim f As DateTimeFormatInfo = language.DateTimeFormat
+                Dim value As Date
+                If Date.TryParseExact(text, {f.ShortDatePattern & " " & f.LongTimePattern, f.ShortDatePattern}, language, DateTimeStyles.None, value) Then
+                    Return "'" & value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
+                End If
+                If Date.TryParseExact(text, f.LongTimePattern, language, DateTimeStyles.None, value) Then
+                    Return "'" & value.ToString("HH:mm:ss", CultureInfo.InvariantCulture) & "'"
+                End If
+            Next
             Return literal.Value
         End Function
     End Class
