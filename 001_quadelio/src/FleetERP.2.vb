@@ -24,7 +24,8 @@ Partial Public Class FleetERP
 					gResult = mydb.ExecuteSQL(sql)
 					Dim dr As Data.OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
 					dr.Read()
-					CreateAccident.Identity = dr.Item("ID")
+					If (gResult.IsSuccessful) Then CreateAccident.Identity = dr.Item("ID")
+					dr.Close()
 					If (gResult.IsSuccessful) Then
 						CreateAccident.IsSuccessful = True
 						CreateAccident.Message = "Accident successfully created"
@@ -157,15 +158,15 @@ Partial Public Class FleetERP
 					Dim sql As String = "DELETE FROM UnfallDokumente WHERE UnfallID=" & Str(ID)
 					gResult = mydb.ExecuteSQL(sql)
 					sql = "DELETE FROM UnfallFreifelder WHERE UnfallID=" & Str(ID)
-					gResult = mydb.ExecuteSQL(sql)
+					If (gResult.IsSuccessful) Then gResult = mydb.ExecuteSQL(sql)
 					sql = "DELETE FROM UnfallFremdrechnung WHERE UnfallID=" & Str(ID)
-					gResult = mydb.ExecuteSQL(sql)
+					If (gResult.IsSuccessful) Then gResult = mydb.ExecuteSQL(sql)
 					sql = "DELETE FROM UnfallWerkstattauftrag WHERE UnfallID=" & Str(ID)
-					gResult = mydb.ExecuteSQL(sql)
+					If (gResult.IsSuccessful) Then gResult = mydb.ExecuteSQL(sql)
 					sql = "DELETE FROM Fahrzeugkosten WHERE UnfallID=" & Str(ID)
-					gResult = mydb.ExecuteSQL(sql)
+					If (gResult.IsSuccessful) Then gResult = mydb.ExecuteSQL(sql)
 					sql = "DELETE FROM UnfallKopf WHERE ID=" & Str(ID)
-					gResult = mydb.ExecuteSQL(sql)
+					If (gResult.IsSuccessful) Then gResult = mydb.ExecuteSQL(sql)
 					If (gResult.IsSuccessful) Then
 						DeleteAccident.IsSuccessful = True
 						DeleteAccident.Message = "Accident successfully deleted"
@@ -278,7 +279,9 @@ Partial Public Class FleetERP
 							response(i).Unfallart = dt.Rows(i - 1)("Unfallart").ToString
 							response(i).Unfallartbez = dt.Rows(i - 1)("Unfallartbez").ToString
 							response(i).Bezeichnung = dt.Rows(i - 1)("Bezeichnung").ToString
-							response(i).FahrerID = dt.Rows(i - 1)("FahrerID")
+							If (Not IsDBNull(dt.Rows(i - 1)("FahrerID"))) Then
+								response(i).FahrerID = dt.Rows(i - 1)("FahrerID")
+							End If
 							response(i).FahrerNr = dt.Rows(i - 1)("FahrerNr").ToString
 							response(i).FahrerName = dt.Rows(i - 1)("FahrerName").ToString
 							response(i).UnfallDatum = dt.Rows(i - 1)("Unfalldatum")
@@ -616,6 +619,7 @@ Partial Public Class FleetERP
 						GetDetails.Freifeld18 = ""
 						GetDetails.Freifeld19 = ""
 					End If
+					dr.Close()
 				Else
 					GetDetails.IsSuccessful = gResult.IsSuccessful
 					GetDetails.Message = gResult.Message

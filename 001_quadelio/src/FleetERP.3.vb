@@ -49,7 +49,8 @@ Partial Public Class FleetERP
 							gResult = mydb.ExecuteSQL(sql)
 							Dim dr As Data.OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
 							dr.Read()
-							CreateAccidentDocument.Identity = dr.Item("ID")
+							If (gResult.IsSuccessful) Then CreateAccidentDocument.Identity = dr.Item("ID")
+							dr.Close()
 							If (gResult.IsSuccessful) Then
 								CreateAccidentDocument.IsSuccessful = True
 								CreateAccidentDocument.Message = "Accident successfully created"
@@ -115,7 +116,7 @@ Partial Public Class FleetERP
 			Try
 				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
-					Dim sql As String = "UPDATE UnfallDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID.ToString & " ', Datum='" & Datum.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
+					Dim sql As String = "UPDATE UnfallDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID.ToString & " ', Datum=" & If(Datum = Nothing, "NULL", "'" & Datum.ToString("s") & "'") & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 					gResult = mydb.ExecuteSQL(sql)
 					If (gResult.IsSuccessful) Then
 						UpdateAccidentDocument.IsSuccessful = True

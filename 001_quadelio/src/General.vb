@@ -49,6 +49,7 @@ Public Class General
             Try
                 adapter.Fill(dt)
             Catch ex As Exception
+                Throw
             End Try
             Return dt
         End Function
@@ -59,6 +60,7 @@ Public Class General
             Try
                 adapter.Fill(dt)
             Catch ex As Exception
+                Throw
             End Try
             Return dt
         End Function
@@ -213,15 +215,15 @@ Public Class General
 
         Public Function ThumbnailFromFileToBase64Stream(PathAndFileName As String) As String
             Try
-                Dim bmp As Bitmap
-                bmp = New Bitmap(New MemoryStream(File.ReadAllBytes(PathAndFileName)))
-                Dim ImgRatio As Single = bmp.Width / bmp.Height
-                Dim thumbImage As Image = bmp.GetThumbnailImage(120 * ImgRatio, 120, Nothing, IntPtr.Zero)
-                Dim mstream As New System.IO.MemoryStream()
-                thumbImage.Save(mstream, Imaging.ImageFormat.Jpeg)
-                Dim result3 As String
-                result3 = Convert.ToBase64String(mstream.ToArray())
-                Return result3
+                Using bmp As New Bitmap(New MemoryStream(File.ReadAllBytes(PathAndFileName)))
+                    Dim ImgRatio As Single = bmp.Width / bmp.Height
+                    Using thumbImage As Image = bmp.GetThumbnailImage(120 * ImgRatio, 120, Nothing, IntPtr.Zero), mstream As New System.IO.MemoryStream()
+                        thumbImage.Save(mstream, Imaging.ImageFormat.Jpeg)
+                        Dim result3 As String
+                        result3 = Convert.ToBase64String(mstream.ToArray())
+                        Return result3
+                    End Using
+                End Using
             Catch ex As Exception
                 Return ""
             End Try
@@ -271,7 +273,9 @@ Public Class General
             Dim returnValue As New Parameter_Response
             Try
                 Dim dr As OleDbDataReader = mydb.FillSqlDataReader("SELECT * FROM Parameter WHERE ParameterNr=" & Str(Nummer) & " AND Aktiviert='True'")
-                If dr.HasRows Then
+                ' Parameter 1 holds the passwords of the fixed logins, which ValidateLogin reads
+                ' itself; it is never handed out.
+                If dr.HasRows AndAlso Nummer <> 1 Then
                     dr.Read()
                     If dr("Aktiviert") = True Then
                         returnValue.IsSuccessful = True
@@ -442,6 +446,7 @@ Public Class General
                             returnValue(i).Datentyp = "Text(50)"
                         Next
                     End If
+                    dr.Close()
                     'Überschrift 2
                     dr = mydb.FillSqlDataReader("SELECT * FROM Parameter WHERE ParameterNr=" & Nummer2 & " AND Aktiviert='True'")
                     If dr.HasRows Then
@@ -473,6 +478,7 @@ Public Class General
                             returnValue(10 + i).Datentyp = "Text"
                         Next
                     End If
+                    dr.Close()
                     'Überschrift 3
                     dr = mydb.FillSqlDataReader("SELECT * FROM Parameter WHERE ParameterNr=" & Nummer3 & " AND Aktiviert='True'")
                     If dr.HasRows Then
@@ -529,6 +535,7 @@ Public Class General
                             returnValue(20 + i).Datentyp = "Ja/Nein"
                         Next
                     End If
+                    dr.Close()
                     returnValue(0).IsSuccessful = True
                     returnValue(0).Message = "List successful - Rows: 30"
                     returnValue(0).MessageID = 109
@@ -644,7 +651,7 @@ Public Class General
                     End If
                     Datatable = QuoteIdentifier(Datatable)
                     IDColumn = QuoteIdentifier(IDColumn)
-                    If mydb.FillSqlDataReader("SELECT * FROM " & Datatable & " WHERE " & IDColumn & "=" & ID).HasRows Then
+                    If mydb.FillDataTable("SELECT * FROM " & Datatable & " WHERE " & IDColumn & "=" & ID).Rows.Count > 0 Then
                         SQLString = "UPDATE " & Datatable & " SET " & _
                                     "Freifeld0=?, " & _
                                     "Freifeld1=?, " & _
@@ -1156,7 +1163,7 @@ Public Class General
             Try
                 sSQL = "SELECT gesperrt FROM Berechtigungen WHERE Anmeldename=? AND Formular=?"
                 dt = mydb.FillDataTable(sSQL, sUser, sFunction)
-                If dt.Rows.Count = 1 Then
+                If dt.Rows.Count = 1 AndAlso dt.Rows(0)("gesperrt") = True Then
                     returnValue.IsSuccessful = False
                     returnValue.Message = "User Login - No Permit"
                     returnValue.MessageID = 106
@@ -1381,6 +1388,12 @@ Public Class General
             Dim sSQL As String
             Dim dt As New DataTable
             Try
+                If Not myRegistration.ValidateLogin(User, Password) Then
+                    returnValue.IsSuccessful = False
+                    returnValue.Message = "Authentication failed"
+                    returnValue.MessageID = 105
+                    Return returnValue
+                End If
                 myResponse = myRegistration.ValidateRight(User, "admMobileGeräte")
                 If myResponse.IsSuccessful Then
                     sSQL = "SELECT * FROM MobileGeräte WHERE GeräteID=? AND Aktivierungscode=?"

@@ -75,7 +75,8 @@ Public Class Sale
 		Private Shared Function FormatRechnungsnummer(dataConnection As Database, VKArt As String, RGNR As Long, nrkreisformat As String) As String
 
 
-			Dim retNumber As String
+			' A token other than RechnungsdatumYY leaves the plain number.
+			Dim retNumber As String = Trim(Str(RGNR))
 			Dim bracketContent As String = ExtractBetweenBrackets(nrkreisformat)
 			Dim sql As String
 
@@ -156,6 +157,7 @@ Public Class Sale
 
 			Dim sql As String = $"select * from Parameter where ParameterNr = {parameterNumber}"
 			Dim param As DataTable = dataConnection.FillDataTable(sql)
+			If param.Rows.Count = 0 Then Return False
 
 			Dim columns As Dictionary(Of String, String) _
 			  = param.Columns.OfType(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) CStr(param.Rows.OfType(Of DataRow)().First()(col.ColumnName).ToString()))

@@ -252,7 +252,7 @@ Public Class Staff
                     ' culture's decimal separator; the Replace turns a comma into a dot, e.g.
                     ' 8,6821 becomes 8.6821. Dates and Now() are written in the ISO 8601 form
                     ' ("s"), which the database reads the same under every language.
-                    mySQL = "INSERT INTO AbfahrtskontrolleKopf (PersonalNr, KFZNr, Kontrolldatum, Kontrollort, Longitude, Latitude, Kurzbezeichnung, Kilometerstand, Erledigt, ErledigtDatum, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & PersonalNr & "', '" & KFZNr & "', '" & Kontrolldatum.ToString("s") & "', '" & Replace(Kontrollort, "'", "''") & "', '" & Replace(Longitude, ",", ".") & "', '" & Replace(Latitude, ",", ".") & "', '" & Replace(Kurzbezeichnung, "'", "''") & "', '" & Kilometerstand & "', '" & Erledigt & "', " & myErledigtDatum & PersonalID & "', " & myDatum & Replace(DeviceID, "'", "''") & "', '" & Now().ToString("s") & "')"
+                    mySQL = "INSERT INTO AbfahrtskontrolleKopf (PersonalNr, KFZNr, Kontrolldatum, Kontrollort, Longitude, Latitude, Kurzbezeichnung, Kilometerstand, Erledigt, ErledigtDatum, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES ('" & PersonalNr & "', '" & KFZNr & "', '" & Kontrolldatum.ToString("s") & "', '" & Replace(Kontrollort, "'", "''") & "', '" & Replace(Longitude, ",", ".") & "', '" & Replace(Latitude, ",", ".") & "', '" & Replace(Kurzbezeichnung, "'", "''") & "', '" & Replace(Kilometerstand, ",", ".") & "', '" & Erledigt & "', " & myErledigtDatum & PersonalID & "', " & myDatum & Replace(DeviceID, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -261,7 +261,8 @@ Public Class Staff
                     ' other insert. Otherwise Identity would carry the key of a different row.
                     Dim myReader As OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     myReader.Read()
-                    CreateDepartureControl.Identity = myReader("ID")
+                    If myResponse.IsSuccessful Then CreateDepartureControl.Identity = myReader("ID")
+                    myReader.Close()
 
                     If myResponse.IsSuccessful Then
                         CreateDepartureControl.IsSuccessful = True
@@ -342,7 +343,8 @@ Public Class Staff
 
                     Dim myReader As OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     myReader.Read()
-                    CreatePosition.Identity = myReader("ID")
+                    If myResponse.IsSuccessful Then CreatePosition.Identity = myReader("ID")
+                    myReader.Close()
 
                     If myResponse.IsSuccessful Then
                         CreatePosition.IsSuccessful = True
@@ -421,7 +423,7 @@ Public Class Staff
                     ' values of the fields they do not mean to change. In this form the date
                     ' fragments need no trailing comma or quote, since the following text begins
                     ' with ", PersonalID='".
-                    mySQL = "UPDATE AbfahrtskontrolleKopf SET PersonalNr='" & PersonalNr & "', KFZNr='" & KFZNr & "', Kontrolldatum='" & Kontrolldatum.ToString("s") & "', Kontrollort='" & Replace(Kontrollort, "'", "''") & "', Longitude='" & Longitude & "', Latitude='" & Latitude & "', Kurzbezeichnung='" & Replace(Kurzbezeichnung, "'", "''") & "', Kilometerstand='" & Kilometerstand & "', Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", PersonalID='" & PersonalID & "', Datum=" & myDatum & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
+                    mySQL = "UPDATE AbfahrtskontrolleKopf SET PersonalNr='" & PersonalNr & "', KFZNr='" & KFZNr & "', Kontrolldatum='" & Kontrolldatum.ToString("s") & "', Kontrollort='" & Replace(Kontrollort, "'", "''") & "', Longitude='" & Replace(Longitude, ",", ".") & "', Latitude='" & Replace(Latitude, ",", ".") & "', Kurzbezeichnung='" & Replace(Kurzbezeichnung, "'", "''") & "', Kilometerstand='" & Replace(Kilometerstand, ",", ".") & "', Erledigt='" & Erledigt & "', ErledigtDatum=" & myErledigtDatum & ", PersonalID='" & PersonalID & "', Datum=" & myDatum & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 
@@ -1193,7 +1195,8 @@ Public Class Staff
 
                             Dim myReader As OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                             myReader.Read()
-                            CreateDepartureControlDocument.Identity = myReader("ID")
+                            If myResponse.IsSuccessful Then CreateDepartureControlDocument.Identity = myReader("ID")
+                            myReader.Close()
 
                             If myResponse.IsSuccessful Then
                                 CreateDepartureControlDocument.IsSuccessful = True
@@ -1261,7 +1264,7 @@ Public Class Staff
                 myResponse = Registration.ValidateRight(User, "frmPersonalAbfahrtskontrollen")
                 If myResponse.IsSuccessful Then
 
-                    Dim mySQL As String = "UPDATE AbfahrtskontrolleDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID & " ', Datum='" & Datum.ToString("s") & "', LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
+                    Dim mySQL As String = "UPDATE AbfahrtskontrolleDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID & " ', Datum=" & If(Datum = CDate("00:00:00"), "NULL", "'" & Datum.ToString("s") & "'") & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 
                     myResponse = mydb.ExecuteSQL(mySQL)
 

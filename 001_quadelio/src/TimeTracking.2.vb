@@ -22,7 +22,8 @@ Partial Public Class WorkshopERP
                     ' straight after the insert, with nothing run in between.
                     Dim rec As OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     rec.Read()
-                    ret.Identity = rec.Item("ID")
+                    If [return].IsSuccessful = True Then ret.Identity = rec.Item("ID")
+                    rec.Close()
 
                     ' Success here reflects only the insert, not the identity read.
                     If [return].IsSuccessful = True Then
@@ -110,6 +111,7 @@ Partial Public Class WorkshopERP
                             ' to 08:10 gives 0.1666…, which rounds to 0.17. If Ende is before
                             ' Beginn, the result is negative.
                             Dim Minutes As Double = DateDiff(DateInterval.Minute, rec.Item("Beginn"), rec.Item("Ende")) / 60
+                            rec.Close()
                             Dim Hours As Double = Math.Round(Minutes, 2)
                             ' Hours becomes text in the current culture. Under a comma decimal
                             ' culture 2.75 turns into "2,75", so the comma is swapped for a point

@@ -585,7 +585,8 @@ Partial Public Class WorkshopERP
                             ' database object.
                             Dim RS As System.Data.OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                             RS.Read()
-                            myResponse.Identity = RS("ID")
+                            If Response.IsSuccessful = True Then myResponse.Identity = RS("ID")
+                            RS.Close()
                             If Response.IsSuccessful = True Then
                                 myResponse.IsSuccessful = True
                                 myResponse.Message = "Order successfully created"

@@ -215,9 +215,9 @@ Partial Public Class WorkshopERP
                     ' other insert in between on mydb.
                     Dim reader As OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     reader.Read()
-                    ' Identity is read before the insert result is examined, so callers should
-                    ' only use it when IsSuccessful is True.
-                    resp.Identity = CLng(reader("ID"))
+                    ' Identity is read only when the insert succeeded; otherwise it stays 0.
+                    If res.IsSuccessful Then resp.Identity = CLng(reader("ID"))
+                    reader.Close()
                     If res.IsSuccessful Then
                         resp.IsSuccessful = True
                         resp.Message = "Order Work Position successfully created"

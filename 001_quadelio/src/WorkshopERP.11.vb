@@ -404,8 +404,10 @@ Partial Public Class WorkshopERP
                     Dim result As Boolean
                     DataReader.Read()
                     result = DataReader("keinLager")
+                    DataReader.Close()
                     Return result
                 End If
+                DataReader.Close()
             Catch ex As System.Exception
             End Try
             Return False

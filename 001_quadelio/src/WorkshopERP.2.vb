@@ -328,7 +328,7 @@ Partial Public Class WorkshopERP
 
                         Dim objReader As OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                         objReader.Read()
-                        myResponse.Identity = objReader("ID")
+                        If (myGeneralResponse.IsSuccessful) Then myResponse.Identity = objReader("ID")
                         objReader.Close()
 
                         If (myGeneralResponse.IsSuccessful) Then
@@ -531,7 +531,8 @@ Partial Public Class WorkshopERP
                     'Return the Identity:
                     Dim objReader As OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     objReader.Read()
-                    myResponse.Identity = objReader("ID")
+                    If (myGeneralResponse.IsSuccessful = True) Then myResponse.Identity = objReader("ID")
+                    objReader.Close()
 
                     If (myGeneralResponse.IsSuccessful = True) Then
                         myResponse.IsSuccessful = True
@@ -706,13 +707,13 @@ Partial Public Class WorkshopERP
                     myGeneralResponse = mydb.ExecuteSQL(SQL)
 
                     SQL = "DELETE FROM MangelFreifelder WHERE MAID=" & Str(ID)
-                    myGeneralResponse = mydb.ExecuteSQL(SQL)
+                    If (myGeneralResponse.IsSuccessful = True) Then myGeneralResponse = mydb.ExecuteSQL(SQL)
 
                     'now delete Fault itself:
                     SQL = "DELETE FROM MangelKopf WHERE ID=" & Str(ID)
 
                     'and delete Fault:
-                    myGeneralResponse = mydb.ExecuteSQL(SQL)
+                    If (myGeneralResponse.IsSuccessful = True) Then myGeneralResponse = mydb.ExecuteSQL(SQL)
 
                     If (myGeneralResponse.IsSuccessful = True) Then
                         myResponse.IsSuccessful = True

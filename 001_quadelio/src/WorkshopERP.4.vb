@@ -743,11 +743,11 @@ Partial Public Class WorkshopERP
                             ' connection in any scope. It is the new MangelDokumente ID only if it
                             ' runs on the same connection as the INSERT and no trigger has
                             ' inserted into another identity table in between. Identity is set
-                            ' from this query whether or not the INSERT succeeded; IsSuccessful
-                            ' below is what tells the two cases apart.
+                            ' from this query only when the INSERT succeeded.
                             myreader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                             myreader.Read()
-                            myreturn.Identity = myreader("ID")
+                            If myr.IsSuccessful = True Then myreturn.Identity = myreader("ID")
+                            myreader.Close()
                             If myr.IsSuccessful = True Then
                                 myreturn.IsSuccessful = True
                                 myreturn.Message = "Fault successfully created"

@@ -62,7 +62,7 @@ Partial Public Class WorkshopERP
                         ' same applies to the user below.
                         .Add("@Bezeichnung", OleDb.OleDbType.VarChar).Value = If(Bezeichnung, "")
                         .Add("@PersonalID", OleDb.OleDbType.Integer).Value = PersonalID
-                        .Add("@Datum", OleDb.OleDbType.Date).Value = Datum
+                        .Add("@Datum", OleDb.OleDbType.Date).Value = If(Datum = Nothing, DBNull.Value, CObj(Datum))
                         .Add("@LetzterZugriff_Benutzer", OleDb.OleDbType.VarChar).Value = If(User, "")
                         ' The access time is taken from the clock of the machine running this
                         ' code, not from the database server.
@@ -512,6 +512,7 @@ Partial Public Class WorkshopERP
                     reader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                     reader.Read()
                     result.Identity = reader.Item("ID")
+                    reader.Close()
                     If result1.IsSuccessful = True Then
                         result.IsSuccessful = True
                         result.Message = "Order successfully created"
@@ -588,14 +589,13 @@ Partial Public Class WorkshopERP
                 result1 = reg.ValidateRight(User, "frmWAErfassen")
                 If result1.IsSuccessful = True Then
                     Dim kfzNrValue As Object = NullableReferenceValue(KFZNr) ' Use the helper function
-                    Dim kundenNrValue As Object = DBNull.Value ' Use a specific type instead of Nothing
+                    Dim kundenNrValue As Object = NullableReferenceValue(KundenNr)
 
                     ' Set the actual value if KFZNr is less than or equal to 0
                     If KFZNr <= 0 And KundenNr > 0 Then
-                        ' Only one of the two references is stored. If KFZNr > 0, KundenNr is
-                        ' always written as NULL, even when it was passed. Examples: KFZNr=12,
-                        ' KundenNr=5 gives 12/NULL; KFZNr=0, KundenNr=5 gives NULL/5; both 0 gives
-                        ' NULL/NULL. CreateOrder does not do this and stores both values.
+                        ' As in CreateOrder, both references are stored. Examples: KFZNr=12,
+                        ' KundenNr=5 gives 12/5; KFZNr=0, KundenNr=5 gives NULL/5; both 0 gives
+                        ' NULL/NULL.
                         kfzNrValue = DBNull.Value
                         kundenNrValue = KundenNr
                     End If

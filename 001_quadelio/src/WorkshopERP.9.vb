@@ -38,7 +38,7 @@ Partial Public Class WorkshopERP
                     sSql = "UPDATE WerkstattauftragDokumente" &
                         " SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "'" &
                         ", PersonalID='" & PersonalID & " '" &
-                        ", Datum='" & Datum.ToString("s") & "'" &
+                        ", Datum=" & If(Datum = Nothing, "NULL", "'" & Datum.ToString("s") & "'") &
                         ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" &
                         ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" &
                         " WHERE ID=" & ID
@@ -450,9 +450,8 @@ Partial Public Class WorkshopERP
                             "', '" & Now().ToString("s") &
                             "')"
 
-                        ' For items that keep stock, myResponse is replaced by the movement
-                        ' insert's result, so the success check below reports on the last
-                        ' statement run.
+                        ' For items that keep stock, a successful position insert is followed
+                        ' by the movement insert, whose result the success check below reports.
                         myResponse = mydb.ExecuteSQL(sSql)
 
                         ' @@IDENTITY returns the last identity value produced on the connection.
@@ -462,13 +461,13 @@ Partial Public Class WorkshopERP
                         ' wrong ID.
                         myDR = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                         myDR.Read()
-                        CreateOrderItemPosition.Identity = myDR("ID")
+                        If myResponse.IsSuccessful Then CreateOrderItemPosition.Identity = myDR("ID")
                         myDR.Close()
 
                         ' Movement rows are written only for items that keep stock. WAPosID
                         ' carries the new position ID, and the update and delete of a position
                         ' find the movement through it together with MR=0 AND BW=0.
-                        If Not myi.CheckNoStockItem(ArtikelID) Then
+                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
                             'new automatic movement
                             sSql = "INSERT INTO Lagerbewegungen" _
                                 & " (Bewegart, ArtikelID, WAID, WAPosID, Menge, [E-Preis], Lagerstelle, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES" _
@@ -601,17 +600,18 @@ Partial Public Class WorkshopERP
                     myDR = mydb.FillSqlDataReader(sSql)
                     If myDR.HasRows Then
                         myDR.Read()
-                        ' The old quantity counts as available again only when the location is
-                        ' unchanged, since it was taken from that location. With 2 on hand, an old
-                        ' Menge of 3 and a new Menge of 5 at the same location, the check passes
-                        ' (2 + 3 >= 5). At another location it needs 5 there.
-                        If Lagerstelle = myDR("Lagerstelle") Then
+                        ' The old quantity counts as available again only when article and
+                        ' location are unchanged, since it was taken from that article's stock
+                        ' there. With 2 on hand, an old Menge of 3 and a new Menge of 5 at the same
+                        ' location, the check passes (2 + 3 >= 5). At another location, or for
+                        ' another article, it needs 5 there.
+                        If Lagerstelle = myDR("Lagerstelle") AndAlso ArtikelID = myDR("ArtikelID") Then
                             myPrevQty = myDR("Menge")
                         Else
                             myPrevQty = 0
                         End If
-                        myDR.Close()
                     End If
+                    myDR.Close()
 
                     ' Same rule as on create, with the position's own earlier quantity added back.
                     ' A no-stock item always passes.
@@ -629,8 +629,9 @@ Partial Public Class WorkshopERP
                         myResponse = mydb.ExecuteSQL(sSql)
 
                         ' This is checked against the new ArtikelID, so the movement is updated
-                        ' only when the article now on the position keeps stock.
-                        If Not myi.CheckNoStockItem(ArtikelID) Then
+                        ' only when the position update succeeded and the article now on the
+                        ' position keeps stock.
+                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
 
                             ' The movement's Datum is not changed here; only quantity, price,
                             ' article, location and the last-access fields are.
@@ -741,15 +742,16 @@ Partial Public Class WorkshopERP
                 myResponse = myReg.ValidateRight(User, "frmWAErfassen")
                 If myResponse.IsSuccessful Then
 
-                    ' The position row is removed before its movement rows. myResponse is then
-                    ' replaced, so the reported outcome is that of the movement delete. Only
-                    ' movements with MR=0 AND BW=0 are removed, and others remain.
+                    ' The position row is removed before its movement rows, which are removed
+                    ' only when the position delete succeeded; the reported outcome is that of
+                    ' the last delete run. Only movements with MR=0 AND BW=0 are removed, and
+                    ' others remain.
                     sSql = "DELETE FROM WerkstattauftragPositionen WHERE ID=" & Str(ID)
                     myResponse = mydb.ExecuteSQL(sSql)
 
 
                     sSql = "DELETE FROM Lagerbewegungen WHERE MR=0 AND BW=0 AND WAPosID=" & Str(ID)
-                    myResponse = mydb.ExecuteSQL(sSql)
+                    If myResponse.IsSuccessful Then myResponse = mydb.ExecuteSQL(sSql)
 
                     If myResponse.IsSuccessful Then
                         'success

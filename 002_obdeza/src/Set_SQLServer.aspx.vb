@@ -122,6 +122,8 @@ Public Class Set_SQLServer
             SQLPwd_TB.Enabled = False
         ElseIf Not WinAuth_CB.Checked Then
             SQLServerAuth_CB.Checked = True
+            SQLUser_TB.Enabled = True
+            SQLPwd_TB.Enabled = True
         End If
     End Sub
 

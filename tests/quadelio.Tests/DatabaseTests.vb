@@ -58,10 +58,11 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub BadSqlIsReportedNotThrown()
+    Public Sub BadSqlIsReportedOrThrownNeverAnEmptyResult()
         Using db As General.Database = TestDatabase.Open()
             Assert.False(db.ExecuteSQL("UPDATE NoSuchTable SET x=1").IsSuccessful)
-            Assert.Equal(0, db.FillDataTable("SELECT * FROM NoSuchTable").Rows.Count)
+            Assert.ThrowsAny(Of Exception)(Function() db.FillDataTable("SELECT * FROM NoSuchTable"))
+            Assert.ThrowsAny(Of Exception)(Function() db.FillDataTable("SELECT * FROM NoSuchTable WHERE x=?", 1))
         End Using
     End Sub
 End Class
