@@ -82,8 +82,13 @@ Public Class FleetTests
         Dim closed As Integer = NewAccident(9202, "T6B", 1, "2024-02-10")
         Dim ids = Function(list As FleetERP.Accidents.Accident_Response()) list.Skip(1).Select(Function(r) r.UnfallID).Where(Function(x) x = open OrElse x = closed).ToArray()
 
-        Dim all = Accidents().GetList("ID", User)
+        ' An accident without a driver is listed too.
+        TestDatabase.Execute("INSERT INTO UnfallKopf (KFZNr, Unfallart, Bezeichnung, FahrerID, Unfalldatum, PersonalID, Erledigt) VALUES (9201, 'T6B', 'No driver', 0, '2024-01-20', 9202, 0)")
+        Dim mine = Accidents()
+        Dim otherRequest As New FleetERP.Accidents(TestDatabase.Ended())
+        Dim all = mine.GetList("ID", User)
         Assert.Equal(703, all(0).MessageID)
+        Assert.Equal({"No driver|0|"}, all.Where(Function(r) r.Bezeichnung = "No driver").Select(Function(r) r.Bezeichnung & "|" & r.FahrerID & "|" & r.FahrerName))
         Assert.Equal(all.Length - 1, CInt(all(0).Message.Split(":"c)(1)))
         Assert.Equal({open, closed}, ids(all))
         Dim row = all.Single(Function(r) r.UnfallID = open)
@@ -91,7 +96,7 @@ Public Class FleetTests
         Assert.Equal(New Date(2024, 1, 10), row.UnfallDatum)
         Assert.Equal(Enumerable.Range(1, all.Length - 1), all.Skip(1).Select(Function(r) r.Index))
 
-        Dim openList = Accidents().GetList("ID", User, ListOpen:=True)
+        Dim openList = mine.GetList("ID", User, ListOpen:=True)
         Assert.Equal({open}, ids(openList))
         Assert.All(openList.Skip(1), Sub(r) Assert.False(r.Erledigt))
         Dim closedList = Accidents().GetList("ID", User, ListClosed:=True)
@@ -119,13 +124,18 @@ Public Class FleetTests
         End Using
         Dim noteData As String = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("T6 note"))
 
-        Dim photo = Accidents().CreateAccidentDocument(id, "Photo", "photo.png", 9202, New Date(2024, 3, 7), png, User)
+        Dim photo As General.Database.Insert_Response
+        InGerman(Sub() photo = Accidents().CreateAccidentDocument(id, "Photo", "photo.png", 9202, New Date(2024, 3, 7), png, User))
         Assert.Equal(700, photo.MessageID)
+        Assert.Equal(New Date(2024, 3, 7), CDate(Value("SELECT Datum FROM UnfallDokumente WHERE ID=" & photo.Identity)))
         Assert.Equal(png, Convert.ToBase64String(File.ReadAllBytes(Path.Combine(folder, "photo.png"))))
         Dim note = Accidents().CreateAccidentDocument(id, "Note", "note.txt", 9202, Nothing, noteData, User)
         Assert.Equal(700, note.MessageID)
 
-        Assert.Equal(701, Accidents().UpdateAccidentDocument(CInt(photo.Identity), "Front photo", 9201, New Date(2024, 3, 8), User).MessageID)
+        InGerman(Sub() Assert.Equal(701, Accidents().UpdateAccidentDocument(CInt(photo.Identity), "Front photo", 9201, New Date(2024, 3, 8), User).MessageID))
+        ' A document without a date keeps none.
+        Assert.Equal(701, Accidents().UpdateAccidentDocument(CInt(note.Identity), "Note", 9202, Nothing, User).MessageID)
+        Assert.Equal(1, Rows("SELECT ID FROM UnfallDokumente WHERE Datum IS NULL AND ID=" & note.Identity).Count)
 
         Dim one = Accidents().GetAccidentDocuments(CInt(photo.Identity), 0, False, User)
         Assert.Equal({703, 703}, one.Select(Function(r) r.MessageID))
@@ -133,12 +143,13 @@ Public Class FleetTests
         Assert.Equal(New Date(2024, 3, 8), one(1).Datum)
         Assert.Equal({&HFF, &HD8}, Convert.FromBase64String(one(1).Thumbnail).Take(2).Select(Function(b) CInt(b)))
 
-        Dim both = Accidents().GetAccidentDocuments(0, id, True, User)
+        Dim mine = Accidents()
+        Dim both = mine.GetAccidentDocuments(0, id, True, User)
         Assert.Equal({CInt(photo.Identity), CInt(note.Identity)}, both.Skip(1).Select(Function(r) r.Identity).OrderBy(Function(x) x))
         Assert.All(both.Skip(1), Sub(r) Assert.Equal("", r.Base64Stream))
         Assert.Equal("", both.Single(Function(r) r.Identity = note.Identity).Thumbnail)
 
-        Assert.Equal(702, Accidents().DeleteAccidentDocument(CInt(note.Identity), User).MessageID)
+        Assert.Equal(702, mine.DeleteAccidentDocument(CInt(note.Identity), User).MessageID)
         Assert.Equal(704, Accidents().GetAccidentDocuments(CInt(note.Identity), 0, False, User)(0).MessageID)
     End Sub
 

@@ -6,6 +6,11 @@ Imports quadelio
 Public Class GeneralTests
     Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
 
+    Public Sub New()
+        TestDatabase.Execute("DELETE FROM Parameter WHERE ParameterNr=1",
+            "INSERT INTO Parameter (ParameterNr, Aktiviert, Modul1, Modul2, Modul3) VALUES (1, 1, 'su-pw', 'sb-pw', 'mo-pw')")
+    End Sub
+
     <Fact>
     Public Sub RoundTakesHalfAwayFromZero()
         Assert.Equal(13.0, General.Misc.Round(12.5, 0))
@@ -17,9 +22,7 @@ Public Class GeneralTests
         Dim store As String = Path.GetTempFileName()
         File.WriteAllText(store, "T5DOM\carl" & vbTab & "win-pw" & vbLf)
         Environment.SetEnvironmentVariable("SELLADOR_WINDOWS_LOGINS", store)
-        TestDatabase.Execute("DELETE FROM Parameter WHERE ParameterNr=1",
-            "INSERT INTO Parameter (ParameterNr, Modul1, Modul2, Modul3) VALUES (1, 'su-pw', 'sb-pw', 'mo-pw')",
-            "DELETE FROM Personal WHERE ID BETWEEN 9100 AND 9199",
+        TestDatabase.Execute("DELETE FROM Personal WHERE ID BETWEEN 9100 AND 9199",
             "INSERT INTO Personal (ID, FahrerName, Anmeldung, Passwort) VALUES (9100, 'Anna', 1, 'anna-pw'), (9101, 'Bert', 0, 'bert-pw')",
             "INSERT INTO Personal (ID, FahrerName, Anmeldung, WindowsAuthentifizierung, Domäne, Benutzer) VALUES (9102, 'Carl', 1, 1, 'T5DOM', 'carl')")
         Using db As General.Database = TestDatabase.Open()
@@ -51,11 +54,17 @@ Public Class GeneralTests
     Public Sub ValidateRightRefusesListedFormsAndUnpermittedDevices()
         TestDatabase.Execute("DELETE FROM Berechtigungen WHERE Anmeldename LIKE '91__ - %'",
             "INSERT INTO Berechtigungen (Anmeldename, Formular) VALUES ('9100 - Anna', 'frmLieferanten')",
+            "INSERT INTO Berechtigungen (Anmeldename, Formular, gesperrt) VALUES ('9100 - Anna', 'frmKunden', 0)",
             "DELETE FROM MobileGeräte WHERE GeräteID LIKE 'T5-%'",
             "INSERT INTO MobileGeräte (GeräteID, Webservice) VALUES ('T5-WEB', 1), ('T5-OFF', 0)")
         Using db As General.Database = TestDatabase.Open()
             Dim registration As New General.Registration(db)
-            Assert.Equal({106, 100}, {registration.ValidateRight("9100 - Anna", "frmLieferanten").MessageID, registration.ValidateRight("9100 - Anna", "frmFahrzeuge").MessageID})
+            ' Another request's Registration, on its own Database that has ended since.
+            Dim otherRequest As New General.Registration(TestDatabase.Ended())
+            Assert.Equal({106, 100, 100}, {registration.ValidateRight("9100 - Anna", "frmLieferanten").MessageID, registration.ValidateRight("9100 - Anna", "frmFahrzeuge").MessageID,
+                                           registration.ValidateRight("9100 - Anna", "frmKunden").MessageID})
+            ' A query that fails is no permit.
+            Assert.False(otherRequest.ValidateRight("9100 - Anna", "frmFahrzeuge").IsSuccessful)
             Dim webservice As Boolean
             Assert.True(registration.ValidateRight("T5-WEB", webservice) AndAlso webservice)
             Assert.True(registration.ValidateRight("T5-OFF", webservice))
@@ -68,8 +77,8 @@ Public Class GeneralTests
     Public Sub ActivateMobileDeviceActivatesOncePerCodeAndDevice()
         TestDatabase.Execute("DELETE FROM MobileGeräte WHERE GeräteID LIKE 'T5-%'",
             "INSERT INTO MobileGeräte (GeräteID, Aktivierungscode) VALUES ('T5-CODE1', 'T5-CODE1'), ('T5-CODE2', 'T5-CODE2')")
-        Dim activate = Function(code As String, device As String) General.Registration.ActivateMobileDevice(TestDatabase.ConnectionString, code, device, "Phone", "Superuser", "su-pw").MessageID
-        Assert.Equal({116, 114, 115}, {activate("T5-CODE1", "T5-PHONE"), activate("T5-CODE1", "T5-PAD"), activate("T5-CODE2", "T5-PHONE")})
+        Dim activate = Function(code As String, device As String, password As String) General.Registration.ActivateMobileDevice(TestDatabase.ConnectionString, code, device, "Phone", "Superuser", password).MessageID
+        Assert.Equal({105, 116, 114, 115}, {activate("T5-CODE1", "T5-PHONE", "wrong"), activate("T5-CODE1", "T5-PHONE", "su-pw"), activate("T5-CODE1", "T5-PAD", "su-pw"), activate("T5-CODE2", "T5-PHONE", "su-pw")})
         Using db As General.Database = TestDatabase.Open()
             Dim webservice As Boolean
             Assert.True(New General.Registration(db).ValidateRight("T5-PHONE", webservice) AndAlso webservice)
@@ -82,9 +91,13 @@ Public Class GeneralTests
             "INSERT INTO Parameter (ParameterNr, Aktiviert, Text, Modul1, Modul6) VALUES (9100, 1, 'Texte', 'Feld A', NULL), (9101, 0, 'Aus', 'Feld B', NULL), (9102, 1, 'Mehr', 'Datum A', 'Ja A')")
         Using db As General.Database = TestDatabase.Open()
             Dim parameter As New General.Parameter(db)
+            Dim otherRequest As New General.Parameter(TestDatabase.Ended())
             Dim active As General.Parameter.Parameter_Response = parameter.GetParameter(9100)
             Assert.Equal("0 Texte Feld A", active.MessageID & " " & active.Text & " " & active.Modul1)
             Assert.Equal({112, 112}, {parameter.GetParameter(9101).MessageID, parameter.GetParameter(9199).MessageID})
+            ' Parameter 1 holds the fixed logins' passwords.
+            Dim passwords = parameter.GetParameter(1)
+            Assert.Equal("112 ", passwords.MessageID & " " & passwords.Modul1)
             Dim fields = DirectCast(GetType(General.Parameter).GetMethod("ListUserFields", Hidden).Invoke(parameter, {"frmMAErfassen", 9100, 9101, 9102, "Superuser"}), General.Parameter.UserFields_Response())
             Assert.Equal(31, fields.Length)
             Assert.Equal({109, 109, 111, 112, 109, 109}, {fields(0).MessageID, fields(1).MessageID, fields(2).MessageID, fields(11).MessageID, fields(21).MessageID, fields(26).MessageID})
@@ -115,23 +128,31 @@ Public Class GeneralTests
     Public Sub SupplierMasterDataReadsOneAndAll()
         TestDatabase.Execute("DELETE FROM Lieferanten WHERE LieferantenNr BETWEEN 9100 AND 9199",
             "INSERT INTO Lieferanten (LieferantenNr, KreditorNr, Lieferantenname, Ort, VSt) VALUES (9100, 'K9100', 'Teile GmbH', 'Bonn', '19')")
-        Dim one As Supplier.MasterData.MasterData_Response = New Supplier.MasterData(TestDatabase.Open()).GetMasterData(9100, "Superuser")
-        Assert.Equal("410 9100 K9100 Teile GmbH Bonn 19", String.Join(" ", one.MessageID, one.LieferantenNr, one.KreditorNr, one.Lieferantenname, one.Ort, one.VSt))
-        Assert.Equal(411, New Supplier.MasterData(TestDatabase.Open()).GetMasterData(9199, "Superuser").MessageID)
-        Dim list As Supplier.MasterData.MasterData_Response() = New Supplier.MasterData(TestDatabase.Open()).GetList("Superuser")
-        Assert.Equal(412, list(0).MessageID)
-        Assert.Contains(list, Function(s) s.LieferantenNr = 9100 AndAlso s.Lieferantenname = "Teile GmbH")
+        Using db As General.Database = TestDatabase.Open()
+            ' One instance for every call, beside another request's on a Database that has ended.
+            Dim suppliers As New Supplier.MasterData(db)
+            Dim otherRequest As New Supplier.MasterData(TestDatabase.Ended())
+            Dim one As Supplier.MasterData.MasterData_Response = suppliers.GetMasterData(9100, "Superuser")
+            Assert.Equal("410 9100 K9100 Teile GmbH Bonn 19", String.Join(" ", one.MessageID, one.LieferantenNr, one.KreditorNr, one.Lieferantenname, one.Ort, one.VSt))
+            Assert.Equal(411, suppliers.GetMasterData(9199, "Superuser").MessageID)
+            Dim list As Supplier.MasterData.MasterData_Response() = suppliers.GetList("Superuser")
+            Assert.Equal(412, list(0).MessageID)
+            Assert.Contains(list, Function(s) s.LieferantenNr = 9100 AndAlso s.Lieferantenname = "Teile GmbH")
+            Assert.Equal(list.Length, suppliers.GetList("Superuser").Length)
+        End Using
     End Sub
 
     <Fact>
     Public Sub VehicleMasterDataReadsOneAndAll()
         TestDatabase.Execute("DELETE FROM Fahrzeuge WHERE KFZNr BETWEEN 9100 AND 9199",
             "INSERT INTO Fahrzeuge (KFZNr, Kennzeichen, Hersteller, Typ, Zulassung, Kostenträger, Kilometerstand, LauflEinheit, StandardAnhängerID) VALUES (9100, 'T5-KF 100', 'MAN', 'TGX', '2020-05-04', 'LKW', 123456, 2, 9101)")
-        Dim one As Vehicle.MasterData.MasterData_Response = New Vehicle.MasterData(TestDatabase.Open()).GetMasterData(9100, "Superuser")
-        Assert.Equal("400 9100 T5-KF 100 TGX LKW 123456 2 9101 2020-05-04", String.Join(" ", one.MessageID, one.KFZNr, one.Kennzeichen, one.Modell, one.Fahrzeugart, one.Kilometerstand, one.LauflEinheit, one.StandardAnhängerID, one.Zulassung.ToString("yyyy-MM-dd")))
-        Assert.Equal(401, New Vehicle.MasterData(TestDatabase.Open()).GetMasterData(9199, "Superuser").MessageID)
         Using db As General.Database = TestDatabase.Open()
-            Dim list As Vehicle.MasterData.MasterData_Response() = New Vehicle.MasterData(db).GetList("Superuser")
+            Dim vehicles As New Vehicle.MasterData(db)
+            Dim otherRequest As New Vehicle.MasterData(TestDatabase.Ended())
+            Dim one As Vehicle.MasterData.MasterData_Response = vehicles.GetMasterData(9100, "Superuser")
+            Assert.Equal("400 9100 T5-KF 100 TGX LKW 123456 2 9101 2020-05-04", String.Join(" ", one.MessageID, one.KFZNr, one.Kennzeichen, one.Modell, one.Fahrzeugart, one.Kilometerstand, one.LauflEinheit, one.StandardAnhängerID, one.Zulassung.ToString("yyyy-MM-dd")))
+            Assert.Equal(401, vehicles.GetMasterData(9199, "Superuser").MessageID)
+            Dim list As Vehicle.MasterData.MasterData_Response() = vehicles.GetList("Superuser")
             Assert.Equal(402, list(0).MessageID)
             Assert.Contains(list, Function(v) v.KFZNr = 9100 AndAlso v.Kilometerstand = 123456)
         End Using
@@ -150,6 +171,9 @@ Public Class GeneralTests
             TestDatabase.Execute("UPDATE Parameter SET Text='000000' WHERE ParameterNr IN (156, 1156)", "UPDATE Parameter SET Aktiviert=0 WHERE ParameterNr=2156")
             Assert.Equal({"009101", "009102", "9103"}, format())
             Assert.Equal("R-9101", Sale.Invoicing.FormatInvoiceNumber(db, "WA", "R-9101"))
+            ' Without a parameter row the number stays plain.
+            TestDatabase.Execute("DELETE FROM Parameter WHERE ParameterNr=156")
+            Assert.Equal("9101", Sale.Invoicing.FormatInvoiceNumber(db, "WA", "9101"))
         End Using
     End Sub
 End Class

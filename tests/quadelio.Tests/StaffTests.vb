@@ -62,7 +62,9 @@ Public Class StaffTests
     <Fact>
     Public Sub CreatedDepartureControlIsFoundWithDriverAndVehicle()
         Dim id As Integer = NewControl(False)
-        Dim details = New Staff.DepartureControl(Db()).GetDetails(id, User)
+        Dim controls As New Staff.DepartureControl(Db())
+        Dim otherRequest As New Staff.DepartureControl(TestDatabase.Ended())
+        Dim details = controls.GetDetails(id, User)
         Assert.Equal(307, details.MessageID)
         Assert.Equal({"F9300", "Fahrer Aktiv", "T-ST 9300", "km", "Hof"}, {details.FahrerNr, details.FahrerName, details.Kennzeichen, details.LauflFormat, details.Kontrollort})
         Assert.Equal({9300, 12346, 1, 12400}, {details.KFZNr, details.Kilometerstand, details.LauflEinheit, details.Fahrleistung})
@@ -70,7 +72,7 @@ Public Class StaffTests
         Assert.Equal(8.6821, details.Longitude)
         Assert.False(details.Erledigt)
         Assert.Equal(Date.MinValue, details.ErledigtDatum)
-        Dim missing = New Staff.DepartureControl(Db()).GetDetails(id + 1000, User)
+        Dim missing = controls.GetDetails(id + 1000, User)
         Assert.Equal(308, missing.MessageID)
         Assert.False(missing.IsSuccessful)
     End Sub
@@ -78,12 +80,12 @@ Public Class StaffTests
     <Fact>
     Public Sub UpdateDepartureControlClosesIt()
         Dim id As Integer = NewControl(False)
-        Dim updated = New Staff.DepartureControl(Db()).UpdateDepartureControl(id, 9300, 9300, #5/1/2024 7:30:00 AM#, "Depot", 8.5, 50.25, "Abfahrt", 12350, True, #5/1/2024 8:00:00 AM#, 9300, Nothing, User)
-        Assert.Equal(301, updated.MessageID)
+        ' Under a decimal-comma culture, as on a German server.
+        InGerman(Sub() Assert.Equal(301, New Staff.DepartureControl(Db()).UpdateDepartureControl(id, 9300, 9300, #5/1/2024 7:30:00 AM#, "Depot", 8.5, 50.25, "Abfahrt", 12350, True, #5/1/2024 8:00:00 AM#, 9300, Nothing, User).MessageID))
         Dim details = New Staff.DepartureControl(Db()).GetDetails(id, User)
         Assert.True(details.Erledigt)
-        Assert.Equal(#5/1/2024 8:00:00 AM#, details.ErledigtDatum)
-        Assert.Equal({"Depot", "12350", "50.25"}, {details.Kontrollort, CStr(details.Kilometerstand), CStr(details.Latitude)})
+        Assert.Equal({#5/1/2024 7:30:00 AM#, #5/1/2024 8:00:00 AM#}, {details.Kontrolldatum, details.ErledigtDatum})
+        Assert.Equal({"Depot", "12350", "50.25", "8.5"}, {details.Kontrollort, CStr(details.Kilometerstand), CStr(details.Latitude), CStr(details.Longitude)})
     End Sub
 
     <Fact>
@@ -137,6 +139,9 @@ Public Class StaffTests
         Assert.Equal({"Foto neu", "Bearbeiter", content}, {list(1).Bezeichnung, list(1).PersonalName, list(1).Base64Stream})
         Assert.Equal({docID, 9301}, {list(1).Identity, list(1).PersonalID})
         Assert.Equal(#5/2/2024#, list(1).Datum)
+        ' A document without a date keeps none.
+        Assert.Equal(601, New Staff.DepartureControl(Db()).UpdateDepartureControlDocument(docID, "Foto neu", 9301, Nothing, User).MessageID)
+        Assert.Equal(1, Rows("SELECT ID FROM AbfahrtskontrolleDokumente WHERE Datum IS NULL AND ID=" & docID).Count)
         Assert.Equal(602, New Staff.DepartureControl(Db()).DeleteDepartureControlDocument(docID, User).MessageID)
         Assert.Equal(604, New Staff.DepartureControl(Db()).GetDepartureControlDocuments(docID, 0, True, User)(0).MessageID)
     End Sub

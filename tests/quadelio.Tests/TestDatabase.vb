@@ -30,6 +30,24 @@ Public Module TestDatabase
         Return Rows(sql)(0)(0)
     End Function
 
+    ''' <summary>A Database that another request opened and has disposed again, as each Shared entry point does at its end.</summary>
+    Public Function Ended() As quadelio.General.Database
+        Dim db As quadelio.General.Database = Open()
+        db.Dispose()
+        Return db
+    End Function
+
+    ''' <summary>Runs a job under the German culture (decimal comma, dates as day.month.year).</summary>
+    Public Sub InGerman(job As Action)
+        Dim before As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            job()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
+    End Sub
+
     ''' <summary>Runs setup SQL (several statements, each on its own) and fails the test on an error.</summary>
     Public Sub Execute(ParamArray statements As String())
         Using db As quadelio.General.Database = Open()
@@ -43,7 +61,7 @@ End Module
 
 ''' <summary>
 ''' Base of test classes whose jobs each get their own Database, as the Shared entry points open
-''' one (some instance methods dispose it); the rest are disposed after the test.
+''' one; all are disposed after the test.
 ''' </summary>
 Public MustInherit Class OneDatabasePerCall
     Implements IDisposable

@@ -1,3 +1,5 @@
+Imports System.Reflection
+Imports System.Web.UI.WebControls
 Imports Xunit
 
 ''' <summary>obdeza's web services in process, as the host calls them: the connection string comes from SELLADOR_CONNECTION_STRING.</summary>
@@ -14,6 +16,24 @@ Public Class WebTests
         Assert.Equal({"", "Superuser", "Sachbearbeiter", "Monteur"}, logins.Take(4))
         Assert.Contains("9001 - Web Eins", logins)
         Assert.DoesNotContain("9002 - Web Zwei", logins)
+    End Sub
+
+    <Fact>
+    Public Sub UncheckingWindowsAuthenticationOnSetSqlServerEnablesUserAndPassword()
+        Dim page As New obdeza.Set_SQLServer()
+        Dim hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim winAuth As New CheckBox(), sqlAuth As New CheckBox() With {.Checked = True}, user As New TextBox(), password As New TextBox()
+        For Each control In {Tuple.Create("WinAuth_CB", CObj(winAuth)), Tuple.Create("SQLServerAuth_CB", CObj(sqlAuth)), Tuple.Create("SQLUser_TB", CObj(user)),
+                             Tuple.Create("SQLPwd_TB", CObj(password)), Tuple.Create("SQLTable_ListBox", CObj(New ListBox()))}
+            GetType(obdeza.Set_SQLServer).GetProperty(control.Item1, hidden).SetValue(page, control.Item2)
+        Next
+        Dim changed = Sub() GetType(obdeza.Set_SQLServer).GetMethod("WinAuth_CB_CheckedChanged", hidden).Invoke(page, {winAuth, EventArgs.Empty})
+        winAuth.Checked = True
+        changed()
+        Assert.False(sqlAuth.Checked Or user.Enabled Or password.Enabled)
+        winAuth.Checked = False
+        changed()
+        Assert.True(sqlAuth.Checked And user.Enabled And password.Enabled)
     End Sub
 
     <Fact>

@@ -30,8 +30,8 @@ Public Class WorkshopTests
             "INSERT INTO Personal (ID, FahrerNr, FahrerName) VALUES (9500, 'P9500', 'WS Monteur'), (9501, 'P9501', 'WS Fahrer')",
             "INSERT INTO Kunden (KundenNr, DebitorNr, Firma) VALUES (9500, 'D9500', 'WS Kunde')",
             "INSERT INTO Fahrzeuge (KFZNr, Kennzeichen, Zulassung, Kilometerstand, KundenNr) VALUES (9500, 'WS-9500', '2020-05-01', 20500, 9500)",
-            "INSERT INTO Artikel (ID, ArtikelNr, Artikelbez, Mengeneinheit, keinLager) VALUES (9500, 'A9500', 'Bremsbelag', 'Stk', 0), (9501, 'A9501', 'Öl', 'l', 1)",
-            "INSERT INTO Lagerbewegungen (Bewegart, ArtikelID, Menge, [E-Preis], Lagerstelle, Datum) VALUES (1, 9500, 10, 2, 'WS', '2024-01-01')")
+            "INSERT INTO Artikel (ID, ArtikelNr, Artikelbez, Mengeneinheit, keinLager) VALUES (9500, 'A9500', 'Bremsbelag', 'Stk', 0), (9501, 'A9501', 'Öl', 'l', 1), (9502, 'A9502', 'Filter', 'Stk', 0)",
+            "INSERT INTO Lagerbewegungen (Bewegart, ArtikelID, Menge, [E-Preis], Lagerstelle, Datum) VALUES (1, 9500, 10, 2, 'WS', '2024-01-01'), (1, 9502, 2, 5, 'WS', '2024-01-01')")
     End Sub
 
     Private Function F() As WorkshopERP.Faults
@@ -60,12 +60,14 @@ Public Class WorkshopTests
         Dim c = F().CreateFault(9500, "M2", "Bremse", 20100, 1, #3/1/2024#, 30, False, Nothing, 9500, 9501, "hoch", "ws")
         Assert.Equal(600, c.MessageID)
         Dim id = CInt(c.Identity)
-        Dim d = F().GetDetails(id, "ws")
+        Dim faults = F()
+        Dim otherRequest As New WorkshopERP.Faults(TestDatabase.Ended())
+        Dim d = faults.GetDetails(id, "ws")
         Assert.Equal(605, d.MessageID)
         Assert.Equal({"WS-9500", "WS Monteur", "WS Fahrer", "km"}, {d.Kennzeichen, d.PersonalName, d.FahrerName, d.LauflFormat})
         Assert.Equal(20500, d.Fahrleistung)
         Assert.False(d.Erledigt)
-        Assert.Equal(606, F().GetDetails(-1, "ws").MessageID)
+        Assert.Equal(606, faults.GetDetails(-1, "ws").MessageID)
 
         Dim other = CInt(F().CreateFault(9500, "M1", "Licht", 20200, 1, #3/2/2024#, 10, False, Nothing, 9500, 9500, "", "ws").Identity)
         Dim open = F().GetList("MNr", "ws", True, False, 9500)
@@ -101,12 +103,13 @@ Public Class WorkshopTests
         Dim maid = CInt(F().CreateFault(9500, "M", "", 0, 1, #3/1/2024#, 0, False, Nothing, 9500, 0, "", "ws").Identity)
         Dim c = F().CreateFaultDocument(maid, "Foto", "m" & maid & ".txt", 9500, #3/1/2024#, "aGFsbG8=", "ws")
         Assert.Equal(600, c.MessageID)
-        Dim docs = F().GetFaultDocuments(0, maid, False, "ws")
+        Dim faults = F()
+        Dim docs = faults.GetFaultDocuments(0, maid, False, "ws")
         Assert.Equal(603, docs(0).MessageID)
         Assert.Equal({"Foto", "WS Monteur", "aGFsbG8="}, {docs(1).Bezeichnung, docs(1).PersonalName, docs(1).Base64Stream})
         Assert.StartsWith(FaultFolder, docs(1).Pfad)
 
-        Assert.Equal(601, F().UpdateFaultDocument(CInt(c.Identity), "Neu", 9501, #3/2/2024#, "ws").MessageID)
+        Assert.Equal(601, faults.UpdateFaultDocument(CInt(c.Identity), "Neu", 9501, #3/2/2024#, "ws").MessageID)
         Dim one = F().GetFaultDocuments(CInt(c.Identity), 0, True, "ws")
         Assert.Equal({"Neu", "WS Fahrer", ""}, {one(1).Bezeichnung, one(1).PersonalName, one(1).Base64Stream})
         Assert.Equal(602, F().DeleteFaultDocument(CInt(c.Identity), "ws").MessageID)
@@ -141,6 +144,10 @@ Public Class WorkshopTests
         Assert.Equal({id}, Ids(O().GetList("ID", "ws", False, True, 9500), Function(x) x.WAID))
         Assert.Equal({id, forCustomer}, Ids(O().GetList("ID", "ws", False, False, 0, 9500), Function(x) x.WAID))
         Assert.Equal({id}, Ids(O().GetList("ID", "ws", False, False, 9500, 9500), Function(x) x.WAID))
+        ' The full state with vehicle and customer keeps both.
+        Assert.Equal(611, O().UpdateOrder(id, 9500, 9500, "WA1", "Inspektion", 20100, 1, "", "", "", #3/1/2024#, 60, True, False, 9500,
+                                          #3/4/2024 8:00:00 AM#, #3/4/2024 4:00:00 PM#, False, "Halle", "ws").MessageID)
+        Assert.Equal(9500, O().GetDetails(id, "ws").WAKundenNr)
     End Sub
 
     <Fact>
@@ -148,12 +155,13 @@ Public Class WorkshopTests
         Dim waid = NewOrder()
         Dim c = O().CreateOrderDocument(waid, "Foto", "w" & waid & ".txt", 9500, #3/1/2024#, "aGFsbG8=", "ws")
         Assert.Equal(610, c.MessageID)
-        Dim docs = O().GetOrderDocuments(0, waid, False, "ws")
+        Dim orders = O()
+        Dim docs = orders.GetOrderDocuments(0, waid, False, "ws")
         Assert.Equal(613, docs(0).MessageID)
         Assert.Equal({"Foto", "WS Monteur", "aGFsbG8="}, {docs(1).Bezeichnung, docs(1).PersonalName, docs(1).Base64Stream})
         Assert.StartsWith(OrderFolder, docs(1).Pfad)
 
-        Assert.Equal(611, O().UpdateOrderDocument(CInt(c.Identity), "Neu", 9501, #3/2/2024#, "ws").MessageID)
+        Assert.Equal(611, orders.UpdateOrderDocument(CInt(c.Identity), "Neu", 9501, #3/2/2024#, "ws").MessageID)
         Dim one = O().GetOrderDocuments(CInt(c.Identity), 0, True, "ws")
         Assert.Equal({"Neu", "WS Fahrer"}, {one(1).Bezeichnung, one(1).PersonalName})
         Assert.Equal(612, O().DeleteOrderDocument(CInt(c.Identity), "ws").MessageID)
@@ -183,6 +191,8 @@ Public Class WorkshopTests
         Assert.Equal(621, O().UpdateOrderItemPosition(CInt(stocked.Identity), 9500, 10, 3, "WS", "ws").MessageID)
         Assert.Equal(10D, CDec(Value(movement)))
         Assert.Equal(623, O().UpdateOrderItemPosition(CInt(stocked.Identity), 9500, 11, 3, "WS", "ws").MessageID)
+        ' Article 9502 has 2 in WS; the 10 taken of article 9500 do not count for it.
+        Assert.Equal(623, O().UpdateOrderItemPosition(CInt(stocked.Identity), 9502, 5, 3, "WS", "ws").MessageID)
         Assert.Equal(30.0, O().GetOrderItemPositions(CInt(stocked.Identity), 0, "ws")(1).Gesamtpreis)
         Assert.Equal(130.0, O().GetDetails(waid, "ws").Summe)
 
@@ -196,12 +206,14 @@ Public Class WorkshopTests
     <Fact>
     Public Sub OrderWorkPositionsAndDeleteOrderOnlyWithoutPositions()
         Dim waid = NewOrder()
-        Dim c = O().CreateOrderWorkPosition(waid, 9500, #3/2/2024#, 2.5, 40, "ws")
+        Dim c As General.Database.Insert_Response
+        InGerman(Sub() c = O().CreateOrderWorkPosition(waid, 9500, #3/2/2024#, 2.5, 40, "ws"))
         Assert.Equal(630, c.MessageID)
         Dim list = O().GetOrderWorkPositions(0, waid, "ws")
         Assert.Equal(613, list(0).MessageID)
         Assert.Equal({"WS Monteur", "Std"}, {list(1).PersonalName, list(1).Mengeneinheit})
         Assert.Equal(100.0, list(1).Gesamtpreis)
+        Assert.Equal(#3/2/2024#, list(1).Datum)
         Assert.Equal(631, O().UpdateOrderWorkPosition(CInt(c.Identity), 9501, #3/3/2024#, 3, 40, "ws").MessageID)
         Dim one = O().GetOrderWorkPositions(CInt(c.Identity), 0, "ws")
         Assert.Equal(9501, one(1).PersonalID)
@@ -222,17 +234,21 @@ Public Class WorkshopTests
     <Fact>
     Public Sub BookingPositionsCreateUpdateListDelete()
         Dim waid = NewOrder()
-        Dim c = T().CreateBookingPosition(waid, 9500, #3/4/2024 8:00:00 AM#, #3/4/2024 9:00:00 AM#, "dev", "ws")
+        Dim times = T()
+        Dim c As General.Database.Insert_Response
+        InGerman(Sub() c = times.CreateBookingPosition(waid, 9500, #3/4/2024 8:00:00 AM#, #3/4/2024 9:00:00 AM#, "dev", "ws"))
         Assert.Equal(670, c.MessageID)
-        Dim byOrder = T().GetBookingPositions(0, waid, "ws")
+        Dim byOrder = times.GetBookingPositions(0, waid, "ws")
         Assert.Equal(673, byOrder(0).MessageID)
         Assert.Equal({"P9500", "WS Monteur", "dev"}, {byOrder(1).PersonalNr, byOrder(1).PersonalName, byOrder(1).GeräteID})
+        Assert.Equal({#3/4/2024 8:00:00 AM#, #3/4/2024 9:00:00 AM#}, {byOrder(1).Beginn, byOrder(1).Ende})
         Assert.Equal(0.0, byOrder(1).IndustrieStd)
 
-        Assert.Equal(671, T().UpdateBookingPosition(CInt(c.Identity), 9501, #3/4/2024 8:00:00 AM#, #3/4/2024 10:45:00 AM#, "dev", "ws").MessageID)
+        InGerman(Sub() Assert.Equal(671, times.UpdateBookingPosition(CInt(c.Identity), 9501, #3/4/2024 8:00:00 AM#, #3/4/2024 10:45:00 AM#, "dev", "ws").MessageID))
         Dim one = T().GetBookingPositions(CInt(c.Identity), 0, "ws")
         Assert.Equal(2.75, one(1).IndustrieStd)
         Assert.Equal(9501, one(1).PersonalID)
+        Assert.Equal(#3/4/2024 10:45:00 AM#, one(1).Ende)
         Assert.Contains(CInt(c.Identity), Ids(T().GetBookingPositions(0, 0, "ws"), Function(x) x.Identity))
         Assert.Equal(672, T().DeleteBookingPosition(CInt(c.Identity), "ws").MessageID)
         Assert.Equal(674, T().GetBookingPositions(CInt(c.Identity), 0, "ws")(0).MessageID)
