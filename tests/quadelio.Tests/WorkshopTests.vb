@@ -235,6 +235,7 @@ Public Class WorkshopTests
     Public Sub BookingPositionsCreateUpdateListDelete()
         Dim waid = NewOrder()
         Dim times = T()
+        Dim otherRequest As New WorkshopERP.TimeTracking(TestDatabase.Ended())
         Dim c As General.Database.Insert_Response
         InGerman(Sub() c = times.CreateBookingPosition(waid, 9500, #3/4/2024 8:00:00 AM#, #3/4/2024 9:00:00 AM#, "dev", "ws"))
         Assert.Equal(670, c.MessageID)
