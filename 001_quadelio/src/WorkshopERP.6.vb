@@ -77,15 +77,15 @@ Partial Public Class WorkshopERP
 
                     Dim SQL As String
 
-                    ' Documents and custom fields are removed before the order header. Their
-                    ' results are overwritten, so only the header delete decides the reply.
+                    ' Documents and custom fields are removed before the order header. Each
+                    ' delete runs only when the one before succeeded, so a failure decides the reply.
                     SQL = "DELETE FROM WerkstattauftragDokumente WHERE WAID=" & Str(ID)
                     myResponse = mydb.ExecuteSQL(SQL)
                     SQL = "DELETE FROM WerkstattauftragFreifelder WHERE WAID=" & Str(ID)
-                    myResponse = mydb.ExecuteSQL(SQL)
+                    If myResponse.IsSuccessful Then myResponse = mydb.ExecuteSQL(SQL)
                     SQL = "DELETE FROM WerkstattauftragKopf WHERE ID=" & Str(ID)
 
-                    myResponse = mydb.ExecuteSQL(SQL)
+                    If myResponse.IsSuccessful Then myResponse = mydb.ExecuteSQL(SQL)
 
 
                     If myResponse.IsSuccessful Then
