@@ -23,10 +23,12 @@ Public Class WebTests
         Dim page As New obdeza.Set_SQLServer()
         Dim hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
         Dim winAuth As New CheckBox(), sqlAuth As New CheckBox() With {.Checked = True}, user As New TextBox(), password As New TextBox()
-        For Each control In {Tuple.Create("WinAuth_CB", CObj(winAuth)), Tuple.Create("SQLServerAuth_CB", CObj(sqlAuth)), Tuple.Create("SQLUser_TB", CObj(user)),
-                             Tuple.Create("SQLPwd_TB", CObj(password)), Tuple.Create("SQLTable_ListBox", CObj(New ListBox()))}
-            GetType(obdeza.Set_SQLServer).GetProperty(control.Item1, hidden).SetValue(page, control.Item2)
-        Next
+        Dim place = Sub(name As String, control As Object) GetType(obdeza.Set_SQLServer).GetProperty(name, hidden).SetValue(page, control)
+        place("WinAuth_CB", winAuth)
+        place("SQLServerAuth_CB", sqlAuth)
+        place("SQLUser_TB", user)
+        place("SQLPwd_TB", password)
+        place("SQLTable_ListBox", New ListBox())
         Dim changed = Sub() GetType(obdeza.Set_SQLServer).GetMethod("WinAuth_CB_CheckedChanged", hidden).Invoke(page, {winAuth, EventArgs.Empty})
         winAuth.Checked = True
         changed()
