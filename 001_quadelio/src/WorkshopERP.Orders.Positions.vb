@@ -1,12 +1,440 @@
+Imports quadelio.General
+Imports Microsoft.Data.SqlClient
 Imports System.Data.OleDb
+Imports System.Text.Json
+Imports System.Text.Json.Serialization
 Imports System.Drawing.Image
 Imports System.Drawing.Imaging
-Imports Microsoft.Data.SqlClient
 
 Partial Public Class WorkshopERP
 
-
     Partial Public Class Orders
+
+#Region "Position"
+
+        ''' <summary>
+        ''' Adds an item to an order and, for stocked items, records a stock movement. Identity
+        ''' returns the new position ID. MessageIDs are 620 on success, 623 when stock is too low,
+        ''' -2 on SqlException and -1 otherwise.
+        ''' </summary>
+        Public Function CreateOrderItemPosition(ByVal WAID As Integer,
+                                                ByVal ArtikelID As Integer,
+                                                ByVal Menge As Double,
+                                                ByVal EPreis As Double,
+                                                ByVal Lagerstelle As String,
+                                                ByVal User As String) As Database.Insert_Response
+
+            Dim myReg As Registration
+            Dim myResponse As General_Response
+            Dim myIResponse As Database.Insert_Response
+            Dim mywa As WorkshopERP.Warehouse
+            Dim myi As WorkshopERP.Items
+            Dim sSql As String
+            Dim myDR As OleDbDataReader
+
+            myReg = New Registration(mydb)
+            mywa = New WorkshopERP.Warehouse(mydb)
+            myi = New WorkshopERP.Items(mydb)
+
+            Try
+                myResponse = myReg.ValidateRight(User, "frmWAErfassen")
+                If myResponse.IsSuccessful Then
+
+                    ' The stock left after taking Menge must be zero or more, unless the item
+                    ' keeps no stock. With 5 on hand, Menge 3 passes (5 - 3 = 2) and Menge 6 fails
+                    ' (-1) with MessageID 623. Or does not short-circuit, so both checks run every
+                    ' time.
+                    If mywa.GetItemStock(ArtikelID, Lagerstelle) - Menge >= 0 Or myi.CheckNoStockItem(ArtikelID) Then
+
+                        ' Converting a Double to text uses the current culture, which may write a
+                        ' comma as the decimal separator. Replace turns it into a point for SQL,
+                        ' so 2,5 becomes 2.5. Gesamtpreis is computed here as Menge * EPreis, for
+                        ' example 2.5 * 4 = 10.
+                        sSql = "INSERT INTO WerkstattauftragPositionen" _
+                            & " (WAID, ArtikelID, Menge, [E-Preis], Gesamtpreis, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES" _
+                            & " ('" & WAID &
+                            "', '" & ArtikelID &
+                            "', '" & Replace(Menge, ",", ".") &
+                            "', '" & Replace(EPreis, ",", ".") &
+                            "', '" & Replace(Menge * EPreis, ",", ".") &
+                            "', '" & Replace(User, "'", "''") &
+                            "', '" & Now().ToString("s") &
+                            "')"
+
+                        ' For items that keep stock, a successful position insert is followed
+                        ' by the movement insert, whose result the success check below reports.
+                        myResponse = mydb.ExecuteSQL(sSql)
+
+                        ' @@IDENTITY returns the last identity value produced on the connection.
+                        ' This read must therefore come directly after the position insert and
+                        ' before any further insert that generates an identity value. Such an
+                        ' insert would replace the value, and the movement would be linked to the
+                        ' wrong ID.
+                        myDR = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
+                        myDR.Read()
+                        If myResponse.IsSuccessful Then CreateOrderItemPosition.Identity = myDR("ID")
+                        myDR.Close()
+
+                        ' Movement rows are written only for items that keep stock. WAPosID
+                        ' carries the new position ID, and the update and delete of a position
+                        ' find the movement through it together with MR=0 AND BW=0.
+                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
+                            'new automatic movement
+                            sSql = "INSERT INTO Lagerbewegungen" _
+                                & " (Bewegart, ArtikelID, WAID, WAPosID, Menge, [E-Preis], Lagerstelle, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES" _
+                                & " ('" & 3 &
+                                "', '" & ArtikelID &
+                                "', '" & WAID &
+                                "', '" & CreateOrderItemPosition.Identity &
+                                "', '" & Replace(Menge, ",", ".") &
+                                "', '" & Replace(EPreis, ",", ".") &
+                                "', '" & Replace(Lagerstelle, "'", "''") &
+                                "', '" & Now().ToString("s") &
+                                "', '" & Replace(User, "'", "''") &
+                                "', '" & Now().ToString("s") &
+                                "')"
+
+                            myResponse = mydb.ExecuteSQL(sSql)
+                        End If
+
+                        If myResponse.IsSuccessful Then
+                            'success
+                            CreateOrderItemPosition.IsSuccessful = True
+                            CreateOrderItemPosition.Message = "Order Item Position successfully created"
+                            CreateOrderItemPosition.MessageID = 620
+                        Else
+                            CreateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                            CreateOrderItemPosition.Message = myResponse.Message
+                            CreateOrderItemPosition.MessageID = myResponse.MessageID
+                        End If
+
+                    Else
+                        CreateOrderItemPosition.IsSuccessful = False
+                        CreateOrderItemPosition.Message = "Order Item Position has no stock"
+                        CreateOrderItemPosition.MessageID = 623
+                    End If
+
+                Else
+                    CreateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    CreateOrderItemPosition.Message = myResponse.Message
+                    CreateOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+
+            Catch ex As SqlException
+                CreateOrderItemPosition.IsSuccessful = False
+                CreateOrderItemPosition.Message = ex.Message
+                CreateOrderItemPosition.MessageID = -2
+            Catch ex As Exception
+                CreateOrderItemPosition.IsSuccessful = False
+                CreateOrderItemPosition.Message = ex.Message
+                CreateOrderItemPosition.MessageID = -1
+            End Try
+
+
+        End Function
+
+        ''' <summary>
+        ''' For remote callers. It validates user, password and DeviceID, then the instance method
+        ''' checks the right and the stock.
+        ''' </summary>
+        Public Shared Function CreateOrderItemPosition(ByVal ConnectionString As String,
+                                                       ByVal WAID As Integer,
+                                                       ByVal ArtikelID As Integer,
+                                                       ByVal Menge As Double,
+                                                       ByVal EPreis As Double,
+                                                       ByVal Lagerstelle As String,
+                                                       ByVal User As String,
+                                                       ByVal Password As String,
+                                                       ByVal DeviceID As String) As Database.Insert_Response
+
+            Dim connDB As Database
+            Dim myReg As Registration
+            Dim myResponse As General_Response
+
+            Dim myo As WorkshopERP.Orders
+
+            connDB = New Database(ConnectionString)
+            myReg = New Registration(connDB)
+
+            myo = New Orders(connDB)
+
+            Try
+                myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
+                If myResponse.IsSuccessful Then
+                    Return myo.CreateOrderItemPosition(WAID, ArtikelID, Menge, EPreis, Lagerstelle, User)
+                Else
+                    CreateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    CreateOrderItemPosition.Message = myResponse.Message
+                    CreateOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+            Catch ex As Exception
+                CreateOrderItemPosition.IsSuccessful = False
+                CreateOrderItemPosition.Message = ex.Message
+                CreateOrderItemPosition.MessageID = -1
+            Finally
+                connDB.Dispose()
+            End Try
+
+        End Function
+
+        ''' <summary>
+        ''' Changes article, quantity, price and location of a position and of its stock movement.
+        ''' MessageIDs are 621 on success, 623 when stock is too low, -2 on SqlException and -1
+        ''' otherwise.
+        ''' </summary>
+        Public Function UpdateOrderItemPosition(ByVal ID As Integer,
+                                                ByVal ArtikelID As Integer,
+                                                ByVal Menge As Double,
+                                                ByVal EPreis As Double,
+                                                ByVal Lagerstelle As String,
+                                                ByVal User As String) As General_Response
+
+            Dim myReg As Registration
+            Dim mywa As WorkshopERP.Warehouse
+            Dim myi As WorkshopERP.Items
+            Dim myResponse As General_Response
+            Dim sSql As String
+            Dim myDR As OleDbDataReader
+            Dim myPrevQty As Double
+
+            myReg = New Registration(mydb)
+            mywa = New WorkshopERP.Warehouse(mydb)
+            myi = New WorkshopERP.Items(mydb)
+            Try
+                myResponse = myReg.ValidateRight(User, "frmWAErfassen")
+                If myResponse.IsSuccessful Then
+
+                    ' Only the first matching movement is read. When none exists, as for items
+                    ' without stock, myPrevQty stays 0 and the check below uses current stock
+                    ' alone.
+                    sSql = "SELECT * FROM Lagerbewegungen WHERE MR=0 AND BW=0 AND WAPosID=" & Str(ID)
+                    myDR = mydb.FillSqlDataReader(sSql)
+                    If myDR.HasRows Then
+                        myDR.Read()
+                        ' The old quantity counts as available again only when article and
+                        ' location are unchanged, since it was taken from that article's stock
+                        ' there. With 2 on hand, an old Menge of 3 and a new Menge of 5 at the same
+                        ' location, the check passes (2 + 3 >= 5). At another location, or for
+                        ' another article, it needs 5 there.
+                        If Lagerstelle = myDR("Lagerstelle") AndAlso ArtikelID = myDR("ArtikelID") Then
+                            myPrevQty = myDR("Menge")
+                        Else
+                            myPrevQty = 0
+                        End If
+                    End If
+                    myDR.Close()
+
+                    ' Same rule as on create, with the position's own earlier quantity added back.
+                    ' A no-stock item always passes.
+                    If mywa.GetItemStock(ArtikelID, Lagerstelle) + myPrevQty >= Menge Or myi.CheckNoStockItem(ArtikelID) Then
+
+                        sSql = "UPDATE WerkstattauftragPositionen" _
+                        & " SET ArtikelID='" & ArtikelID & "'" _
+                        & ", Menge='" & Replace(Menge, ",", ".") & " '" _
+                        & ", [E-Preis]='" & Replace(EPreis, ",", ".") & "'" _
+                        & ", Gesamtpreis='" & Replace(Menge * EPreis, ",", ".") & "'" _
+                        & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" _
+                        & ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" _
+                        & " WHERE ID=" & ID
+
+                        myResponse = mydb.ExecuteSQL(sSql)
+
+                        ' This is checked against the new ArtikelID, so the movement is updated
+                        ' only when the position update succeeded and the article now on the
+                        ' position keeps stock.
+                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
+
+                            ' The movement's Datum is not changed here; only quantity, price,
+                            ' article, location and the last-access fields are.
+                            sSql = "UPDATE Lagerbewegungen" _
+                                & " SET ArtikelID='" & ArtikelID & "'" _
+                                & ", Menge='" & Replace(Menge, ",", ".") & " '" _
+                                & ", [E-Preis]='" & Replace(EPreis, ",", ".") & "'" _
+                                & ", Lagerstelle='" & Replace(Lagerstelle, "'", "''") & "'" _
+                                & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "'" _
+                                & ", LetzterZugriff_Datum='" & Now().ToString("s") & "'" _
+                                & " WHERE MR=0 AND BW=0 AND WAPosID=" & ID
+
+                            myResponse = mydb.ExecuteSQL(sSql)
+
+                        End If
+
+
+                        If myResponse.IsSuccessful Then
+                            'success
+                            UpdateOrderItemPosition.IsSuccessful = True
+                            UpdateOrderItemPosition.Message = "Order Item Position successfully updated"
+                            UpdateOrderItemPosition.MessageID = 621
+                        Else
+                            UpdateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                            UpdateOrderItemPosition.Message = myResponse.Message
+                            UpdateOrderItemPosition.MessageID = myResponse.MessageID
+                        End If
+                    Else
+                        UpdateOrderItemPosition.IsSuccessful = False
+                        UpdateOrderItemPosition.Message = "Order Item Position has no stock"
+                        UpdateOrderItemPosition.MessageID = 623
+                    End If
+                Else
+                    UpdateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    UpdateOrderItemPosition.Message = myResponse.Message
+                    UpdateOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+            Catch ex As SqlException
+                UpdateOrderItemPosition.IsSuccessful = False
+                UpdateOrderItemPosition.Message = ex.Message
+                UpdateOrderItemPosition.MessageID = -2
+            Catch ex As Exception
+                UpdateOrderItemPosition.IsSuccessful = False
+                UpdateOrderItemPosition.Message = ex.Message
+                UpdateOrderItemPosition.MessageID = -1
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' For remote callers. It validates user, password and DeviceID before the instance update,
+        ''' and connDB is disposed on every path.
+        ''' </summary>
+        Public Shared Function UpdateOrderItemPosition(ByVal ConnectionString As String,
+                                                ByVal ID As Integer,
+                                                ByVal ArtikelID As Integer,
+                                                ByVal Menge As Double,
+                                                ByVal EPreis As Double,
+                                                ByVal Lagerstelle As String,
+                                                ByVal User As String,
+                                                ByVal Password As String,
+                                                ByVal DeviceID As String) As General_Response
+
+            Dim connDB As Database
+            Dim myReg As Registration
+            Dim myResponse As General_Response
+
+            Dim myo As WorkshopERP.Orders
+
+            connDB = New Database(ConnectionString)
+            myReg = New Registration(connDB)
+
+            myo = New Orders(connDB)
+
+            Try
+                myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
+                If myResponse.IsSuccessful Then
+                    Return myo.UpdateOrderItemPosition(ID, ArtikelID, Menge, EPreis, Lagerstelle, User)
+                Else
+                    UpdateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    UpdateOrderItemPosition.Message = myResponse.Message
+                    UpdateOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+            Catch ex As Exception
+                UpdateOrderItemPosition.IsSuccessful = False
+                UpdateOrderItemPosition.Message = ex.Message
+                UpdateOrderItemPosition.MessageID = -1
+            Finally
+                connDB.Dispose()
+            End Try
+
+        End Function
+
+        ''' <summary>
+        ''' Removes a position together with its open stock movements. MessageIDs are 622 on
+        ''' success, -2 on SqlException and -1 otherwise.
+        ''' </summary>
+        Public Function DeleteOrderItemPosition(ByVal ID As Integer,
+                                                ByVal User As String) As General_Response
+            Dim sSql As String
+            Dim myReg As Registration
+            Dim wae As WorkshopERP.Warehouse
+            Dim myResponse As General_Response
+
+            myReg = New Registration(mydb)
+            wae = New WorkshopERP.Warehouse(mydb)
+
+            Try
+                myResponse = myReg.ValidateRight(User, "frmWAErfassen")
+                If myResponse.IsSuccessful Then
+
+                    ' The position row is removed before its movement rows, which are removed
+                    ' only when the position delete succeeded; the reported outcome is that of
+                    ' the last delete run. Only movements with MR=0 AND BW=0 are removed, and
+                    ' others remain.
+                    sSql = "DELETE FROM WerkstattauftragPositionen WHERE ID=" & Str(ID)
+                    myResponse = mydb.ExecuteSQL(sSql)
+
+
+                    sSql = "DELETE FROM Lagerbewegungen WHERE MR=0 AND BW=0 AND WAPosID=" & Str(ID)
+                    If myResponse.IsSuccessful Then myResponse = mydb.ExecuteSQL(sSql)
+
+                    If myResponse.IsSuccessful Then
+                        'success
+                        DeleteOrderItemPosition.IsSuccessful = True
+                        DeleteOrderItemPosition.Message = "Order Item Position successfully deleted"
+                        DeleteOrderItemPosition.MessageID = 622
+                    Else
+                        DeleteOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                        DeleteOrderItemPosition.Message = myResponse.Message
+                        DeleteOrderItemPosition.MessageID = myResponse.MessageID
+                    End If
+
+                Else
+                    DeleteOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    DeleteOrderItemPosition.Message = myResponse.Message
+                    DeleteOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+            Catch ex As SqlException
+                DeleteOrderItemPosition.IsSuccessful = False
+                DeleteOrderItemPosition.Message = ex.Message
+                DeleteOrderItemPosition.MessageID = -2
+            Catch ex As Exception
+                DeleteOrderItemPosition.IsSuccessful = False
+                DeleteOrderItemPosition.Message = ex.Message
+                DeleteOrderItemPosition.MessageID = -1
+            End Try
+
+        End Function
+
+        ''' <summary>
+        ''' For remote callers. It validates user, password and DeviceID before the instance delete,
+        ''' and connDB is disposed on every path.
+        ''' </summary>
+        Public Shared Function DeleteOrderItemPosition(ByVal ConnectionString As String,
+                                                       ByVal ID As Integer,
+                                                       ByVal User As String,
+                                                       ByVal Password As String,
+                                                       ByVal DeviceID As String) As General_Response
+
+            Dim connDB As Database
+            Dim myReg As Registration
+            Dim myResponse As General_Response
+
+            Dim myo As WorkshopERP.Orders
+
+
+            connDB = New Database(ConnectionString)
+            myReg = New Registration(connDB)
+
+            myo = New Orders(connDB)
+
+            Try
+                myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
+                If myResponse.IsSuccessful Then
+                    Return myo.DeleteOrderItemPosition(ID, User)
+                Else
+                    DeleteOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
+                    DeleteOrderItemPosition.Message = myResponse.Message
+                    DeleteOrderItemPosition.MessageID = myResponse.MessageID
+                End If
+            Catch ex As Exception
+                DeleteOrderItemPosition.IsSuccessful = False
+                DeleteOrderItemPosition.Message = ex.Message
+                DeleteOrderItemPosition.MessageID = -1
+            Finally
+                connDB.Dispose()
+            End Try
+
+        End Function
+
+#End Region
+
 
         ''' <summary>
         ''' Returns the part lines of one workshop order, or one part line by its ID. Element 0 is
@@ -669,24 +1097,6 @@ Partial Public Class WorkshopERP
             Dim Freifeld29 As Boolean
         End Structure
 
-
-    End Class
-
-
-    Partial Public Class Items
-
-        ''' <summary>
-        ''' Each Items instance keeps the database it was given.
-        ''' </summary>
-        Private mydb As General.Database
-
-        Public Sub New(db As General.Database)
-            Try
-                mydb = db
-            Catch ex As Exception
-
-            End Try
-        End Sub
 
     End Class
 
