@@ -1,4 +1,4 @@
--- Fleet: accidents (FleetERP.Accidents, FleetERP.2.vb / FleetERP.3.vb).
+-- Fleet: accidents (FleetERP.Accidents, FleetERP*.vb).
 
 CREATE TABLE Unfallart (
   Unfallart varchar(20) NOT NULL PRIMARY KEY,

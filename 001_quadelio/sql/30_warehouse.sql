@@ -1,4 +1,4 @@
--- Warehouse, items and receipt labels (WorkshopERP.vb, .2, .Warehouse, .11; workshop orders write Lagerbewegungen too).
+-- Warehouse, items and receipt labels (WorkshopERP.Warehouse*.vb, WorkshopERP.Items*.vb; workshop orders write Lagerbewegungen too).
 
 CREATE TABLE Kategorie (
   KategorieNr int NOT NULL PRIMARY KEY,

@@ -1,5 +1,5 @@
 -- Workshop: faults, workshop orders with their documents, part and labour lines, and time tracking
--- (WorkshopERP.2-10.vb, WorkShopERP.8.vb, TimeTracking.2.vb). Needs 00_general.sql (Personal, Kunden, Fahrzeuge,
+-- (WorkshopERP.Faults*.vb, WorkshopERP.Orders*.vb, TimeTracking*.vb). Needs 00_general.sql (Personal, Kunden, Fahrzeuge,
 -- MangelFreifelder, WerkstattauftragFreifelder) and 30_warehouse.sql (Artikel, Lagerbewegungen).
 
 CREATE TABLE MangelKopf (
