@@ -235,9 +235,9 @@ Public Class Set_SQLServer
              ";Data Source=" + dataSource + "" + ""
         End If
 
-        Dim connStr1 As New OleDbConnection(connstr)
+        Dim newConnection As New OleDbConnection(connstr)
 
-        Dim IsConnectionWorking As Boolean = TestNewConn(connStr1)
+        Dim IsConnectionWorking As Boolean = TestNewConn(newConnection)
 
         If IsConnectionWorking = False Then
             SQLTable_ListBox.Items.Clear()
@@ -280,12 +280,12 @@ Public Class Set_SQLServer
 
     End Sub
 
-    Private Function TestNewConn(ByVal connStr As OleDbConnection) As Boolean
+    Private Function TestNewConn(ByVal connection As OleDbConnection) As Boolean
         ' Testen, ob Verbindung hergestellt werden kann
 
         Using connTest As New OleDbConnection
 
-            connTest.ConnectionString = connStr.ConnectionString
+            connTest.ConnectionString = connection.ConnectionString
 
             Try
                 connTest.Open()

@@ -28,10 +28,7 @@ Public Class WorkshopFaults
         ' Arguments are matched by position only. Kilometerstand and LauflEinheit are adjacent
         ' Integers, and so are PersonalID and FahrerID. Swapping either pair still compiles and
         ' hands the values to the library in the wrong slots.
-        Dim Response As quadelio.General.Database.Insert_Response = quadelio.WorkshopERP.Faults.CreateFault(GetSellaDorConnectionString, KFZNr, MNr, MBez, Kilometerstand, LauflEinheit, Datum, Zeitvorgabe, Erledigt, ErledigtDatum, PersonalID, FahrerID, Priorität, User, Password, DeviceID)
-
-
-        Return Response
+        Return quadelio.WorkshopERP.Faults.CreateFault(GetSellaDorConnectionString, KFZNr, MNr, MBez, Kilometerstand, LauflEinheit, Datum, Zeitvorgabe, Erledigt, ErledigtDatum, PersonalID, FahrerID, Priorität, User, Password, DeviceID)
 
     End Function
 
@@ -126,7 +123,7 @@ Public Class WorkshopFaults
         ' The form key, table name and key column are plain strings, so a typo is not caught by
         ' the compiler. The free fields are positional, so reordering two of the same type
         ' compiles and moves values into other fields.
-        Dim Response As quadelio.General.General_Response = quadelio.General.Parameter.UpdateUserFields(GetSellaDorConnectionString,
+        Return quadelio.General.Parameter.UpdateUserFields(GetSellaDorConnectionString,
                                                                                                 "frmMAErfassen",
                                                                                                 "MangelFreifelder",
                                                                                                 "MAID",
@@ -164,7 +161,6 @@ Public Class WorkshopFaults
                                                                                                 User,
                                                                                                 Password,
                                                                                                 DeviceID)
-        Return Response
     End Function
 
     ''' <summary>
@@ -257,15 +253,12 @@ Public Class WorkshopFaults
      ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As quadelio.General.Database.Insert_Response
 
 
-        Dim Response As quadelio.General.Database.Insert_Response
         ' Dateiname and Base64Stream are taken only here. The update method accepts neither.
-        Response = quadelio.WorkshopERP.Faults.CreateFaultDocument(GetSellaDorConnectionString,
+        Return quadelio.WorkshopERP.Faults.CreateFaultDocument(GetSellaDorConnectionString,
                                                     MAID,
                                                         Bezeichnung, Dateiname, PersonalID, Datum,
                                                                                 Base64Stream,
                                                                                 User, Password, DeviceID)
-
-        Return Response
 
     End Function
 
@@ -282,15 +275,12 @@ Public Class WorkshopFaults
      ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As quadelio.General.General_Response
 
 
-        Dim Response As quadelio.General.General_Response
-        Response = quadelio.WorkshopERP.Faults.UpdateFaultDocument(GetSellaDorConnectionString,
+        Return quadelio.WorkshopERP.Faults.UpdateFaultDocument(GetSellaDorConnectionString,
                                       ID,
                                                       Bezeichnung,
                                                         PersonalID,
                                                         Datum,
                                                                                 User, Password, DeviceID)
-
-        Return Response
 
     End Function
 

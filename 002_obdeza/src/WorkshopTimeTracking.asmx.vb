@@ -11,9 +11,6 @@ Imports System.ComponentModel
 Public Class WorkshopTimeTracking
     Inherits System.Web.Services.WebService
 
-#Region "Loading Dock Area"
-
-
 #Region "Booking Positions"
 
     ''' <summary>
@@ -67,9 +64,6 @@ Public Class WorkshopTimeTracking
     Public Function GetBookingPositions(ByVal ID As Integer, ByVal WAID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As quadelio.WorkshopERP.TimeTracking.BookingPosition_Response()
         Return quadelio.WorkshopERP.TimeTracking.GetBookingPositions(GetSellaDorConnectionString, ID, WAID, User, Password, DeviceID)
     End Function
-
-#End Region
-
 
 #End Region
 
