@@ -21,15 +21,15 @@ Partial Public Class WorkshopERP
             Dim myreturn As Fault_Response
             ' Registration works on this instance's mydb, which the caller disposes.
             Dim myreg As General.Registration = New General.Registration(mydb)
-            Dim myr As General.General_Response
+            Dim myValidate As General.General_Response
             Dim myreader As OleDbDataReader
 
             Try
 
                 ' A refusal is passed on with the message and ID from the Registration result
                 ' unchanged.
-                myr = myreg.ValidateRight(User, "frmMangel")
-                If myr.IsSuccessful = True Then
+                myValidate = myreg.ValidateRight(User, "frmMangel")
+                If myValidate.IsSuccessful = True Then
                     ' ID is an Integer, so only a number is appended to the statement. Only the
                     ' first row is read, because ID identifies a single record.
                     myreader = mydb.FillSqlDataReader("SELECT * FROM abfr_maliste WHERE ID=" & ID)
@@ -70,7 +70,7 @@ Partial Public Class WorkshopERP
                             myreturn.ErledigtDatum = CType(myreader("ErledigtDatum"), Date)
                         End If
                         myreturn.PersonalID = CType(myreader("PersonalID"), Integer)
-                        myreturn.PersonalName = CType(myreader("PersonalName").ToString, String)
+                        myreturn.PersonalName = myreader("PersonalName").ToString
                         myreturn.FahrerID = CType(myreader("FahrerID"), Integer)
                         myreturn.FahrerName = myreader("FahrerName").ToString
                         myreturn.Priorität = myreader("Priorität")
@@ -149,9 +149,9 @@ Partial Public Class WorkshopERP
                         myreturn.Freifeld19 = ""
                     End If
                 Else
-                    myreturn.IsSuccessful = myr.IsSuccessful
-                    myreturn.Message = myr.Message
-                    myreturn.MessageID = myr.MessageID
+                    myreturn.IsSuccessful = myValidate.IsSuccessful
+                    myreturn.Message = myValidate.Message
+                    myreturn.MessageID = myValidate.MessageID
                     myreturn.Kennzeichen = ""
                     myreturn.Hersteller = ""
                     myreturn.Modell = ""
@@ -281,21 +281,21 @@ Partial Public Class WorkshopERP
             Dim mydb As New General.Database(ConnectionString)
             Dim myreg As New General.Registration(mydb)
             Dim myfaults As New Faults(mydb)
-            Dim myr As General.General_Response
+            Dim myValidate As General.General_Response
 
             Try
 
                 ' Two checks must pass: this web service check with password and device, and then
                 ' ValidateRight inside GetDetails for the same right.
-                myr = myreg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
-                If myr.IsSuccessful = True Then
+                myValidate = myreg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
+                If myValidate.IsSuccessful = True Then
                     ' The inner result is returned unchanged, including its own MessageID such as
                     ' 605, 606 or -2.
                     myreturn = myfaults.GetDetails(ID, User)
                 Else
-                    myreturn.IsSuccessful = myr.IsSuccessful
-                    myreturn.Message = myr.Message
-                    myreturn.MessageID = myr.MessageID
+                    myreturn.IsSuccessful = myValidate.IsSuccessful
+                    myreturn.Message = myValidate.Message
+                    myreturn.MessageID = myValidate.MessageID
                     myreturn.Kennzeichen = ""
                     myreturn.Hersteller = ""
                     myreturn.Modell = ""
@@ -384,13 +384,13 @@ Partial Public Class WorkshopERP
 
             Dim myreturn As Fault_Response
             Dim myreg As General.Registration = New General.Registration(mydb)
-            Dim myr As General.General_Response
+            Dim myValidate As General.General_Response
             Dim myreader As OleDbDataReader
 
             Try
 
-                myr = myreg.ValidateRight(User, "frmMangel")
-                If myr.IsSuccessful = True Then
+                myValidate = myreg.ValidateRight(User, "frmMangel")
+                If myValidate.IsSuccessful = True Then
 
                     ' TOP (1) with ORDER BY MangelID picks the lowest open fault ID. If the task
                     ' has open faults 12 and 15 for this vehicle, fault 12 is returned. Only
@@ -449,9 +449,9 @@ Partial Public Class WorkshopERP
                         myreturn.Freifeld19 = ""
                     End If
                 Else
-                    myreturn.IsSuccessful = myr.IsSuccessful
-                    myreturn.Message = myr.Message
-                    myreturn.MessageID = myr.MessageID
+                    myreturn.IsSuccessful = myValidate.IsSuccessful
+                    myreturn.Message = myValidate.Message
+                    myreturn.MessageID = myValidate.MessageID
                     myreturn.Kennzeichen = ""
                     myreturn.Hersteller = ""
                     myreturn.Modell = ""
@@ -579,22 +579,22 @@ Partial Public Class WorkshopERP
             Dim mydb As New General.Database(ConnectionString)
             Dim myreg As New General.Registration(mydb)
             Dim myfaults As New Faults(mydb)
-            Dim myr As General.General_Response
+            Dim myValidate As General.General_Response
 
             Try
 
                 ' Three checks run in turn: this web service check, ValidateRight in
                 ' GetDetailsByDC, and ValidateRight again in GetDetails for the fault that is
                 ' found.
-                myr = myreg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
-                If myr.IsSuccessful = True Then
+                myValidate = myreg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
+                If myValidate.IsSuccessful = True Then
                     ' The inner result is returned unchanged, including 606 when no open fault
                     ' matches the vehicle and task.
                     myreturn = myfaults.GetDetailsByDC(KFZNr, AbfahrtskontrolleAufgabeID, User)
                 Else
-                    myreturn.IsSuccessful = myr.IsSuccessful
-                    myreturn.Message = myr.Message
-                    myreturn.MessageID = myr.MessageID
+                    myreturn.IsSuccessful = myValidate.IsSuccessful
+                    myreturn.Message = myValidate.Message
+                    myreturn.MessageID = myValidate.MessageID
                     myreturn.Kennzeichen = ""
                     myreturn.Hersteller = ""
                     myreturn.Modell = ""
@@ -674,7 +674,7 @@ Partial Public Class WorkshopERP
         ''' <summary>
         ''' Creates a link to a document in MangelDokumente
         ''' </summary>
-        ''' <param name="MAID">ID of the MangelAnhang record</param>
+        ''' <param name="MAID">ID of the fault (MangelKopf)</param>
         ''' <param name="Bezeichnung">Description of the document</param>
         ''' <param name="Dateiname">File name of the document</param>
         ''' <param name="PersonalID">ID of the person who created the fault</param>
@@ -689,8 +689,8 @@ Partial Public Class WorkshopERP
             Dim myreturn As General.Database.Insert_Response
             Dim myreg As New General.Registration(mydb)
             Dim myparam As New General.Parameter(mydb)
-            Dim myr As General.General_Response
-            Dim myr2 As General.Parameter.Parameter_Response
+            Dim myResult As General.General_Response
+            Dim myParameterResponse As General.Parameter.Parameter_Response
             Dim mySQL As String
             Dim pfad As String
             Dim myfile As General.Files = New General.Files
@@ -699,13 +699,13 @@ Partial Public Class WorkshopERP
 
                 ' Storing a document needs the right "frmMAErfassen", not "frmMangel" as the read
                 ' methods do.
-                myr = myreg.ValidateRight(User, "frmMAErfassen")
-                If myr.IsSuccessful = True Then
+                myResult = myreg.ValidateRight(User, "frmMAErfassen")
+                If myResult.IsSuccessful = True Then
                     ' The Text of parameter 8001 is used as the directory the file is written to.
-                    myr2 = myparam.GetParameter(8001)
-                    If myr2.IsSuccessful = True Then
+                    myParameterResponse = myparam.GetParameter(8001)
+                    If myParameterResponse.IsSuccessful = True Then
                         Dim datenfeld As String
-                        pfad = myr2.Text
+                        pfad = myParameterResponse.Text
                         ' This must run before the checks below. Without the separator, "X:\Docs"
                         ' and "a.pdf" would join to "X:\Docsa.pdf", and the prefix test would
                         ' compare against a base without a trailing backslash.
@@ -723,8 +723,8 @@ Partial Public Class WorkshopERP
                             Throw New ArgumentException("Invalid file name: " & Dateiname)
                         End If
                         ' Neue Datei erstellen
-                        myr = myfile.WriteBase64StreamToFile(Base64Stream, pfad & Dateiname)
-                        If myr.IsSuccessful = True Then
+                        myResult = myfile.WriteBase64StreamToFile(Base64Stream, pfad & Dateiname)
+                        If myResult.IsSuccessful = True Then
                             ' Datum auswerten
                             If Datum = Nothing Then
                                 datenfeld = "NULL, '"
@@ -736,7 +736,7 @@ Partial Public Class WorkshopERP
                             ' Neuen MangelDokumente Eintrag erstellen
                             mySQL = "INSERT INTO MangelDokumente (MAID, Bezeichnung, Pfad, PersonalID, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) " _
                             & "VALUES ('" & MAID & "', '" & Replace(Bezeichnung, "'", "''") & "', '" & Replace(pfad & Dateiname, "'", "''") & "', '" & PersonalID & "', " & datenfeld & Replace(User, "'", "''") & "', '" & Now.ToString("s") & "')"
-                            myr = mydb.ExecuteSQL(mySQL)
+                            myResult = mydb.ExecuteSQL(mySQL)
                             ' Letzte ID holen
                             Dim myreader As OleDbDataReader
                             ' @@IDENTITY returns the last identity value created on the current
@@ -746,31 +746,31 @@ Partial Public Class WorkshopERP
                             ' from this query only when the INSERT succeeded.
                             myreader = mydb.FillSqlDataReader("SELECT @@IDENTITY AS ID")
                             myreader.Read()
-                            If myr.IsSuccessful = True Then myreturn.Identity = myreader("ID")
+                            If myResult.IsSuccessful = True Then myreturn.Identity = myreader("ID")
                             myreader.Close()
-                            If myr.IsSuccessful = True Then
+                            If myResult.IsSuccessful = True Then
                                 myreturn.IsSuccessful = True
                                 myreturn.Message = "Fault successfully created"
                                 myreturn.MessageID = 600
                             Else
-                                myreturn.IsSuccessful = myr.IsSuccessful
-                                myreturn.Message = myr.Message
-                                myreturn.MessageID = myr.MessageID
+                                myreturn.IsSuccessful = myResult.IsSuccessful
+                                myreturn.Message = myResult.Message
+                                myreturn.MessageID = myResult.MessageID
                             End If
                         Else
-                            myreturn.IsSuccessful = myr.IsSuccessful
-                            myreturn.Message = myr.Message
-                            myreturn.MessageID = myr.MessageID
+                            myreturn.IsSuccessful = myResult.IsSuccessful
+                            myreturn.Message = myResult.Message
+                            myreturn.MessageID = myResult.MessageID
                         End If
                     Else
-                        myreturn.IsSuccessful = myr2.IsSuccessful
-                        myreturn.Message = myr2.Message
-                        myreturn.MessageID = myr2.MessageID
+                        myreturn.IsSuccessful = myParameterResponse.IsSuccessful
+                        myreturn.Message = myParameterResponse.Message
+                        myreturn.MessageID = myParameterResponse.MessageID
                     End If
                 Else
-                    myreturn.IsSuccessful = myr.IsSuccessful
-                    myreturn.Message = myr.Message
-                    myreturn.MessageID = myr.MessageID
+                    myreturn.IsSuccessful = myResult.IsSuccessful
+                    myreturn.Message = myResult.Message
+                    myreturn.MessageID = myResult.MessageID
                 End If
             Catch ex As System.Exception
                 myreturn.IsSuccessful = False

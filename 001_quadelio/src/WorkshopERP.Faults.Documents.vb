@@ -11,31 +11,31 @@ Partial Public Class WorkshopERP
         ''' is disposed in Finally on every path.
         ''' </summary>
         Public Shared Function CreateFaultDocument(ConnectionString As String, MAID As Integer, Bezeichnung As String, Dateiname As String, PersonalID As Integer, Datum As DateTime, ByVal Base64Stream As String, User As String, Password As String, DeviceID As String) As General.Database.Insert_Response
-            Dim pdb As New General.Database(ConnectionString)
-            Dim preg As New General.Registration(pdb)
-            Dim presult1 As General.General_Response
-            Dim pfaults As New WorkshopERP.Faults(pdb)
+            Dim mydb As New General.Database(ConnectionString)
+            Dim mReg As New General.Registration(mydb)
+            Dim mValidate As General.General_Response
+            Dim myFaults As New WorkshopERP.Faults(mydb)
 
             Try
-                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+                mValidate = mReg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
 
-                If presult1.IsSuccessful = True Then
+                If mValidate.IsSuccessful = True Then
                     ' The Return value is computed before Finally runs, so the instance call
-                    ' finishes before pdb is disposed.
-                    Return pfaults.CreateFaultDocument(MAID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User)
+                    ' finishes before mydb is disposed.
+                    Return myFaults.CreateFaultDocument(MAID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User)
                 Else
                     ' On refusal nothing is returned explicitly. The function-name variable
                     ' carries the permission result out when the function ends.
-                    CreateFaultDocument.IsSuccessful = presult1.IsSuccessful
-                    CreateFaultDocument.Message = presult1.Message
-                    CreateFaultDocument.MessageID = presult1.MessageID
+                    CreateFaultDocument.IsSuccessful = mValidate.IsSuccessful
+                    CreateFaultDocument.Message = mValidate.Message
+                    CreateFaultDocument.MessageID = mValidate.MessageID
                 End If
             Catch ex As Exception
                 CreateFaultDocument.IsSuccessful = False
                 CreateFaultDocument.Message = ex.Message
                 CreateFaultDocument.MessageID = -1
             Finally
-                pdb.Dispose()
+                mydb.Dispose()
             End Try
         End Function
 
@@ -92,27 +92,27 @@ Partial Public Class WorkshopERP
         End Function
 
         Public Shared Function UpdateFaultDocument(ConnectionString As String, ID As Integer, Bezeichnung As String, PersonalID As Integer, Datum As DateTime, User As String, Password As String, DeviceID As String) As General.General_Response
-            Dim pdb As New General.Database(ConnectionString)
-            Dim preg As New General.Registration(pdb)
-            Dim presult1 As General.General_Response
-            Dim pfaults As New WorkshopERP.Faults(pdb)
+            Dim mydb As New General.Database(ConnectionString)
+            Dim mReg As New General.Registration(mydb)
+            Dim mValidate As General.General_Response
+            Dim myFaults As New WorkshopERP.Faults(mydb)
 
             Try
-                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+                mValidate = mReg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
 
-                If presult1.IsSuccessful = True Then
-                    Return pfaults.UpdateFaultDocument(ID, Bezeichnung, PersonalID, Datum, User)
+                If mValidate.IsSuccessful = True Then
+                    Return myFaults.UpdateFaultDocument(ID, Bezeichnung, PersonalID, Datum, User)
                 Else
-                    UpdateFaultDocument.IsSuccessful = presult1.IsSuccessful
-                    UpdateFaultDocument.Message = presult1.Message
-                    UpdateFaultDocument.MessageID = presult1.MessageID
+                    UpdateFaultDocument.IsSuccessful = mValidate.IsSuccessful
+                    UpdateFaultDocument.Message = mValidate.Message
+                    UpdateFaultDocument.MessageID = mValidate.MessageID
                 End If
             Catch ex As Exception
                 UpdateFaultDocument.IsSuccessful = False
                 UpdateFaultDocument.Message = ex.Message
                 UpdateFaultDocument.MessageID = -1
             Finally
-                pdb.Dispose()
+                mydb.Dispose()
             End Try
         End Function
 
@@ -164,27 +164,27 @@ Partial Public Class WorkshopERP
         ''' as create and update.
         ''' </summary>
         Public Shared Function DeleteFaultDocument(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As General.General_Response
-            Dim pdb As New General.Database(ConnectionString)
-            Dim preg As New General.Registration(pdb)
-            Dim presult1 As General.General_Response
-            Dim pfaults As New WorkshopERP.Faults(pdb)
+            Dim mydb As New General.Database(ConnectionString)
+            Dim mReg As New General.Registration(mydb)
+            Dim mValidate As General.General_Response
+            Dim myFaults As New WorkshopERP.Faults(mydb)
 
             Try
-                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
+                mValidate = mReg.ValidateWebservicePermission(User, Password, "frmMAErfassen", DeviceID)
 
-                If presult1.IsSuccessful = True Then
-                    Return pfaults.DeleteFaultDocument(ID, User)
+                If mValidate.IsSuccessful = True Then
+                    Return myFaults.DeleteFaultDocument(ID, User)
                 Else
-                    DeleteFaultDocument.IsSuccessful = presult1.IsSuccessful
-                    DeleteFaultDocument.Message = presult1.Message
-                    DeleteFaultDocument.MessageID = presult1.MessageID
+                    DeleteFaultDocument.IsSuccessful = mValidate.IsSuccessful
+                    DeleteFaultDocument.Message = mValidate.Message
+                    DeleteFaultDocument.MessageID = mValidate.MessageID
                 End If
             Catch ex As Exception
                 DeleteFaultDocument.IsSuccessful = False
                 DeleteFaultDocument.Message = ex.Message
                 DeleteFaultDocument.MessageID = -1
             Finally
-                pdb.Dispose()
+                mydb.Dispose()
             End Try
         End Function
 
@@ -195,7 +195,7 @@ Partial Public Class WorkshopERP
         ''' </summary>
         Public Function GetFaultDocuments(ID As Integer, MAID As Integer, NoBase64Stream As Boolean, User As String) As General.Files.Base64File_Response()
             Dim reg As New General.Registration(mydb)
-            Dim pF As New General.Files
+            Dim myFiles As New General.Files
             Dim result1 As General.General_Response
             Dim temp As DataTable
             Dim SQLString As String
@@ -250,9 +250,9 @@ Partial Public Class WorkshopERP
                             End If
                             ' A thumbnail is always built, even when NoBase64Stream is True. The
                             ' flag only skips the full file content.
-                            result2(i).Thumbnail = pF.ThumbnailFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
+                            result2(i).Thumbnail = myFiles.ThumbnailFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
                             If NoBase64Stream = False Then
-                                result2(i).Base64Stream = pF.ReadFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
+                                result2(i).Base64Stream = myFiles.ReadFromFileToBase64Stream(temp.Rows(i - 1).Item("Pfad").ToString)
                             Else
                                 result2(i).Base64Stream = ""
                             End If
@@ -316,44 +316,44 @@ Partial Public Class WorkshopERP
         ''' refusal or errors come back as a one-element array.
         ''' </summary>
         Public Shared Function GetFaultDocuments(ConnectionString As String, ID As Integer, MAID As Integer, NoBase64Stream As Boolean, User As String, Password As String, DeviceID As String) As General.Files.Base64File_Response()
-            Dim pdb As New General.Database(ConnectionString)
-            Dim preg As New General.Registration(pdb)
-            Dim pfaults As New WorkshopERP.Faults(pdb)
-            Dim presult1 As General.General_Response
-            Dim presult2() As General.Files.Base64File_Response
+            Dim mydb As New General.Database(ConnectionString)
+            Dim mReg As New General.Registration(mydb)
+            Dim myFaults As New WorkshopERP.Faults(mydb)
+            Dim mValidate As General.General_Response
+            Dim myList() As General.Files.Base64File_Response
 
             Try
-                presult1 = preg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
+                mValidate = mReg.ValidateWebservicePermission(User, Password, "frmMangel", DeviceID)
 
-                If presult1.IsSuccessful = True Then
-                    Return pfaults.GetFaultDocuments(ID, MAID, NoBase64Stream, User)
+                If mValidate.IsSuccessful = True Then
+                    Return myFaults.GetFaultDocuments(ID, MAID, NoBase64Stream, User)
                 Else
-                    ReDim presult2(0)
-                    presult2(0).IsSuccessful = presult1.IsSuccessful
-                    presult2(0).Message = presult1.Message
-                    presult2(0).MessageID = presult1.MessageID
-                    presult2(0).Bezeichnung = ""
-                    presult2(0).Pfad = ""
-                    presult2(0).PersonalName = ""
-                    presult2(0).Thumbnail = ""
-                    presult2(0).Base64Stream = ""
+                    ReDim myList(0)
+                    myList(0).IsSuccessful = mValidate.IsSuccessful
+                    myList(0).Message = mValidate.Message
+                    myList(0).MessageID = mValidate.MessageID
+                    myList(0).Bezeichnung = ""
+                    myList(0).Pfad = ""
+                    myList(0).PersonalName = ""
+                    myList(0).Thumbnail = ""
+                    myList(0).Base64Stream = ""
 
-                    Return presult2
+                    Return myList
                 End If
             Catch ex As Exception
-                ReDim presult2(0)
-                presult2(0).IsSuccessful = False
-                presult2(0).Message = ex.Message
-                presult2(0).MessageID = -1
-                presult2(0).Bezeichnung = ""
-                presult2(0).Pfad = ""
-                presult2(0).PersonalName = ""
-                presult2(0).Thumbnail = ""
-                presult2(0).Base64Stream = ""
+                ReDim myList(0)
+                myList(0).IsSuccessful = False
+                myList(0).Message = ex.Message
+                myList(0).MessageID = -1
+                myList(0).Bezeichnung = ""
+                myList(0).Pfad = ""
+                myList(0).PersonalName = ""
+                myList(0).Thumbnail = ""
+                myList(0).Base64Stream = ""
 
-                Return presult2
+                Return myList
             Finally
-                pdb.Dispose()
+                mydb.Dispose()
             End Try
         End Function
 
