@@ -1,5 +1,5 @@
 Imports Microsoft.Data.SqlClient
-Imports quadelio.WorkShopERP.Orders
+Imports quadelio.WorkshopERP.Orders
 Imports System.Text.Json
 
 

@@ -90,17 +90,17 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim myo As WorkshopERP.Orders
+            Dim myOrders As WorkshopERP.Orders
 
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            myo = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return myo.UpdateOrderDocument(ID, Bezeichnung, PersonalID, Datum, User)
+                    Return myOrders.UpdateOrderDocument(ID, Bezeichnung, PersonalID, Datum, User)
                 Else
                     UpdateOrderDocument.IsSuccessful = myResponse.IsSuccessful
                     UpdateOrderDocument.Message = myResponse.Message
@@ -177,18 +177,18 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim mye As Orders
+            Dim myOrders As Orders
 
 
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            mye = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return mye.DeleteOrderDocument(ID, User)
+                    Return myOrders.DeleteOrderDocument(ID, User)
                 Else
                     DeleteOrderDocument.IsSuccessful = myResponse.IsSuccessful
                     DeleteOrderDocument.Message = myResponse.Message
@@ -356,7 +356,7 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim mye As Orders
+            Dim myOrders As Orders
 
             ' Prepared up front so both failure paths can fill and return it without another
             ' declaration.
@@ -365,12 +365,12 @@ Partial Public Class WorkshopERP
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            mye = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWerkstattauftrag", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return mye.GetOrderDocuments(ID, WAID, NoBase64Stream, User)
+                    Return myOrders.GetOrderDocuments(ID, WAID, NoBase64Stream, User)
                 Else
                     myList(0).IsSuccessful = myResponse.IsSuccessful
                     myList(0).Message = myResponse.Message

@@ -26,15 +26,14 @@ Partial Public Class WorkshopERP
 
             Dim myReg As Registration
             Dim myResponse As General_Response
-            Dim myIResponse As Database.Insert_Response
-            Dim mywa As WorkshopERP.Warehouse
-            Dim myi As WorkshopERP.Items
+            Dim myWarehouse As WorkshopERP.Warehouse
+            Dim myItems As WorkshopERP.Items
             Dim sSql As String
             Dim myDR As OleDbDataReader
 
             myReg = New Registration(mydb)
-            mywa = New WorkshopERP.Warehouse(mydb)
-            myi = New WorkshopERP.Items(mydb)
+            myWarehouse = New WorkshopERP.Warehouse(mydb)
+            myItems = New WorkshopERP.Items(mydb)
 
             Try
                 myResponse = myReg.ValidateRight(User, "frmWAErfassen")
@@ -44,7 +43,7 @@ Partial Public Class WorkshopERP
                     ' keeps no stock. With 5 on hand, Menge 3 passes (5 - 3 = 2) and Menge 6 fails
                     ' (-1) with MessageID 623. Or does not short-circuit, so both checks run every
                     ' time.
-                    If mywa.GetItemStock(ArtikelID, Lagerstelle) - Menge >= 0 Or myi.CheckNoStockItem(ArtikelID) Then
+                    If myWarehouse.GetItemStock(ArtikelID, Lagerstelle) - Menge >= 0 Or myItems.CheckNoStockItem(ArtikelID) Then
 
                         ' Converting a Double to text uses the current culture, which may write a
                         ' comma as the decimal separator. Replace turns it into a point for SQL,
@@ -78,11 +77,11 @@ Partial Public Class WorkshopERP
                         ' Movement rows are written only for items that keep stock. WAPosID
                         ' carries the new position ID, and the update and delete of a position
                         ' find the movement through it together with MR=0 AND BW=0.
-                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
+                        If myResponse.IsSuccessful AndAlso Not myItems.CheckNoStockItem(ArtikelID) Then
                             'new automatic movement
                             sSql = "INSERT INTO Lagerbewegungen" _
                                 & " (Bewegart, ArtikelID, WAID, WAPosID, Menge, [E-Preis], Lagerstelle, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES" _
-                                & " ('" & 3 &
+                                & " ('" & Warehouse.LAGERABGANG &
                                 "', '" & ArtikelID &
                                 "', '" & WAID &
                                 "', '" & CreateOrderItemPosition.Identity &
@@ -151,17 +150,17 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim myo As WorkshopERP.Orders
+            Dim myOrders As WorkshopERP.Orders
 
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            myo = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return myo.CreateOrderItemPosition(WAID, ArtikelID, Menge, EPreis, Lagerstelle, User)
+                    Return myOrders.CreateOrderItemPosition(WAID, ArtikelID, Menge, EPreis, Lagerstelle, User)
                 Else
                     CreateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
                     CreateOrderItemPosition.Message = myResponse.Message
@@ -190,16 +189,16 @@ Partial Public Class WorkshopERP
                                                 ByVal User As String) As General_Response
 
             Dim myReg As Registration
-            Dim mywa As WorkshopERP.Warehouse
-            Dim myi As WorkshopERP.Items
+            Dim myWarehouse As WorkshopERP.Warehouse
+            Dim myItems As WorkshopERP.Items
             Dim myResponse As General_Response
             Dim sSql As String
             Dim myDR As OleDbDataReader
             Dim myPrevQty As Double
 
             myReg = New Registration(mydb)
-            mywa = New WorkshopERP.Warehouse(mydb)
-            myi = New WorkshopERP.Items(mydb)
+            myWarehouse = New WorkshopERP.Warehouse(mydb)
+            myItems = New WorkshopERP.Items(mydb)
             Try
                 myResponse = myReg.ValidateRight(User, "frmWAErfassen")
                 If myResponse.IsSuccessful Then
@@ -226,7 +225,7 @@ Partial Public Class WorkshopERP
 
                     ' Same rule as on create, with the position's own earlier quantity added back.
                     ' A no-stock item always passes.
-                    If mywa.GetItemStock(ArtikelID, Lagerstelle) + myPrevQty >= Menge Or myi.CheckNoStockItem(ArtikelID) Then
+                    If myWarehouse.GetItemStock(ArtikelID, Lagerstelle) + myPrevQty >= Menge Or myItems.CheckNoStockItem(ArtikelID) Then
 
                         sSql = "UPDATE WerkstattauftragPositionen" _
                         & " SET ArtikelID='" & ArtikelID & "'" _
@@ -242,7 +241,7 @@ Partial Public Class WorkshopERP
                         ' This is checked against the new ArtikelID, so the movement is updated
                         ' only when the position update succeeded and the article now on the
                         ' position keeps stock.
-                        If myResponse.IsSuccessful AndAlso Not myi.CheckNoStockItem(ArtikelID) Then
+                        If myResponse.IsSuccessful AndAlso Not myItems.CheckNoStockItem(ArtikelID) Then
 
                             ' The movement's Datum is not changed here; only quantity, price,
                             ' article, location and the last-access fields are.
@@ -309,17 +308,17 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim myo As WorkshopERP.Orders
+            Dim myOrders As WorkshopERP.Orders
 
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            myo = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return myo.UpdateOrderItemPosition(ID, ArtikelID, Menge, EPreis, Lagerstelle, User)
+                    Return myOrders.UpdateOrderItemPosition(ID, ArtikelID, Menge, EPreis, Lagerstelle, User)
                 Else
                     UpdateOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
                     UpdateOrderItemPosition.Message = myResponse.Message
@@ -343,11 +342,9 @@ Partial Public Class WorkshopERP
                                                 ByVal User As String) As General_Response
             Dim sSql As String
             Dim myReg As Registration
-            Dim wae As WorkshopERP.Warehouse
             Dim myResponse As General_Response
 
             myReg = New Registration(mydb)
-            wae = New WorkshopERP.Warehouse(mydb)
 
             Try
                 myResponse = myReg.ValidateRight(User, "frmWAErfassen")
@@ -406,18 +403,18 @@ Partial Public Class WorkshopERP
             Dim myReg As Registration
             Dim myResponse As General_Response
 
-            Dim myo As WorkshopERP.Orders
+            Dim myOrders As WorkshopERP.Orders
 
 
             connDB = New Database(ConnectionString)
             myReg = New Registration(connDB)
 
-            myo = New Orders(connDB)
+            myOrders = New Orders(connDB)
 
             Try
                 myResponse = myReg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If myResponse.IsSuccessful Then
-                    Return myo.DeleteOrderItemPosition(ID, User)
+                    Return myOrders.DeleteOrderItemPosition(ID, User)
                 Else
                     DeleteOrderItemPosition.IsSuccessful = myResponse.IsSuccessful
                     DeleteOrderItemPosition.Message = myResponse.Message
@@ -443,7 +440,6 @@ Partial Public Class WorkshopERP
         ''' </summary>
         Public Function GetOrderItemPositions(ID As Integer, WAID As Integer, User As String) As OrderItemPosition_Response()
             Dim reg As New General.Registration(mydb)
-            Dim files As New General.Files()
             Dim res As General.General_Response
             Dim resp() As OrderItemPosition_Response
             Try
@@ -854,7 +850,6 @@ Partial Public Class WorkshopERP
         ''' </summary>
         Public Function GetOrderWorkPositions(ID As Integer, WAID As Integer, User As String) As OrderWorkPosition_Response()
             Dim reg As New General.Registration(mydb)
-            Dim files As New General.Files()
             Dim res As General.General_Response
             Dim resp() As OrderWorkPosition_Response
             Try

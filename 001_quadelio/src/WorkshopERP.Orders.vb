@@ -8,8 +8,7 @@ Partial Public Class WorkshopERP
     Partial Public Class Orders
 
         ''' <summary>
-        ''' Assigning the passed database makes it the shared connection for every later Orders call
-        ''' in this process.
+        ''' Keeps the passed database for this instance's calls; the caller opens and disposes it.
         ''' </summary>
         Public Sub New(db As General.Database)
             Try
@@ -124,34 +123,34 @@ Partial Public Class WorkshopERP
 
         ''' <summary>
         ''' Web-service entry point for order creation. It validates "frmWAErfassen" permission for
-        ''' the device, then delegates. pdb is disposed only after the delegated call has returned.
+        ''' the device, then delegates. mydb is disposed only after the delegated call has returned.
         ''' </summary>
         Public Shared Function CreateOrder(ConnectionString As String, KFZNr As Integer, KundenNr As Integer, WANr As String, WABez As String, Kilometerstand As Integer, LauflEinheit As Integer, freiesKennzeichen As String, freieZulassung As String, freieFahrgestellNr As String, Datum As Date,
                                     Zeitvorgabe As Integer, Erledigt As Boolean, Fremdauftrag As Boolean, PersonalID As Integer, TerminVon As Date, TerminBis As Date, Gebucht As Boolean, Standort As String, User As String, Password As String, DeviceID As String) As General.Database.Insert_Response
-            Dim pdb As New General.Database(ConnectionString)
-            Dim preg As New General.Registration(pdb)
-            Dim presult1 As General.General_Response
-            Dim porders As New WorkshopERP.Orders(pdb)
+            Dim mydb As New General.Database(ConnectionString)
+            Dim myRegistration As New General.Registration(mydb)
+            Dim myValidationResponse As General.General_Response
+            Dim myOrders As New WorkshopERP.Orders(mydb)
 
             Try
-                presult1 = preg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
+                myValidationResponse = myRegistration.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
 
-                If presult1.IsSuccessful = True Then
-                    Return porders.CreateOrder(KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum,
+                If myValidationResponse.IsSuccessful = True Then
+                    Return myOrders.CreateOrder(KFZNr, KundenNr, WANr, WABez, Kilometerstand, LauflEinheit, freiesKennzeichen, freieZulassung, freieFahrgestellNr, Datum,
                                     Zeitvorgabe, Erledigt, Fremdauftrag, PersonalID, TerminVon, TerminBis, Gebucht, Standort, User)
                 Else
                     ' The permission refusal is returned through the function-name variable, so
                     ' Identity stays at its default of 0.
-                    CreateOrder.IsSuccessful = presult1.IsSuccessful
-                    CreateOrder.Message = presult1.Message
-                    CreateOrder.MessageID = presult1.MessageID
+                    CreateOrder.IsSuccessful = myValidationResponse.IsSuccessful
+                    CreateOrder.Message = myValidationResponse.Message
+                    CreateOrder.MessageID = myValidationResponse.MessageID
                 End If
             Catch ex As Exception
                 CreateOrder.IsSuccessful = False
                 CreateOrder.Message = ex.Message
                 CreateOrder.MessageID = -1
             Finally
-                pdb.Dispose()
+                mydb.Dispose()
             End Try
         End Function
 
