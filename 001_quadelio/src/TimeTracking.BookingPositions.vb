@@ -8,7 +8,7 @@ Partial Public Class WorkshopERP
         ''' The insert does not write IndustrieStd; only UpdateBookingPosition computes the hours.
         ''' </summary>
         Function CreateBookingPosition(ByVal WAID As Integer, ByVal PersonalID As Integer, ByVal Beginn As Date, ByVal Ende As Date, ByVal GeräteID As String, ByVal User As String) As General.Database.Insert_Response
-            Dim ret As General.Database.Insert_Response, reg As New General.Registration(mydb), erp As New WorkshopERP.Warehouse(mydb)
+            Dim ret As General.Database.Insert_Response, reg As New General.Registration(mydb)
 
             Try
                 '---- Start: Is the User permitted to do this?
@@ -60,11 +60,11 @@ Partial Public Class WorkshopERP
         ''' path.
         ''' </summary>
         Shared Function CreateBookingPosition(ByVal ConnectionString As String, ByVal WAID As Integer, ByVal PersonalID As Integer, ByVal Beginn As Date, ByVal Ende As Date, ByVal GeräteID As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.Database.Insert_Response
-            Dim ret As General.Database.Insert_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), erp As New TimeTracking(mydb)
+            Dim ret As General.Database.Insert_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), myTimeTracking As New TimeTracking(mydb)
             Try
                 Dim return1 As General.General_Response = reg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If return1.IsSuccessful = True Then
-                    ret = erp.CreateBookingPosition(WAID, PersonalID, Beginn, Ende, GeräteID, User)
+                    ret = myTimeTracking.CreateBookingPosition(WAID, PersonalID, Beginn, Ende, GeräteID, User)
                 Else
                     ret.IsSuccessful = return1.IsSuccessful
                     ret.Message = return1.Message
@@ -106,13 +106,13 @@ Partial Public Class WorkshopERP
                         rec.Read()
                         ' If either time is NULL, IndustrieStd keeps its old value.
                         If IsDate(rec.Item("Beginn")) And IsDate(rec.Item("Ende")) Then
-                            ' This holds hours despite its name: whole minutes divided by 60. For
+                            ' Whole minutes divided by 60. For
                             ' example, 08:00 to 10:45 is 165 minutes, which gives 2.75, and 08:00
                             ' to 08:10 gives 0.1666…, which rounds to 0.17. If Ende is before
                             ' Beginn, the result is negative.
-                            Dim Minutes As Double = DateDiff(DateInterval.Minute, rec.Item("Beginn"), rec.Item("Ende")) / 60
+                            Dim ExactHours As Double = DateDiff(DateInterval.Minute, rec.Item("Beginn"), rec.Item("Ende")) / 60
                             rec.Close()
-                            Dim Hours As Double = Math.Round(Minutes, 2)
+                            Dim Hours As Double = Math.Round(ExactHours, 2)
                             ' Hours becomes text in the current culture. Under a comma decimal
                             ' culture 2.75 turns into "2,75", so the comma is swapped for a point
                             ' before it goes into the SQL.
@@ -150,11 +150,11 @@ Partial Public Class WorkshopERP
             Return ret
         End Function
         Shared Function UpdateBookingPosition(ByVal ConnectionString As String, ByVal ID As Integer, ByVal PersonalID As Integer, ByVal Beginn As Date, ByVal Ende As Date, ByVal GeräteID As String, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-            Dim ret As General.General_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), erp As New TimeTracking(mydb)
+            Dim ret As General.General_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), myTimeTracking As New TimeTracking(mydb)
             Try
                 Dim return1 As General.General_Response = reg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If return1.IsSuccessful = True Then
-                    ret = erp.UpdateBookingPosition(ID, PersonalID, Beginn, Ende, GeräteID, User)
+                    ret = myTimeTracking.UpdateBookingPosition(ID, PersonalID, Beginn, Ende, GeräteID, User)
                 Else
                     ret.IsSuccessful = return1.IsSuccessful
                     ret.Message = return1.Message
@@ -211,11 +211,11 @@ Partial Public Class WorkshopERP
             Return ret
         End Function
         Shared Function DeleteBookingPosition(ByVal ConnectionString As String, ByVal ID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As General.General_Response
-            Dim ret As General.General_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), erp As New TimeTracking(mydb)
+            Dim ret As General.General_Response, mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), myTimeTracking As New TimeTracking(mydb)
             Try
                 Dim return1 As General.General_Response = reg.ValidateWebservicePermission(User, Password, "frmWAErfassen", DeviceID)
                 If return1.IsSuccessful = True Then
-                    ret = erp.DeleteBookingPosition(ID, User)
+                    ret = myTimeTracking.DeleteBookingPosition(ID, User)
                 Else
                     ret.IsSuccessful = return1.IsSuccessful
                     ret.Message = return1.Message
@@ -254,7 +254,7 @@ Partial Public Class WorkshopERP
         ''' one element, and callers read the status from element 0.
         ''' </summary>
         Function GetBookingPositions(ByVal ID As Integer, ByVal WAID As Integer, ByVal User As String) As BookingPosition_Response()
-            Dim ret() As BookingPosition_Response, reg As New General.Registration(mydb), files As New General.Files
+            Dim ret() As BookingPosition_Response, reg As New General.Registration(mydb)
             Try
                 Dim sql As String
                 ' WAID wins over ID. When both are zero or less, every booking is listed.
@@ -360,13 +360,13 @@ Partial Public Class WorkshopERP
         ''' and device first.
         ''' </summary>
         Shared Function GetBookingPositions(ByVal ConnectionString As String, ByVal ID As Integer, ByVal WAID As Integer, ByVal User As String, ByVal Password As String, ByVal DeviceID As String) As BookingPosition_Response()
-            Dim mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), erp As New TimeTracking(mydb)
+            Dim mydb As New General.Database(ConnectionString), reg As New General.Registration(mydb), myTimeTracking As New TimeTracking(mydb)
             Try
                 'Check permission
                 Dim return1 As General.General_Response = reg.ValidateWebservicePermission(User, Password, "frmWerkstattauftrag", DeviceID)
                 Dim ret() As BookingPosition_Response
                 If return1.IsSuccessful = True Then
-                    ret = erp.GetBookingPositions(ID, WAID, User)
+                    ret = myTimeTracking.GetBookingPositions(ID, WAID, User)
                 Else
                     ' On refusal the result has the same shape as the instance method's: one
                     ' element with the status.

@@ -306,7 +306,6 @@ Partial Public Class WorkshopERP
         Public Function GetStockData(ByVal User As String) As StockData_Response()
             Dim stock_data As StockData_Response()
             Dim registration As New General.Registration(mydb)
-            Dim warehouse As New Warehouse(mydb)
             Try
                 'Validate right
                 Dim vr As General.General_Response = registration.ValidateRight(User, "frmLager")

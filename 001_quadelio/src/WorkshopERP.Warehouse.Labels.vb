@@ -95,14 +95,14 @@ Partial Public Class WorkshopERP
             Dim mydb As Database = New Database(ConnectionString)
             Dim mreg As Registration = New Registration(mydb)
             Dim response As General_Response
-            Dim box As Warehouse = New Warehouse(mydb)
+            Dim myWarehouse As Warehouse = New Warehouse(mydb)
 
             Try
                 ' Permission is checked against the receipt form name for both listing and
                 ' printing.
                 response = mreg.ValidateWebservicePermission(User, Password, "frmLagerzugang", DeviceID)
                 If (response.IsSuccessful = True) Then
-                    Return box.GetLabelPrinters(DeviceID)
+                    Return myWarehouse.GetLabelPrinters(DeviceID)
                 End If
 
                 Dim arr(0) As LabelPrinter_Response
@@ -178,19 +178,19 @@ Partial Public Class WorkshopERP
             Dim mydb As Database = New Database(ConnectionString)
             Dim mreg As Registration = New Registration(mydb)
             Dim response As General_Response
-            Dim box As Warehouse = New Warehouse(mydb)
+            Dim myWarehouse As Warehouse = New Warehouse(mydb)
 
             Try
                 response = mreg.ValidateWebservicePermission(User, Password, "frmLagerzugang", DeviceID)
                 If (response.IsSuccessful = True) Then
-                    Return box.PrintReceiptLabel(ReceiptPositionID, PrinterID, Copies, DeviceID)
+                    Return myWarehouse.PrintReceiptLabel(ReceiptPositionID, PrinterID, Copies, DeviceID)
                 End If
 
                 ' A refused permission check is returned with the check's own MessageID and is
                 ' also written to the print log.
-                Return box.FinishPrintLabel(response.IsSuccessful, response.Message, response.MessageID, ReceiptPositionID, PrinterID, DeviceID, Copies)
+                Return myWarehouse.FinishPrintLabel(response.IsSuccessful, response.Message, response.MessageID, ReceiptPositionID, PrinterID, DeviceID, Copies)
             Catch ex As Exception
-                Return box.FinishPrintLabel(False, ex.Message, -1, ReceiptPositionID, PrinterID, DeviceID, Copies)
+                Return myWarehouse.FinishPrintLabel(False, ex.Message, -1, ReceiptPositionID, PrinterID, DeviceID, Copies)
             Finally
                 mydb.Dispose()
             End Try
@@ -265,7 +265,7 @@ Partial Public Class WorkshopERP
         Private Function LoadReceiptLabelData(ReceiptPositionID As Integer, ByRef LabelData As ReceiptLabelData) As Boolean
             Try
                 Return LoadReceiptLabelDataWithStockPlace(ReceiptPositionID, LabelData)
-            Catch pExceptionOleDb As OleDbException
+            Catch exOleDB As OleDbException
                 ' Any OleDbException from the query that joins abfr_artikellagerstellen, whatever
                 ' its cause, leads to one retry without that join. Only an exception from the
                 ' retry reaches the caller.

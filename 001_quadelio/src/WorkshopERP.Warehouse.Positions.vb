@@ -271,7 +271,7 @@ Partial Public Class WorkshopERP
         End Structure
 
         ''' <summary>
-        ''' Structure containing all information, relating to the LabelPrinters Return Value of all Public Function LabelPrinters.
+        ''' Structure containing all information, relating to the LabelPrinters Return Value of GetLabelPrinters.
         ''' </summary>
         Public Structure LabelPrinter_Response
             Dim IsSuccessful As Boolean
@@ -319,7 +319,7 @@ Partial Public Class WorkshopERP
                     If (myItem.CheckNoStockItem(ArtikelID) = False) Then
 
                         SQL = "INSERT INTO Lagerbewegungen (Bewegart, ArtikelID, LieferantenID, Menge, [E-Preis], Lagerstelle, Datum, LetzterZugriff_Benutzer, LetzterZugriff_Datum) VALUES " &
-                            "('" & 1 & "', '" & ArtikelID & "', '" & LieferantenNr & "', '" & Replace(Menge, ",", ".") & "', " &
+                            "('" & LAGERZUGANG & "', '" & ArtikelID & "', '" & LieferantenNr & "', '" & Replace(Menge, ",", ".") & "', " &
                             "'" & Replace(EPreis, ",", ".") & "', '" & Replace(Lagerstelle, "'", "''") & "', '" & Now().ToString("s") & "', '" & Replace(User, "'", "''") & "', '" & Now().ToString("s") & "')"
 
                         'and create Receiptposition:
@@ -420,7 +420,7 @@ Partial Public Class WorkshopERP
                 myGeneralResponse = myReg.ValidateRight(User, "frmLagerzugang")
                 If (myGeneralResponse.IsSuccessful) Then
 
-                    SQL = "DELETE FROM Lagerbewegungen WHERE ID=" & Str(ID) & " AND Bewegart=" & 1
+                    SQL = "DELETE FROM Lagerbewegungen WHERE ID=" & Str(ID) & " AND Bewegart=" & LAGERZUGANG
 
                     'and delete Receiptposition:
                     myGeneralResponse = mydb.ExecuteSQL(SQL)

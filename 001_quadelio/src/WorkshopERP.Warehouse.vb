@@ -77,7 +77,7 @@ Partial Public Class WorkshopERP
                             ' 5.00 gives stock 10, sum 50.00 and BEK 5.00. Out 4 gives stock 6 and
                             ' sum 30.00. In 6 at 6.00 gives stock 12, sum 66.00 and BEK 5.50.
                             Select Case MyTable.Rows(Counter - 1).Item("BewegArt")
-                                Case 1 To 2
+                                Case LAGERZUGANG To LAGERZUGANGINVENTUR
                                     BEKBestand = General.Misc.Round(BEKBestand + MyTable.Rows(Counter - 1).Item("Menge"), 2)
                                     ' Format to "0.00" rounds the running sum to two decimals at
                                     ' every step, so the result can differ slightly from one
@@ -87,7 +87,7 @@ Partial Public Class WorkshopERP
                                     ' running stock is non-zero. Outflows never change BEK, they
                                     ' only revalue the remaining sum.
                                     If BEKBestand <> 0 Then BEK = Format(BEKSumme / BEKBestand, "0.00")
-                                Case 3 To 4
+                                Case LAGERABGANG To LAGERABGANGINVENTUR
                                     ' An outflow before any inflow drives stock negative while BEK
                                     ' is still 0, so the sum stays 0 and the next inflow is
                                     ' averaged over the reduced stock.
@@ -100,7 +100,7 @@ Partial Public Class WorkshopERP
                     End If
                 End If
 
-            Catch _Err As Exception
+            Catch ex As Exception
             End Try
 
             GetItemBEK = BEK
@@ -227,7 +227,7 @@ Partial Public Class WorkshopERP
 
             Dim MyDatabase = New General.Database(ConnectionString)
             Dim MyRegistration = New General.Registration(MyDatabase)
-            Dim MyParent = New Warehouse(MyDatabase)
+            Dim myWarehouse = New Warehouse(MyDatabase)
             Dim MyResponse As General.General_Response
 
             Try
@@ -238,7 +238,7 @@ Partial Public Class WorkshopERP
                     MyResponse = MyRegistration.ValidateWebservicePermission(User, Password, "frmArtikel", DeviceID)
 
                     If MyResponse.IsSuccessful Then
-                        GetItemStockPositions = MyParent.GetItemStockPositions(ArtikelID, User)
+                        GetItemStockPositions = myWarehouse.GetItemStockPositions(ArtikelID, User)
                     Else
                         Dim MyReturn(0) As ItemPosition_Response
                         MyReturn(0).IsSuccessful = MyResponse.IsSuccessful
@@ -398,7 +398,7 @@ Partial Public Class WorkshopERP
 
             Dim MyDatabase = New General.Database(ConnectionString)
             Dim MyRegistration = New General.Registration(MyDatabase)
-            Dim MyParent = New Warehouse(MyDatabase)
+            Dim myWarehouse = New Warehouse(MyDatabase)
             Dim MyResponse As General.General_Response
 
             Try
@@ -407,7 +407,7 @@ Partial Public Class WorkshopERP
                     MyResponse = MyRegistration.ValidateWebservicePermission(User, Password, "frmArtikel", DeviceID)
 
                     If MyResponse.IsSuccessful Then
-                        GetItemInventoryList = MyParent.GetItemInventoryList(User, ArtikelID)
+                        GetItemInventoryList = myWarehouse.GetItemInventoryList(User, ArtikelID)
                     Else
                         Dim MyReturn(0) As ItemInventory_Response
                         MyReturn(0).IsSuccessful = MyResponse.IsSuccessful
@@ -470,8 +470,7 @@ Partial Public Class WorkshopERP
 
                 SqlSelect = SqlSelect & " ORDER BY ArtikelNr, Lagerstelle"
 
-                ' Unlike the other listing methods there is no inner Try here, so errors from the
-                ' permission check and from the query share the same handlers.
+                ' Errors from the permission check and from the query share the same handlers.
                 MyResponse = MyRegistration.ValidateRight(User, "frmArtikel")
 
                 If MyResponse.IsSuccessful Then
@@ -583,7 +582,7 @@ Partial Public Class WorkshopERP
 
             Dim MyDatabase = New General.Database(ConnectionString)
             Dim MyRegistration = New General.Registration(MyDatabase)
-            Dim MyParent = New Warehouse(MyDatabase)
+            Dim myWarehouse = New Warehouse(MyDatabase)
             Dim MyResponse As General.General_Response
 
             Try
@@ -592,7 +591,7 @@ Partial Public Class WorkshopERP
                     MyResponse = MyRegistration.ValidateWebservicePermission(User, Password, "frmArtikel", DeviceID)
 
                     If MyResponse.IsSuccessful Then
-                        GetStockInventoryList = MyParent.GetStockInventoryList(User, ArtikelID, Lagerstelle)
+                        GetStockInventoryList = myWarehouse.GetStockInventoryList(User, ArtikelID, Lagerstelle)
                     Else
                         Dim MyReturn(0) As StockInventory_Response
                         MyReturn(0).IsSuccessful = MyResponse.IsSuccessful
