@@ -9,7 +9,7 @@ Partial Public Class FleetERP
 
 		Public Function CreateAccidentDocument(UnfallID As Integer, Bezeichnung As String, Dateiname As String, PersonalID As Integer, Datum As Date, Base64Stream As String, User As String) As Database.Insert_Response
 
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gParameter As General.Parameter = New General.Parameter(mydb)
 			Dim gResult As General_Response
 			Dim gPathResult As General.Parameter.Parameter_Response
@@ -17,7 +17,7 @@ Partial Public Class FleetERP
 			Dim dPath As String
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 
 					gPathResult = gParameter.GetParameter(8002)
@@ -86,14 +86,14 @@ Partial Public Class FleetERP
 
 		Public Shared Function CreateAccidentDocument(ConnectionString As String, UnfallID As Integer, Bezeichnung As String, Dateiname As String, PersonalID As Integer, Datum As Date, Base64Stream As String, User As String, Password As String, DeviceID As String) As Database.Insert_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					CreateAccidentDocument = repo.CreateAccidentDocument(UnfallID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User)
+					CreateAccidentDocument = myAccidents.CreateAccidentDocument(UnfallID, Bezeichnung, Dateiname, PersonalID, Datum, Base64Stream, User)
 				Else
 					CreateAccidentDocument.IsSuccessful = gResult.IsSuccessful
 					CreateAccidentDocument.Message = gResult.Message
@@ -110,11 +110,11 @@ Partial Public Class FleetERP
 
 		Public Function UpdateAccidentDocument(ID As Integer, Bezeichnung As String, PersonalID As Integer, Datum As Date,
 									   User As String) As General_Response
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim sql As String = "UPDATE UnfallDokumente SET Bezeichnung='" & Replace(Bezeichnung, "'", "''") & "', PersonalID='" & PersonalID.ToString & " ', Datum=" & If(Datum = Nothing, "NULL", "'" & Datum.ToString("s") & "'") & ", LetzterZugriff_Benutzer='" & Replace(User, "'", "''") & "', LetzterZugriff_Datum='" & Now().ToString("s") & "' WHERE ID=" & ID
 					gResult = mydb.ExecuteSQL(sql)
@@ -147,14 +147,14 @@ Partial Public Class FleetERP
 		Public Shared Function UpdateAccidentDocument(ConnectionString As String, ID As Integer, Bezeichnung As String, PersonalID As Integer, Datum As Date,
 									   User As String, Password As String, DeviceID As String) As General_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					UpdateAccidentDocument = repo.UpdateAccidentDocument(ID, Bezeichnung, PersonalID, Datum, User)
+					UpdateAccidentDocument = myAccidents.UpdateAccidentDocument(ID, Bezeichnung, PersonalID, Datum, User)
 				Else
 					UpdateAccidentDocument.IsSuccessful = gResult.IsSuccessful
 					UpdateAccidentDocument.Message = gResult.Message
@@ -170,11 +170,11 @@ Partial Public Class FleetERP
 		End Function
 
 		Public Function DeleteAccidentDocument(ID As Integer, User As String) As General_Response
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim sql As String = "DELETE FROM UnfallDokumente WHERE ID=" & Str(ID)
 					gResult = mydb.ExecuteSQL(sql)
@@ -206,14 +206,14 @@ Partial Public Class FleetERP
 
 		Public Shared Function DeleteAccidentDocument(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As General_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					DeleteAccidentDocument = repo.DeleteAccidentDocument(ID, User)
+					DeleteAccidentDocument = myAccidents.DeleteAccidentDocument(ID, User)
 				Else
 					DeleteAccidentDocument.IsSuccessful = gResult.IsSuccessful
 					DeleteAccidentDocument.Message = gResult.Message
@@ -231,7 +231,7 @@ Partial Public Class FleetERP
 
 		Public Function GetAccidentDocuments(ID As Integer, UnfallID As Integer, NoBase64Stream As Boolean, User As String) As General.Files.Base64File_Response()
 			Dim response As General.Files.Base64File_Response()
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 			Dim dateifunc As General.Files = New General.Files()
 
@@ -242,7 +242,7 @@ Partial Public Class FleetERP
 				Else
 					sql = "SELECT UnfallDokumente.*, Personal.FahrerName FROM UnfallDokumente LEFT OUTER JOIN Personal ON UnfallDokumente.PersonalID = Personal.ID WHERE UnfallDokumente.ID=" & Str(ID)
 				End If
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim dt As Data.DataTable = mydb.FillDataTable(sql)
 					If (dt.Rows.Count > 0) Then
@@ -325,14 +325,14 @@ Partial Public Class FleetERP
 		Public Shared Function GetAccidentDocuments(ConnectionString As String, ID As Integer, UnfallID As Integer, NoBase64Stream As Boolean, User As String, Password As String, DeviceID As String) As General.Files.Base64File_Response()
 			Dim response As General.Files.Base64File_Response()
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					response = repo.GetAccidentDocuments(ID, UnfallID, NoBase64Stream, User)
+					response = myAccidents.GetAccidentDocuments(ID, UnfallID, NoBase64Stream, User)
 				Else
 					ReDim response(0)
 					response(0).IsSuccessful = gResult.IsSuccessful

@@ -8,11 +8,11 @@ Partial Public Class FleetERP
 
 		Public Function CreateAccident(KFZNr As Integer, Unfallart As String, Bezeichnung As String, FahrerID As Integer, Unfalldatum As Date, Datum As Date, PersonalID As Integer, User As String) As Database.Insert_Response
 
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim sqlDatum As String
 					If (Datum = Nothing) Then
@@ -55,14 +55,14 @@ Partial Public Class FleetERP
 
 		Public Shared Function CreateAccident(ConnectionString As String, KFZNr As Integer, Unfallart As String, Bezeichnung As String, FahrerID As Integer, Unfalldatum As Date, Datum As Date, PersonalID As Integer, User As String, Password As String, DeviceID As String) As Database.Insert_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					CreateAccident = repo.CreateAccident(KFZNr, Unfallart, Bezeichnung, FahrerID, Unfalldatum, Datum, PersonalID, User)
+					CreateAccident = myAccidents.CreateAccident(KFZNr, Unfallart, Bezeichnung, FahrerID, Unfalldatum, Datum, PersonalID, User)
 				Else
 					CreateAccident.IsSuccessful = gResult.IsSuccessful
 					CreateAccident.Message = gResult.Message
@@ -80,12 +80,12 @@ Partial Public Class FleetERP
 		Public Function UpdateAccident(ID As Integer, KFZNr As Integer, Unfallart As String, Bezeichnung As String, FahrerID As Integer, Beschreibung As String, Unfalldatum As Date, Unfallort As String, Land As String, Datum As Date, PersonalID As Integer, Eigenschaden As String, Geschädigter As String,
 									   Adresse As String, Ort As String, Postleitzahl As String, Fahrzeug As String, Kennzeichen As String, VersicherungsName As String, VersicherungsNr As String, Telefonnummer As String, Fremdschaden As String, Bemerkung As String, Erledigt As Boolean, Polizeibericht As Boolean, Polizeiberichttext As String, Stillstand As Boolean, Stillstandtext As String, SummeEigenschaden As Double, SummeFremdschaden As Double,
 									   User As String) As General_Response
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 			Dim sqlDatum As String
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If gResult.IsSuccessful Then
 					If (Datum = Nothing) Then
 						sqlDatum = "NULL"
@@ -124,14 +124,14 @@ Partial Public Class FleetERP
 									   Adresse As String, Ort As String, Postleitzahl As String, Fahrzeug As String, Kennzeichen As String, VersicherungsName As String, VersicherungsNr As String, Telefonnummer As String, Fremdschaden As String, Bemerkung As String, Erledigt As Boolean, Polizeibericht As Boolean, Polizeiberichttext As String, Stillstand As Boolean, Stillstandtext As String, SummeEigenschaden As Double, SummeFremdschaden As Double,
 									   User As String, Password As String, DeviceID As String) As General_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					UpdateAccident = repo.UpdateAccident(ID, KFZNr, Unfallart, Bezeichnung, FahrerID, Beschreibung, Unfalldatum, Unfallort, Land, Datum, PersonalID, Eigenschaden, Geschädigter,
+					UpdateAccident = myAccidents.UpdateAccident(ID, KFZNr, Unfallart, Bezeichnung, FahrerID, Beschreibung, Unfalldatum, Unfallort, Land, Datum, PersonalID, Eigenschaden, Geschädigter,
 													     Adresse, Ort, Postleitzahl, Fahrzeug, Kennzeichen, VersicherungsName, VersicherungsNr, Telefonnummer, Fremdschaden, Bemerkung, Erledigt, Polizeibericht, Polizeiberichttext, Stillstand, Stillstandtext, SummeEigenschaden, SummeFremdschaden,
 													     User)
 				Else
@@ -149,11 +149,11 @@ Partial Public Class FleetERP
 		End Function
 
 		Public Function DeleteAccident(ID As Integer, User As String) As General_Response
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 			Try
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim sql As String = "DELETE FROM UnfallDokumente WHERE UnfallID=" & Str(ID)
 					gResult = mydb.ExecuteSQL(sql)
@@ -195,14 +195,14 @@ Partial Public Class FleetERP
 
 		Public Shared Function DeleteAccident(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As General_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					DeleteAccident = repo.DeleteAccident(ID, User)
+					DeleteAccident = myAccidents.DeleteAccident(ID, User)
 				Else
 					DeleteAccident.IsSuccessful = gResult.IsSuccessful
 					DeleteAccident.Message = gResult.Message
@@ -220,7 +220,7 @@ Partial Public Class FleetERP
 
 		Public Function GetList(SortByField As String, User As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Accidents.Accident_Response()
 			Dim response As Accidents.Accident_Response()
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 
@@ -233,7 +233,7 @@ Partial Public Class FleetERP
 				ElseIf (KFZNr <> 0) Then
 					sql = sql & " WHERE UnfallKopf.KFZNr=" & KFZNr
 				End If
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				Select Case SortByField
 					Case "ID"
 						sql = sql & " ORDER BY UnfallKopf.ID, UnfallKopf.Unfalldatum"
@@ -350,14 +350,14 @@ Partial Public Class FleetERP
 		Public Shared Function GetList(ConnectionString As String, SortByField As String, User As String, Password As String, DeviceID As String, Optional ListOpen As Boolean = False, Optional ListClosed As Boolean = False, Optional KFZNr As Integer = 0) As Accidents.Accident_Response()
 			Dim response As Accidents.Accident_Response()
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					response = repo.GetList(SortByField, User, ListOpen, ListClosed, KFZNr)
+					response = myAccidents.GetList(SortByField, User, ListOpen, ListClosed, KFZNr)
 				Else
 					ReDim response(0)
 					response(0).IsSuccessful = gResult.IsSuccessful
@@ -391,12 +391,12 @@ Partial Public Class FleetERP
 		End Function
 
 		Public Function GetDetails(ID As Integer, User As String) As AccidentDetail_Response
-			Dim access As General.Registration = New General.Registration(mydb)
+			Dim myRegistration As General.Registration = New General.Registration(mydb)
 			Dim gResult As General_Response
 
 			Try
 
-				gResult = access.ValidateRight(User, "frmFahrzeugeDetail")
+				gResult = myRegistration.ValidateRight(User, "frmFahrzeugeDetail")
 				If (gResult.IsSuccessful) Then
 					Dim dr As Data.OleDb.OleDbDataReader = mydb.FillSqlDataReader("SELECT * FROM abfr_unfallbericht WHERE ID=" & ID)
 					If (dr.HasRows) Then
@@ -852,14 +852,14 @@ Partial Public Class FleetERP
 
 		Public Shared Function GetDetails(ConnectionString As String, ID As Integer, User As String, Password As String, DeviceID As String) As Accidents.AccidentDetail_Response
 			Dim db As Database = New Database(ConnectionString)
-			Dim access As General.Registration = New General.Registration(db)
+			Dim myRegistration As General.Registration = New General.Registration(db)
 			Dim gResult As General_Response
-			Dim repo As FleetERP.Accidents = New FleetERP.Accidents(db)
+			Dim myAccidents As FleetERP.Accidents = New FleetERP.Accidents(db)
 
 			Try
-				gResult = access.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
+				gResult = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeugeDetail", DeviceID)
 				If (gResult.IsSuccessful) Then
-					GetDetails = repo.GetDetails(ID, User)
+					GetDetails = myAccidents.GetDetails(ID, User)
 				Else
 					GetDetails.IsSuccessful = gResult.IsSuccessful
 					GetDetails.Message = gResult.Message

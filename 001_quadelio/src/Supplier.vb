@@ -70,7 +70,7 @@ Public Class Supplier
             ' and -1 for any exception. The query sits inside the success branch of the rights
             ' check, so a refused user never reaches the read.
             Dim mySqlDataReader As Data.OleDb.OleDbDataReader
-            Dim myUser As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
 
             Dim Response As General.General_Response
             Dim MasterData As MasterData_Response
@@ -78,7 +78,7 @@ Public Class Supplier
             Try
                 ' The right is checked under the key "frmLieferanten", the same key the shared
                 ' overload passes to the webservice check.
-                Response = myUser.ValidateRight(User, "frmLieferanten")
+                Response = myRegistration.ValidateRight(User, "frmLieferanten")
                 If Response.IsSuccessful Then
                     ' Str of a non-negative Integer adds a leading space, so 42 gives
                     ' "LieferantenNr= 42".
@@ -196,7 +196,7 @@ Public Class Supplier
             ' Only then does it call the instance method, which checks the user's right a second
             ' time.
             Dim mydb As New General.Database(ConnectionString)
-            Dim myComputer As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
             ' The instance call below uses this connection.
             Dim myMasterData As New Supplier.MasterData(mydb)
 
@@ -204,7 +204,7 @@ Public Class Supplier
             Dim MasterData As MasterData_Response
 
             Try
-                Response = myComputer.ValidateWebservicePermission(User, Password, "frmLieferanten", DeviceID)
+                Response = myRegistration.ValidateWebservicePermission(User, Password, "frmLieferanten", DeviceID)
                 If Response.IsSuccessful Then
                     MasterData = myMasterData.GetMasterData(LieferantenNr, User)
                 Else
@@ -268,10 +268,10 @@ Public Class Supplier
             ' follow in 1 to N. An empty table returns a single element with IsSuccessful True and
             ' 413, so only MessageID 412 versus 413 shows whether rows exist. Refusal,
             ' SqlException (-2) and other errors (-1) each return one element.
-            Dim myUser As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
 
             Try
-                Dim Response As General.General_Response = myUser.ValidateRight(User, "frmLieferanten")
+                Dim Response As General.General_Response = myRegistration.ValidateRight(User, "frmLieferanten")
                 Dim Sql As String
                 Dim List() As MasterData_Response
                 Dim myDataTable As DataTable
@@ -440,11 +440,11 @@ Public Class Supplier
             ' Same two-stage check as the shared GetMasterData: webservice permission first, then
             ' the instance method's right check, then the read.
             Dim mydb As New General.Database(ConnectionString)
-            Dim myComputer As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
             Dim myMasterData As New Supplier.MasterData(mydb)
 
             Try
-                Dim Response As General.General_Response = myComputer.ValidateWebservicePermission(User, Password, "frmLieferanten", DeviceID)
+                Dim Response As General.General_Response = myRegistration.ValidateWebservicePermission(User, Password, "frmLieferanten", DeviceID)
                 Dim List() As MasterData_Response
 
                 If Response.IsSuccessful Then

@@ -67,13 +67,13 @@ Public Class Vehicle
             ' -2 for SqlException and -1 for other exceptions. The rights check runs before the
             ' query.
             Dim mySqlDataReader As Data.OleDb.OleDbDataReader
-            Dim myUser As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
 
             Dim Response As General.General_Response
             Dim MasterData As MasterData_Response
 
             Try
-                Response = myUser.ValidateRight(User, "frmFahrzeuge")
+                Response = myRegistration.ValidateRight(User, "frmFahrzeuge")
                 If Response.IsSuccessful Then
                     ' Str adds a leading space, so 7 gives "KFZNr= 7". GetList reads the same
                     ' source, so both return the same column set.
@@ -208,14 +208,14 @@ Public Class Vehicle
             ' Checks the webservice permission with "frmFahrzeuge" and the DeviceID first, then
             ' calls the instance method, which checks the right again.
             Dim mydb As New General.Database(ConnectionString)
-            Dim myComputer As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
             Dim myMasterData As New Vehicle.MasterData(mydb)
 
             Dim Response As General.General_Response
             Dim MasterData As MasterData_Response
 
             Try
-                Response = myComputer.ValidateWebservicePermission(User, Password, "frmFahrzeuge", DeviceID)
+                Response = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeuge", DeviceID)
                 If Response.IsSuccessful Then
                     MasterData = myMasterData.GetMasterData(KFZNr, User)
                 Else
@@ -266,10 +266,10 @@ Public Class Vehicle
             ' Array layout matches the supplier list: status entry at 0 and rows in 1 to N. An
             ' empty table gives a single success element with 403. mydb is disposed only where a
             ' caller does it, as the shared GetList does.
-            Dim myUser As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
 
             Try
-                Dim Response As General.General_Response = myUser.ValidateRight(User, "frmFahrzeuge")
+                Dim Response As General.General_Response = myRegistration.ValidateRight(User, "frmFahrzeuge")
                 Dim List() As MasterData_Response
                 Dim myDataTable As DataTable
 
@@ -421,11 +421,11 @@ Public Class Vehicle
             ' Checks the webservice permission first, then the instance method repeats the right
             ' check before reading.
             Dim mydb As New General.Database(ConnectionString)
-            Dim myComputer As New General.Registration(mydb)
+            Dim myRegistration As New General.Registration(mydb)
             Dim myMasterData As New Vehicle.MasterData(mydb)
 
             Try
-                Dim Response As General.General_Response = myComputer.ValidateWebservicePermission(User, Password, "frmFahrzeuge", DeviceID)
+                Dim Response As General.General_Response = myRegistration.ValidateWebservicePermission(User, Password, "frmFahrzeuge", DeviceID)
                 Dim List() As MasterData_Response
 
                 If Response.IsSuccessful Then
