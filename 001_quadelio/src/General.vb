@@ -160,10 +160,10 @@ Public Class General
             Dim returnValue As General_Response
             Try
                 'Write Base64 Stream to File
-                Dim sdstr As Byte() = Convert.FromBase64String(Base64Stream)
+                Dim fileBytes As Byte() = Convert.FromBase64String(Base64Stream)
                 Dim newFile As System.IO.FileStream = New System.IO.FileStream(PathAndFileName, System.IO.FileMode.Create)
                 Dim newFileWriter As New BinaryWriter(newFile)
-                newFileWriter.Write(sdstr)
+                newFileWriter.Write(fileBytes)
                 newFileWriter.Close()
                 returnValue.IsSuccessful = True
                 returnValue.Message = "Successful"
@@ -204,9 +204,7 @@ Public Class General
                 Dim bytes(fsSource.Length - 1) As Byte
                 fsSource.Read(bytes, 0, fsSource.Length)
                 fsSource.Close()
-                Dim Base64Stream As String
-                Base64Stream = Convert.ToBase64String(bytes)
-                Return Base64Stream
+                Return Convert.ToBase64String(bytes)
             Catch ex As Exception
                 Return ""
             End Try
@@ -219,9 +217,7 @@ Public Class General
                     Dim ImgRatio As Single = bmp.Width / bmp.Height
                     Using thumbImage As Image = bmp.GetThumbnailImage(120 * ImgRatio, 120, Nothing, IntPtr.Zero), mstream As New System.IO.MemoryStream()
                         thumbImage.Save(mstream, Imaging.ImageFormat.Jpeg)
-                        Dim result3 As String
-                        result3 = Convert.ToBase64String(mstream.ToArray())
-                        Return result3
+                        Return Convert.ToBase64String(mstream.ToArray())
                     End Using
                 End Using
             Catch ex As Exception

@@ -108,7 +108,7 @@ Public Class Sale
 				' Every column value of the first header row is turned into a string, so
 				' Rechnungsdatum is parsed back with CDate below.
 				Dim columns As Dictionary(Of String, String) _
-				  = Invoice.Columns.OfType(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) CStr(Invoice.Rows.OfType(Of DataRow)().First()(col.ColumnName).ToString()))
+				  = Invoice.Columns.OfType(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) Invoice.Rows.OfType(Of DataRow)().First()(col.ColumnName).ToString())
 
 
 				' The two year digits replace the bracket token and then act as literal characters
@@ -160,7 +160,7 @@ Public Class Sale
 			If param.Rows.Count = 0 Then Return False
 
 			Dim columns As Dictionary(Of String, String) _
-			  = param.Columns.OfType(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) CStr(param.Rows.OfType(Of DataRow)().First()(col.ColumnName).ToString()))
+			  = param.Columns.OfType(Of DataColumn)().ToDictionary(Function(col) col.ColumnName, Function(col) param.Rows.OfType(Of DataRow)().First()(col.ColumnName).ToString())
 
 			' Aktiviert is checked first, so an inactive parameter returns False even when the
 			' requested column exists.

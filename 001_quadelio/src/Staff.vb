@@ -1850,7 +1850,6 @@ ExitSub:
         ''' </summary>
         Public Function GetDriverLicenseAnalysis(ByVal ForDeviceID As String, ByVal ForDriverID As Integer, ByVal SortByField As String, ByVal User As String) As DriverLicenseAnalysis_Response()
             Dim Registration As New Registration(mydb)
-            Dim DriverLicenseControl As New DriverLicenseControl(mydb)
 
             Try
                 Dim myResponse As General_Response
